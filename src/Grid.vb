@@ -16,6 +16,11 @@ Public Class Grid
         ' Upper bounds are Size - 1, so the grid holds Size by Size cells, indexed 0 to Size -
         ' 1.
         ReDim cells(Me.Size - 1, Me.Size - 1)
+        For row As Integer = 0 To Me.Size - 1
+            For column As Integer = 0 To Me.Size - 1
+                cells(row, column) = New Cell(row, column)
+            Next
+        Next
     End Sub
     Public Sub ClearAll()
         For Each target As Cell In cells
@@ -96,6 +101,18 @@ Public Class Grid
 
     Public Function MatchesAny(text As String, Optional tokenSource As CancellationTokenSource = Nothing) As Boolean
         Return CollectWords.MatchesAny(text, tokenSource)
+    End Function
+    Public Overrides Function IsUnset() As Boolean
+        Return Not HasWords()
+    End Function
+    Public Overrides Function GetCellNames() As List(Of String)
+        Return GetWords()
+    End Function
+    Public Overrides Function TrySolve(input As String, Optional cancellationToken As CancellationTokenSource = Nothing) As Boolean
+        Return MatchesAny(input, cancellationToken)
+    End Function
+    Public Overrides Async Function TrySolveAsync(input As String, Optional cancellationToken As CancellationTokenSource = Nothing) As Task(Of Boolean)
+        Return Await MatchesAnyAsync(input, cancellationToken)
     End Function
     Public Function HasWords() As Boolean
         Return CollectWords.HasWords

@@ -52,12 +52,12 @@ Partial Public Class InteractiveSession
 
         Catch ex As ErrorCodeException
             Me.Status = SessionStatus.Stopped
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt10532Len26(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt10532Len26(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Catch ex As OperationCanceledException
             ' Only a still-running status becomes Stopped. An Edited status set by the edit
             ' that caused the cancel is kept.
             If Me.Status = SessionStatus.LocalRunning OrElse Me.Status = SessionStatus.RemoteRunning Then Me.Status = SessionStatus.Stopped
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt31448Len90(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt31448Len90(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Catch ex As Exception
             Me.Status = SessionStatus.Stopped
             Dim _Message As String = ex.Message.Trim
@@ -66,7 +66,7 @@ Partial Public Class InteractiveSession
             If _Message <> String.Empty AndAlso _Message(0) = _Message.ToLower.Chars(0) Then _Message = TextTable.DecodeAt1508Len14() & _Message
             ' The suffix is added only when missing, so it is never doubled.
             If Not _Message.EndsWith(TextTable.DecodeAt42Len2()) Then _Message &= TextTable.DecodeAt42Len2()
-            MessageNotifier.Show(Me.Context, _Message, TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, _Message, TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
 
     End Sub

@@ -5,7 +5,7 @@ Partial Public Class InteractiveSession
 #Region "Service Request Invokers"
 
     Public Overrides Sub Activate()
-        Me.Context.ub()
+        Me.Context.Activate()
     End Sub
 
 #End Region
@@ -96,7 +96,7 @@ Partial Public Class InteractiveSession
         ' before the syntax check.
         If _Result = String.Empty OrElse _Result.Contains(TextTable.DecodeAt246Len2()) Then
 
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt14778Len78(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt14778Len78(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Return Nothing
 
         Else
@@ -106,7 +106,7 @@ Partial Public Class InteractiveSession
             Try
                 ExpressionUtil.CheckSyntax(_Result)
             Catch ex As Exception
-                MessageNotifier.Show(Me.Context, TextTable.ReadText095(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText095(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Return Nothing
             End Try
 
@@ -127,26 +127,26 @@ Partial Public Class InteractiveSession
             ' The busy check comes after validation, so expression errors are still reported
             ' while a conversion is running.
             If Me.IsBusy Then
-                MessageNotifier.Show(Me.Context, TextTable.ReadText088(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText088(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
             Dim _E2Editor As LocalWorkspace = ViewModelBase.GetInstance(Of LocalWorkspace)()
 
             If _E2Editor Is Nothing Then
-                MessageNotifier.Show(Me.Context, TextTable.ReadText093(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText093(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
-            Dim _E2s As ScriptRunner = _E2Editor.xq?.mo()
+            Dim _E2s As GridBase = _E2Editor.xq
 
             If _E2s Is Nothing Then
-                MessageNotifier.Show(Me.Context, TextTable.ReadText093(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText093(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
             If _E2s.IsUnset() Then
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt33226Len46(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt33226Len46(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
@@ -155,7 +155,7 @@ Partial Public Class InteractiveSession
                 ' definition cannot be evaluated.
                 Call _E2s.GetCellNames()
             Catch ex As Exception
-                MessageNotifier.Show(Me.Context, TextTable.ReadText094(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText094(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End Try
 
@@ -182,21 +182,21 @@ Partial Public Class InteractiveSession
         If _CThree IsNot Nothing Then
 
             If Me.IsBusy Then
-                MessageNotifier.Show(Me.Context, TextTable.ReadText088(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText088(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
             Dim _CclEditor As TupleEditorViewModel = ViewModelBase.GetInstance(Of TupleEditorViewModel)()
 
             If _CclEditor Is Nothing Then
-                MessageNotifier.Show(Me.Context, TextTable.ReadText089(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText089(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
             ' Blocks the run while the editor reports that it can validate but is not
             ' validating.
             If _CclEditor.IsValidating() = False AndAlso _CclEditor.CanValidate() Then
-                MessageNotifier.Show(Me.Context, TextTable.ReadText090(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText090(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End If
 
@@ -205,14 +205,14 @@ Partial Public Class InteractiveSession
             Try
                 _CclSpecifier = _CclEditor.ToTuples()
             Catch ex As Exception
-                MessageNotifier.Show(Me.Context, TextTable.ReadText091(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText091(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End Try
 
             Try
                 _CclSpecifier.GetCellNames()
             Catch ex As Exception
-                MessageNotifier.Show(Me.Context, TextTable.ReadText092(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.ReadText092(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Exit Sub
             End Try
 

@@ -90,7 +90,7 @@ Public Class LibraryViewModel
 
 #Region "Metodos"
     Public Overrides Sub Activate()
-        Me.Context.ub()
+        Me.Context.Activate()
     End Sub
     Public Sub AddItems(e As PaletteNode())
         Try
@@ -113,7 +113,7 @@ Public Class LibraryViewModel
             Me.Library.Z(e)
             Me.PostMessage(New Object() {ViewState.Saved})
             ' The notice is shown only after Z succeeded and Saved was posted.
-            If Me.Library.IsRootExtended Then MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText116()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Informacion, Nothing)
+            If Me.Library.IsRootExtended Then MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText116()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
@@ -139,7 +139,7 @@ Public Class LibraryViewModel
     ''' </summary>
     Public Sub ResetItems()
         Me.Library.ClearMarks()
-        Me.Library.ar()
+        Me.Library.ClearChecked()
         Me.PostMessage(New Object() {ViewState.Ready})
     End Sub
     ''' <summary>
@@ -151,13 +151,13 @@ Public Class LibraryViewModel
             ' Only error-code failures get a prefix and suffix around the message. Constraint
             ' and application errors show the message as it is, and any other exception gets a
             ' generic prefix.
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt25400Len28()) + e.Message + CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt25400Len28()) + e.Message + CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         ElseIf TypeOf e Is ConstraintViolationException Then
-            MessageNotifier.Show(Me.Context, e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+            MessageNotifier.Show(Me.Context, e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         ElseIf TypeOf e Is ApplicationException Then
-            MessageNotifier.Show(Me.Context, e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+            MessageNotifier.Show(Me.Context, e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Else
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End If
         Me.PostMessage(New Object() {ViewState.Unknown})
     End Sub
@@ -165,7 +165,7 @@ Public Class LibraryViewModel
 
 #Region "Bit"
     Public Sub ReloadView()
-        ViewModelBase.RaiseShowViewRequested2(Of br)()
+        ViewModelBase.RaiseShowViewRequested2(Of MainPanel)()
     End Sub
     ''' <summary>
     ''' Flips the stored setting; no state message is posted.
@@ -192,7 +192,7 @@ Public Class LibraryViewModel
     Public Async Function RunChecksAsync() As Task
         ' Because of OrElse, confirmation is asked only when the library is not initialized.
         ' Any answer other than Si posts Unknown.
-        If Me.Library.IsInitialized OrElse (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt17208Len132()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Asterisco, MessageNotifier.MessageButtons.Pregunta, Nothing)) = MessageNotifier.MessageStatus.Si Then
+        If Me.Library.IsInitialized OrElse (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt17208Len132()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
             Dim comentario As String = LogicSymbols.UniversalQuantifier() & CStr(TextTable.DecodeAt6928Len30()) & LogicSymbols.StrictImplication() & CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.ExistentialQuantifier() & CStr(TextTable.DecodeAt1812Len30()) & LogicSymbols.Conjunction() & CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Negation() & CStr(TextTable.DecodeAt820Len106())
             If Not UpdateSettings.NotifyOnUpdate Then
                 comentario = String.Format(CStr(TextTable.DecodeAt3986Len208()), LogicSymbols.UniversalQuantifier(), LogicSymbols.StrictImplication(), LogicSymbols.ExistentialQuantifier(), LogicSymbols.Conjunction(), LogicSymbols.Negation())
@@ -215,7 +215,7 @@ Public Class LibraryViewModel
     ''' </summary>
     Private Async Function RunChecksAsync(e As String, Optional aa As String = "", Optional ab As Integer? = Nothing) As Task
         Dim ac = Await DialogRequest.RequestAsync(Me.Context, e, CStr(TextTable.DecodeAt34246Len24()), aa, ab)
-        If ac.Choice <> DialogRequest.DialogChoice.Aceptar Then
+        If ac.Choice <> DialogRequest.DialogChoice.Accept Then
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
@@ -248,7 +248,7 @@ Public Class LibraryViewModel
             Case GetType(RequirementEvaluationException)
                 Await Me.RunChecksAsync(CStr(TextTable.DecodeAt25160Len64()) + ad.Message + CStr(TextTable.DecodeAt16578Len22()), ac.Answer, Nothing)
             Case Else
-                MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + ad.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+                MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + ad.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
         End Select
     End Function
@@ -272,7 +272,7 @@ Public Class LibraryViewModel
     Private Async Function ImportItemsAsync(e As String, Optional aa As String = vbNullString, Optional ab As Integer? = Nothing) As Task
         If aa Is Nothing Then aa = CStr(TextTable.DecodeAt23662Len90())
         Dim ac = Await DialogRequest.RequestAsync(Me.Context, aa, CStr(TextTable.DecodeAt21800Len32()), e, ab)
-        If ac.Choice <> DialogRequest.DialogChoice.Aceptar Then
+        If ac.Choice <> DialogRequest.DialogChoice.Accept Then
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
@@ -299,7 +299,7 @@ Public Class LibraryViewModel
             Case GetType(RequirementEvaluationException)
                 Await Me.ImportItemsAsync(ac.Answer, CStr(TextTable.DecodeAt9234Len34()) + ad.Message + CStr(TextTable.DecodeAt16578Len22()), Nothing)
             Case Else
-                MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + ad.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+                MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + ad.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
         End Select
     End Function
@@ -322,7 +322,7 @@ Public Class LibraryViewModel
                 Me.Library.AddNamed(e, String.Empty)
             Else
                 ad = Await DialogRequest.RequestAsync(Me.Context, aa, CStr(TextTable.DecodeAt20878Len54()), ab, Nothing)
-                If ad.Choice <> DialogRequest.DialogChoice.Aceptar Then
+                If ad.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
                 End If
@@ -372,7 +372,7 @@ Public Class LibraryViewModel
                 Me.Library.AddReferenced(e, String.Empty)
             Else
                 ad = Await DialogRequest.RequestAsync(Me.Context, aa, CStr(TextTable.DecodeAt13756Len50()), ab, ac)
-                If ad.Choice <> DialogRequest.DialogChoice.Aceptar Then
+                If ad.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
                 End If
@@ -442,7 +442,7 @@ Public Class LibraryViewModel
                 Me.Library.AddBinary(e, aa, String.Empty)
             Else
                 ae = Await DialogRequest.RequestAsync(Me.Context, ab, CStr(TextTable.DecodeAt9062Len26()), ac, ad)
-                If ae.Choice <> DialogRequest.DialogChoice.Aceptar Then
+                If ae.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
                 End If
@@ -505,7 +505,7 @@ Public Class LibraryViewModel
 
         Dim ad = Await DialogRequest.RequestAsync(Me.Context, e, CStr(TextTable.DecodeAt23854Len28()), "", Nothing)
         ' Cancel and success both jump to the end without posting any state.
-        If ad.Choice <> DialogRequest.DialogChoice.Aceptar Then
+        If ad.Choice <> DialogRequest.DialogChoice.Accept Then
             GoTo ohe
         End If
 
@@ -540,12 +540,12 @@ ohe:
         ' Exactly one node is required. Otherwise an error is shown and Unknown is posted
         ' before any confirmation is asked.
         If e.Length <> 1 Then
-            MessageNotifier.Show(Me.Context, Me.Library._errorSingleLabelMessage, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+            MessageNotifier.Show(Me.Context, Me.Library._errorSingleLabelMessage, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
 
-        If (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt34776Len146()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Asterisco, MessageNotifier.MessageButtons.Pregunta, Nothing)) = MessageNotifier.MessageStatus.Si Then
+        If (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt34776Len146()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
             Dim item As PaletteNode = e(0)
             Try
                 ' Only CheckItem and LabelItem nodes are removed. Any other node type changes
@@ -554,7 +554,7 @@ ohe:
                 If TypeOf item Is LabelItem Then Me.Library.aq(CType(item, LabelItem))
                 Me.PostMessage(New Object() {ViewState.Ready})
             Catch ex As Exception
-                MessageNotifier.Show(Me.Context, ex.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Informacion, MessageNotifier.MessageButtons.Error, Nothing)
+                MessageNotifier.Show(Me.Context, ex.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
             End Try
         End If

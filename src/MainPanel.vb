@@ -34,13 +34,13 @@ Public Class MainPanel
             ' Identity is checked with Is, so only the exact new instance keeps its bin. Setting
             ' Nothing resets every non-null document.
             If Not (value Is Me.BaseDocument) AndAlso Not (Me.BaseDocument Is Nothing) Then
-                Me.BaseDocument.bin = 0
+                Me.BaseDocument.SelectionLength = 0
             End If
             If Not (value Is Me.LeftDocument) AndAlso Not (Me.LeftDocument Is Nothing) Then
-                Me.LeftDocument.bin = 0
+                Me.LeftDocument.SelectionLength = 0
             End If
             If Not (value Is Me.RightDocument) AndAlso Not (Me.RightDocument Is Nothing) Then
-                Me.RightDocument.bin = 0
+                Me.RightDocument.SelectionLength = 0
             End If
             Me.RaisePropertyChanged(CStr(TextTable.ReadText253()))
         End Set
@@ -113,7 +113,7 @@ Public Class MainPanel
     Private _isBusy As Boolean = False
 
     Public Overrides Sub Activate()
-        Me.Context.ub()
+        Me.Context.Activate()
     End Sub
 
     Public Shared Function GetMenuLabels() As String()
@@ -269,7 +269,7 @@ Public Class MainPanel
 
     Public Sub ShowLogPanel()
 
-        ViewModelBase.RaiseShowViewRequested2(Of LogViewModel)()
+        ViewModelBase.RaiseShowViewRequested2(Of LibraryViewModel)()
 
     End Sub
 
@@ -499,13 +499,13 @@ Public Class MainPanel
     Public Async Sub CompareDocumentsAsync()
 
         ' Only the right document is tested for emptiness here, before either document is checked.
-        If RightDocument.bil.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.bil.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
+        If RightDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.Text.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt18768Len76()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         End If
 
         Try
-            ExpressionUtil.CheckStatements(LeftDocument.bil, False, False)
+            ExpressionUtil.CheckStatements(LeftDocument.Text, False, False)
         Catch ke As ErrorCodeException
             ' Here ErrorCode is passed as a position on its own, with no start index added, unlike
             ' the handlers in RunSingle, RunBatch and ApplyInputAsync.
@@ -517,7 +517,7 @@ Public Class MainPanel
         End Try
 
         Try
-            ExpressionUtil.CheckStatements(RightDocument.bil, False, False)
+            ExpressionUtil.CheckStatements(RightDocument.Text, False, False)
         Catch ke As ErrorCodeException
             RightDocument.RS0MsZ(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
@@ -531,7 +531,7 @@ Public Class MainPanel
         ' The right text goes in as one string with outer ';' removed, and the left text goes in
         ' as its raw ';' segments. Those segments are not trimmed, so a trailing ';' adds an empty
         ' last element.
-        Dim proving As Task(Of Boolean) = prover.ProveAsync(RightDocument.bil.Trim().Trim(";"c), LeftDocument.bil.Split(";"c))
+        Dim proving As Task(Of Boolean) = prover.ProveAsync(RightDocument.Text.Trim().Trim(";"c), LeftDocument.Text.Split(";"c))
 
         Try
             IsBusy = True
@@ -563,18 +563,18 @@ Public Class MainPanel
     Public Async Sub CheckDocumentsAsync()
 
         ' The left document is tested first, and if it fails the right one is never examined.
-        If LeftDocument.bil.Trim().Trim(";"c).Trim() = String.Empty OrElse LeftDocument.bil.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
+        If LeftDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse LeftDocument.Text.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt6386Len76()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         End If
 
-        If RightDocument.bil.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.bil.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
+        If RightDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.Text.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt18768Len76()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         End If
 
         Try
-            ExpressionUtil.CheckStatements(LeftDocument.bil, False, False)
+            ExpressionUtil.CheckStatements(LeftDocument.Text, False, False)
         Catch ke As ErrorCodeException
             LeftDocument.RS0MsZ(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
@@ -584,7 +584,7 @@ Public Class MainPanel
         End Try
 
         Try
-            ExpressionUtil.CheckStatements(RightDocument.bil, False, False)
+            ExpressionUtil.CheckStatements(RightDocument.Text, False, False)
         Catch ke As ErrorCodeException
             RightDocument.RS0MsZ(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
@@ -595,7 +595,7 @@ Public Class MainPanel
 
         Dim feedback As String = String.Empty
         Dim buttons As MessageNotifier.MessageButtons = MessageNotifier.MessageButtons.Ok
-        Dim proving As Task(Of Boolean) = prover.ProveRaceAsync(LeftDocument.bil.Trim().Trim(";"c), RightDocument.bil.Trim().Trim(";"c))
+        Dim proving As Task(Of Boolean) = prover.ProveRaceAsync(LeftDocument.Text.Trim().Trim(";"c), RightDocument.Text.Trim().Trim(";"c))
 
         Try
             IsBusy = True
@@ -627,8 +627,8 @@ Public Class MainPanel
         ' DecodeAt844Len4. The accepted answer is stored exactly as entered.
         Dim answer As DialogRequest.DialogResult = Await DialogRequest.RequestAsync(Me.Context, prompt, CStr(TextTable.DecodeAt294Len26()), SignatureSettings.Signature.Replace(CStr(TextTable.DecodeAt246Len2()), CStr(TextTable.DecodeAt844Len4())))
 
-        ' Any choice other than Accepted leaves the stored signature unchanged.
-        If answer.Choice <> DialogRequest.DialogChoice.Accepted Then Return
+        ' Any choice other than Accept leaves the stored signature unchanged.
+        If answer.Choice <> DialogRequest.DialogChoice.Accept Then Return
 
         SignatureSettings.Signature = answer.Answer
         ' Only the non-empty ';' segments of the new signature are posted.

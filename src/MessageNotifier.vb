@@ -21,6 +21,9 @@ Public NotInheritable Class MessageNotifier
         OkCancel
         AbortRetryIgnore
         YesNoCancel
+        YesNo
+        OkCopy
+        Help
     End Enum
 
 
@@ -35,11 +38,11 @@ Public NotInheritable Class MessageNotifier
     ''' Returns as soon as the event is raised and does not wait for an answer. Any Result
     ''' written later is not seen by the caller.
     ''' </summary>
-    Public Shared Sub Show(ByVal owner As MessageSource, ByVal text As String, Optional ByVal title As String = "", Optional ByVal level As MessageSeverity = MessageSeverity.Info, Optional ByVal buttonSet As MessageButtons = MessageButtons.OkCancel, Optional ByVal extra As MessageAttachment = Nothing)
+    Public Shared Sub Show(ByVal owner As ApplicationContext, ByVal text As String, Optional ByVal title As String = "", Optional ByVal level As MessageSeverity = MessageSeverity.Info, Optional ByVal buttonSet As MessageButtons = MessageButtons.OkCancel, Optional ByVal extra As ContentModel = Nothing)
         Dim notifier As New MessageNotifier(owner, text, title, level, buttonSet, extra)
         RaiseEvent MessageDisplayRequested(Nothing, notifier)
     End Sub
-    Public Shared Async Function ShowAsync(ByVal owner As MessageSource, ByVal text As String, Optional ByVal title As String = "", Optional ByVal level As MessageSeverity = MessageSeverity.Info, Optional ByVal buttonSet As MessageButtons = MessageButtons.OkCancel, Optional ByVal extra As MessageAttachment = Nothing) As Task(Of MessageStatus)
+    Public Shared Async Function ShowAsync(ByVal owner As ApplicationContext, ByVal text As String, Optional ByVal title As String = "", Optional ByVal level As MessageSeverity = MessageSeverity.Info, Optional ByVal buttonSet As MessageButtons = MessageButtons.OkCancel, Optional ByVal extra As ContentModel = Nothing) As Task(Of MessageStatus)
         ' Only the awaiting variant requires an owner. Show accepts Nothing for owner.
         If owner Is Nothing Then Throw New ArgumentNullException(TextTable.DecodeAt28936Len10(), TextTable.DecodeAt32878Len174())
 
@@ -55,7 +58,7 @@ Public NotInheritable Class MessageNotifier
 
     '-----------------------------------------------------------------------------------------------------------
 
-    Public ReadOnly Origin As MessageSource = Nothing
+    Public ReadOnly Origin As ApplicationContext = Nothing
     Public ReadOnly Message As String = String.Empty
     Public ReadOnly Caption As String = String.Empty
     Public ReadOnly Severity As MessageSeverity
@@ -65,9 +68,9 @@ Public NotInheritable Class MessageNotifier
     ''' ShowAsync waits on that change.
     ''' </summary>
     Public Result As MessageStatus? = Nothing
-    Public ReadOnly Attachment As MessageAttachment = Nothing
+    Public ReadOnly Attachment As ContentModel = Nothing
 
-    Private Sub New(ByVal owner As MessageSource, ByVal text As String, ByVal title As String, ByVal level As MessageSeverity, ByVal buttonSet As MessageButtons, Optional ByVal extra As MessageAttachment = Nothing)
+    Private Sub New(ByVal owner As ApplicationContext, ByVal text As String, ByVal title As String, ByVal level As MessageSeverity, ByVal buttonSet As MessageButtons, Optional ByVal extra As ContentModel = Nothing)
         Me.Origin = owner
         Me.Message = text
         Me.Caption = title

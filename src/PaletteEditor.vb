@@ -121,7 +121,7 @@ Partial Public Class PaletteEditor
 
     Public Shared Function GetCheckItems(ByVal label As LabelItem) As List(Of CheckItem)
         Dim result As New List(Of CheckItem)
-        For Each item As IPaletteItem In GetItems(label, False)
+        For Each item As IPaletteItem In GetItems(label, True)
             If IsCheckItem(item) Then
                 result.Add(DirectCast(item, CheckItem))
             End If

@@ -106,7 +106,7 @@ Partial Public Class ParallelSolver(Of T As {Solver, New})
                          CStr(TextTable.ReadText001()) & impl2IsCanceled.ToString &
                          CStr(TextTable.ReadText002()) & impl1Entails.ToString &
                          CStr(TextTable.ReadText003()) & impl2Entails.ToString, "",
-                         MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.OK, Nothing)
+                         MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OK, Nothing)
 
     End Sub
 

@@ -326,18 +326,18 @@ Public Class ProblemBrowser
     ''' <summary>
     ''' This element exposes no attachment. The displayed document is Document2.
     ''' </summary>
-    Public Overrides Property Document() As MessageAttachment
+    Public Overrides Property Document() As ContentModel
         Get
             Return Nothing
         End Get
-        Set(ByVal v As MessageAttachment)
+        Set(ByVal v As ContentModel)
         End Set
     End Property
 
 #End Region
 
 #Region "Constructeurs"
-    Public Sub New(ByVal m As MessageSource)
+    Public Sub New(ByVal m As ApplicationContext)
         MyBase.New(m)
 
 
@@ -351,7 +351,7 @@ Public Class ProblemBrowser
 #Region "Méthodes"
 
     Public Overrides Sub Activate()
-        Me.Context.ub()
+        Me.Context.Activate()
     End Sub
 
     ''' <summary>Attache le document une seule fois et s'abonne à ses événements.</summary>
@@ -401,7 +401,7 @@ Public Class ProblemBrowser
             Me.LoadCatalog(xml)
 
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
 
     End Sub
@@ -473,7 +473,7 @@ Public Class ProblemBrowser
             ' Any error leaves an empty exam list and shows the message; the selection is then
             ' cleared by the ExamItems setter.
             ss = New List(Of ListItem)
-            MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
 
         Me.ExamItems = ss
@@ -626,7 +626,7 @@ Public Class ProblemBrowser
             End If
 
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, TextTable.ReadText131(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.ReadText131(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
     End Sub
 
@@ -649,7 +649,7 @@ Public Class ProblemBrowser
 
 
     Public Sub ResetNavigation()
-        ViewModelBase.RaiseShowViewRequested2(Of br)()
+        ViewModelBase.RaiseShowViewRequested2(Of MainPanel)()
     End Sub
 
     ''' <summary>Arrête les chargements et les envois en cours.</summary>
@@ -737,14 +737,14 @@ Public Class ProblemBrowser
         Try
             Dim z = Me.CreateRequest()
             If z Is Nothing Then
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt7102Len88(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt7102Len88(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Return
             End If
 
             Await z.ox()
 
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
     End Sub
 
@@ -754,19 +754,19 @@ Public Class ProblemBrowser
         Try
             Dim z = Me.CreateRequest()
             If z Is Nothing Then
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt7102Len88(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt7102Len88(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Return
             End If
 
             If ActivationClient.IsResolved = False Then
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt5510Len106(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt5510Len106(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Return
             End If
 
             ' Requests flagged by bfw are refused while the main panel is busy.
             If z.bfw Then
                 If ViewModelBase.GetInstance(Of MainPanel)()?.IsBusy = True Then
-                    MessageNotifier.Show(Me.Context, TextTable.DecodeAt3448Len138(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                    MessageNotifier.Show(Me.Context, TextTable.DecodeAt3448Len138(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                     Return
                 End If
             End If
@@ -789,7 +789,7 @@ Public Class ProblemBrowser
             ' the dialog was open is caught here. No await separates this check from setting the
             ' flag.
             If Me.IsSubmitting Then
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt39420Len186(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt39420Len186(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Return
             End If
             Me.IsSubmitting = True
@@ -801,18 +801,18 @@ Public Class ProblemBrowser
                     Select Case Await UpdateSettings.CheckForUpdateAsync()
                         Case UpdateSettings.CheckResult.UpdateRequired
                             Me.IsSubmitting = False
-                            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35060Len206(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35060Len206(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                             Return
                         Case UpdateSettings.CheckResult.Failed
                             Me.IsSubmitting = False
-                            MessageNotifier.Show(Me.Context, TextTable.DecodeAt30242Len186(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                            MessageNotifier.Show(Me.Context, TextTable.DecodeAt30242Len186(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                             Return
                     End Select
                 End If
 
             Catch ex As Exception
                 Me.IsSubmitting = False
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt25888Len114(), et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt25888Len114(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Return
             End Try
 
@@ -821,7 +821,7 @@ Public Class ProblemBrowser
             ' If pv throws, the outer catch blocks clear the flag instead.
             Me.IsSubmitting = False
 
-            MessageNotifier.Show(Me.Context, result, et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, result, et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
             ' The marker is compared against the lower-cased result, so only a lower-case marker
             ' can match. The follow-up is offered only for exam requests.
@@ -836,7 +836,7 @@ Public Class ProblemBrowser
         Catch ex As MissingTokenException
             Me.IsSubmitting = False
             Dim msg As String = TextTable.DecodeAt15960Len214()
-            MessageNotifier.Show(Me.Context, msg, et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Help, Nothing)
+            MessageNotifier.Show(Me.Context, msg, et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Help, Nothing)
 
         Catch ex As Exception
             Me.IsSubmitting = False
@@ -846,7 +846,7 @@ Public Class ProblemBrowser
             ' prefixed, "Timeout" is not.
             If l <> String.Empty AndAlso l(0) = l.ToLower()(0) Then l = String.Concat(TextTable.DecodeAt1508Len14(), l)
             If l.EndsWith(TextTable.DecodeAt42Len2()) = False Then l &= TextTable.DecodeAt42Len2()
-            MessageNotifier.Show(Me.Context, l, et, MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, l, et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
         End Try
     End Sub
@@ -860,7 +860,7 @@ Public Class ProblemBrowser
         ' This guard refuses a second message while one is being sent. Each path below clears the
         ' flag.
         If Me.IsSending Then
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt41070Len80(), "", MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt41070Len80(), "", MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Return
         End If
 
@@ -879,19 +879,19 @@ Public Class ProblemBrowser
 
         Catch ex As InvalidOperationException
             Me.IsSending = False
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt20040Len52(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt20040Len52(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
         Catch ex As TargetException
             Me.IsSending = False
-            MessageNotifier.Show(Me.Context, String.Concat(TextTable.DecodeAt18844Len158(), Environment.NewLine, TextTable.DecodeAt36396Len76()), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, String.Concat(TextTable.DecodeAt18844Len158(), Environment.NewLine, TextTable.DecodeAt36396Len76()), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
         Catch ex As ErrorCodeException
             Me.IsSending = False
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt10532Len26(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt10532Len26(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
         Catch ex As Exception
             Me.IsSending = False
-            MessageNotifier.Show(Me.Context, String.Concat(TextTable.DecodeAt1508Len14(), ex.Message), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, String.Concat(TextTable.DecodeAt1508Len14(), ex.Message), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
         End Try
     End Sub
@@ -900,7 +900,7 @@ Public Class ProblemBrowser
     ''' <summary>Envoie le retour de l'utilisateur au flux et affiche la réponse.</summary>
     Public Async Sub UploadFeedbackAsync()
         If ActivationClient.IsResolved = False Then
-            MessageNotifier.Show(Me.Context, TextTable.DecodeAt5510Len106(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Default, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt5510Len106(), TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Return
         End If
 
@@ -932,7 +932,7 @@ Public Class ProblemBrowser
         Catch ex As Exception
             ' The setter keeps the flag set while the client still reports busy.
             Me.IsDownloading = False
-            MessageNotifier.Show(Me.Context, ex.Message, "", MessageNotifier.MessageSeverity.Information, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, ex.Message, "", MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
 
         End Try
 

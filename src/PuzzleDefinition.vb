@@ -230,8 +230,8 @@ Public Class PuzzleDefinition
                 If left = String.Empty Or right = String.Empty Then Throw New PackageException(DirectCast(TextTable.DecodeText19(), String))
 
                 For Each first In ParseCandidates(left)
-                    For Each second In ParseCandidates(right)
-                        pairs.Add(New KeyValuePair(Of Integer, Integer)(first, second))
+                    For Each secondValue In ParseCandidates(right)
+                        pairs.Add(New KeyValuePair(Of Integer, Integer)(first, secondValue))
                     Next
                 Next
 
@@ -293,7 +293,7 @@ Public Class PuzzleDefinition
 
 #End Region
 
-    Public Function IsUnset() As Boolean
+    Public Overrides Function IsUnset() As Boolean
         Return _size <= 0
     End Function
 
@@ -303,7 +303,7 @@ Public Class PuzzleDefinition
     ''' returned without building a solver. With size 3, that means three givens valued 1, 2, 3.
     ''' Otherwise the solver decides.
     ''' </summary>
-    Public Function GetCellNames() As List(Of String)
+    Public Overrides Function GetCellNames() As List(Of String)
         Dim ok = True
         For index = 1 To Me.GetSize()
             Dim cellName = DirectCast(TextTable.DecodeText07(), String) & index.ToString
@@ -356,14 +356,14 @@ Public Class PuzzleDefinition
     ''' <summary>
     ''' A new solver is built on each call, so edits made to the maps since the last call are used.
     ''' </summary>
-    Public Function TrySolve(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Boolean
+    Public Overrides Function TrySolve(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Boolean
 
         Dim solver As New PuzzleSolver(Me)
         Return solver.TrySolve(input, cancellationToken)
 
     End Function
 
-    Public Async Function TrySolveAsync(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Task(Of Boolean)
+    Public Overrides Async Function TrySolveAsync(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Task(Of Boolean)
 
         Dim solver As New PuzzleSolver(Me)
         Return Await solver.TrySolveAsync(input, cancellationToken)

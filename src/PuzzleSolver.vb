@@ -118,21 +118,21 @@ Public Class PuzzleSolver
         Return constraints
     End Function
 
-    Public Function IsUnset() As Boolean
+    Public Overrides Function IsUnset() As Boolean
         Return _size <= 0
     End Function
 
-    Public Function GetCellNames() As List(Of String)
+    Public Overrides Function GetCellNames() As List(Of String)
         ' Each call rebuilds the constraint system from the stored maps.
         Return BuildConstraintSystem().ix()
     End Function
 
-    Public Function TrySolve(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Boolean
+    Public Overrides Function TrySolve(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Boolean
         Return BuildConstraintSystem().iz(input, cancellationToken)
 
     End Function
 
-    Public Async Function TrySolveAsync(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Task(Of Boolean)
+    Public Overrides Async Function TrySolveAsync(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Task(Of Boolean)
         Return Await BuildConstraintSystem().ja(input, cancellationToken)
 
     End Function

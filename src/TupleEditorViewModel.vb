@@ -15,11 +15,11 @@ Public Class TupleEditorViewModel
     Private _isBusy As Boolean = False
     Private _cancellation As CancellationTokenSource = Nothing
     Public Shared Event Editing As EventHandler
-    Public Overrides Property Document As MessageAttachment
+    Public Overrides Property Document As ContentModel
         Get
             Return Nothing
         End Get
-        Set(value As MessageAttachment)
+        Set(value As ContentModel)
 
         End Set
     End Property
@@ -112,7 +112,7 @@ Public Class TupleEditorViewModel
     Private Sub UpdateCountText()
         CountText = String.Format(TextTable.ReadText266, Count.ToString)
     End Sub
-    Public Sub New(source As MessageSource)
+    Public Sub New(source As ApplicationContext)
         MyBase.New(source)
         PrimaryRows.Add(New TupleRow() With {.Name = TextTable.ReadText256, .TuplesString = TextTable.ReadText257})
         PrimaryRows.Add(New TupleRow() With {.Name = TextTable.ReadText258, .TuplesString = TextTable.ReadText259})
@@ -239,7 +239,7 @@ Public Class TupleEditorViewModel
             Await MessageNotifier.ShowAsync(Context, TextTable.DecodeAt23070Len56, TextTable.DecodeAt1578Len18, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Return
         End If
-        Dim tuplesText As String = GetInstance(Of MainPanel)()?.Document?.TuplesText
+        Dim tuplesText As String = GetInstance(Of MainPanel)()?.Document?.Text
         If tuplesText Is Nothing Then Return
         If tuplesText.Trim = String.Empty Then
             MessageNotifier.Show(Context, TextTable.DecodeAt138Len110, TextTable.DecodeAt1578Len18, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)

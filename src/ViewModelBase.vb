@@ -80,10 +80,10 @@ Public MustInherit Class ViewModelBase
 #End Region
 
     Public Sub ShowInformation()
-        MessageNotifier.Show(Me.Context, TextTable.ReadText085(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.OkCancel, Me.Document)
+        MessageNotifier.Show(Me.Context, TextTable.ReadText085(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Me.Document)
     End Sub
     Public Sub ShowWarning()
-        MessageNotifier.Show(Me.Context, TextTable.ReadText083(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Normal, MessageNotifier.MessageButtons.OkCancel, Me.Document)
+        MessageNotifier.Show(Me.Context, TextTable.ReadText083(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Me.Document)
     End Sub
 
 

@@ -9,7 +9,7 @@ Public Class WikiTranslator
     ''' <summary>
     ''' Source used to look up the pages named in a statement
     ''' </summary>
-    Public ReadOnly _pageSource As PageSource
+    Public ReadOnly _pageSource As GridBase
     ''' <summary>
     ''' Accumulated conversion output
     ''' </summary>
@@ -38,7 +38,7 @@ Public Class WikiTranslator
         End Set
     End Property
 
-    Public Sub New(pageSource As PageSource)
+    Public Sub New(pageSource As GridBase)
         Me._pageSource = pageSource
     End Sub
 
@@ -259,7 +259,7 @@ Public Class WikiTranslator
 
                     ' One lookup runs per item, in sequence. Each item replaces the bound name in
                     ' the body, and that page's existence is reported.
-                    For Each item As String In Me._pageSource.ix()
+                    For Each item As String In Me._pageSource.GetCellNames()
                         Me.Append(CStr(TextTable.DecodeAt2892Len8()) & parentTitle & CStr(TextTable.DecodeAt25290Len6()) & item & CStr(TextTable.DecodeAt4414Len14()))
                         Dim itemTitle As String = ExpressionUtil.Substitute(secondName, parentTitle, item)
                         Me.AppendLemma(itemTitle)
@@ -292,7 +292,7 @@ Public Class WikiTranslator
     Private Async Function CheckExists(input As String) As Task(Of Boolean)
         ' A fresh source per lookup lets CancelPending target the lookup in progress.
         cts_busy = New CancellationTokenSource()
-        Dim exists As Boolean = Await Me._pageSource.ja(input, cts_busy)
+        Dim exists As Boolean = Await Me._pageSource.TrySolveAsync(input, cts_busy)
         ' The answer is written as lowercase "true" or "false".
         Me.result &= EncodeResult(exists.ToString().ToLower())
         Return exists

@@ -6,7 +6,7 @@ Public Class SmartWriter
     ''' Runs the smart insert on a copy of the box's text and selection. Then only the affected
     ''' region is replaced in the box and the caret is placed.
     ''' </summary>
-    Public Shared Sub SmartWrite(ByVal box As MessageAttachment, ByVal str As String)
+    Public Shared Sub SmartWrite(ByVal box As ContentModel, ByVal str As String)
 
         ' StringWithCaret is a structure, so this is a local value. Its fields are set from the
         ' box below.

@@ -1,0 +1,91 @@
+''' <summary>
+''' A finite structure: a domain, constants naming elements, unary predicates and binary
+''' relations. Statements are evaluated in it.
+''' </summary>
+Public Class ConstraintSystem(Of T)
+
+    Public Delegate Function ValuePredicate(ByVal value As T) As Boolean
+    Public Delegate Function PairPredicate(ByVal first As T, ByVal second As T) As Boolean
+
+    ''' <summary>The domain.</summary>
+    Public ajy As New List(Of T)
+    ''' <summary>Constants: name to element.</summary>
+    Public akc As New Dictionary(Of String, T)
+    ''' <summary>Unary predicates.</summary>
+    Public ajz As New Dictionary(Of String, ValuePredicate)
+    ''' <summary>Binary relations.</summary>
+    Public aka As New Dictionary(Of String, PairPredicate)
+
+    ''' <summary>For each element in domain order, the first constant naming it.</summary>
+    Public Function ix() As List(Of String)
+        Dim names As New List(Of String)
+        For Each element As T In ajy
+            Dim name As String = Nothing
+            For Each pair As KeyValuePair(Of String, T) In akc
+                If Equals(pair.Value, element) Then name = pair.Key : Exit For
+            Next
+            If name Is Nothing Then Throw New ApplicationException("No constant names the element " & element.ToString() & ".")
+            names.Add(name)
+        Next
+        Return names
+    End Function
+
+    Public Function iz(ByVal statement As String, Optional ByVal cancellation As CancellationTokenSource = Nothing) As Boolean
+        ExpressionUtil.CheckSyntax(statement)
+        Return Evaluate(statement, New Dictionary(Of String, T), cancellation)
+    End Function
+
+    Public Function ja(ByVal statement As String, Optional ByVal cancellation As CancellationTokenSource = Nothing) As Task(Of Boolean)
+        Return Task.Run(Function() iz(statement, cancellation))
+    End Function
+
+    Private Function Evaluate(ByVal text As String, ByVal bound As Dictionary(Of String, T), ByVal cancellation As CancellationTokenSource) As Boolean
+        If cancellation IsNot Nothing Then cancellation.Token.ThrowIfCancellationRequested()
+        text = ExpressionUtil.StripOuterGroups(text)
+        Dim op As Char = ExpressionUtil.MainOperator(text)
+        Select Case op
+            Case LogicSymbols.Negation()
+                Return Not Evaluate(ExpressionUtil.RightOperand(text), bound, cancellation)
+            Case LogicSymbols.Conjunction()
+                Return Evaluate(ExpressionUtil.LeftOperand(text), bound, cancellation) AndAlso Evaluate(ExpressionUtil.RightOperand(text), bound, cancellation)
+            Case LogicSymbols.Disjunction()
+                Return Evaluate(ExpressionUtil.LeftOperand(text), bound, cancellation) OrElse Evaluate(ExpressionUtil.RightOperand(text), bound, cancellation)
+            Case LogicSymbols.Implication(), LogicSymbols.StrictImplication()
+                Return Not Evaluate(ExpressionUtil.LeftOperand(text), bound, cancellation) OrElse Evaluate(ExpressionUtil.RightOperand(text), bound, cancellation)
+            Case LogicSymbols.Equivalence(), LogicSymbols.StrictEquivalence()
+                Return Evaluate(ExpressionUtil.LeftOperand(text), bound, cancellation) = Evaluate(ExpressionUtil.RightOperand(text), bound, cancellation)
+            Case LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier()
+                Dim variable As String = ExpressionUtil.LeftOperand(text).Trim()
+                Dim body As String = ExpressionUtil.RightOperand(text)
+                Dim universal As Boolean = (op = LogicSymbols.UniversalQuantifier())
+                For Each element As T In ajy
+                    Dim inner As New Dictionary(Of String, T)(bound)
+                    inner(variable) = element
+                    If Evaluate(body, inner, cancellation) <> universal Then Return Not universal
+                Next
+                Return universal
+            Case "="c, LogicSymbols.Inequality()
+                Dim same As Boolean = Equals(Term(ExpressionUtil.LeftOperand(text), bound), Term(ExpressionUtil.RightOperand(text), bound))
+                Return same = (op = "="c)
+        End Select
+
+        Dim name As String = ExpressionUtil.ExtractName(text)
+        Dim arguments As String() = ExpressionUtil.GetArguments(text)
+        If arguments Is Nothing Then arguments = New String() {}
+        If arguments.Length = 1 AndAlso ajz.ContainsKey(name) Then Return ajz(name)(Term(arguments(0), bound))
+        If arguments.Length = 2 AndAlso aka.ContainsKey(name) Then Return aka(name)(Term(arguments(0), bound), Term(arguments(1), bound))
+        If ajz.ContainsKey(name) OrElse aka.ContainsKey(name) Then
+            Throw New ApplicationException("The predicate " & name & " does not take " & arguments.Length.ToString() & " arguments.")
+        End If
+        Throw New ApplicationException("The structure has no predicate " & name & ".")
+    End Function
+
+    ''' <summary>A term is a bound variable or a constant.</summary>
+    Private Function Term(ByVal text As String, ByVal bound As Dictionary(Of String, T)) As T
+        text = text.Trim()
+        If bound.ContainsKey(text) Then Return bound(text)
+        If akc.ContainsKey(text) Then Return akc(text)
+        Throw New ApplicationException("The structure has no constant " & text & ".")
+    End Function
+
+End Class
