@@ -76,6 +76,7 @@ Public Class ApplicationContext
         If model Is Nothing Then Return
         Dim window As ViewWindow = GetWindow(model)
         window.Show()
+        window.BringToFront()
         window.Activate()
     End Sub
 

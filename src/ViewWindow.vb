@@ -41,7 +41,7 @@ Public Class ViewWindow
     End Function
 
     Protected Sub AddCommand(ByVal name As String, ByVal action As Action)
-        Dim button As New Button With {.Text = Regex.Replace(name.Replace("Async", ""), "(?<=[a-z])(?=[A-Z])", " "), .AutoSize = True}
+        Dim button As New Button With {.Text = Regex.Replace(name, "(?<=[a-z])(?=[A-Z])", " "), .AutoSize = True}
         AddHandler button.Click, Sub() action()
         Commands.Controls.Add(button)
     End Sub
@@ -75,7 +75,7 @@ Public Class ViewWindow
             If p.PropertyType Is GetType(String) AndAlso p.Name = "Title" Then
                 Text = CStr(p.GetValue(Model))
             ElseIf p.PropertyType Is GetType(String) AndAlso Not p.Name.StartsWith("Notes") Then
-                If Not String.IsNullOrEmpty(CStr(p.GetValue(Model))) Then texts.Add(CStr(p.GetValue(Model)))
+                If Not String.IsNullOrWhiteSpace(CStr(p.GetValue(Model))) Then texts.Add(CStr(p.GetValue(Model)))
             ElseIf p.PropertyType Is GetType(Status.DisplayMode) Then
                 _status.Mode = CType(p.GetValue(Model), Status.DisplayMode)
             End If
@@ -107,13 +107,15 @@ Public Class PageWindow
         Dim page As New DocumentSource With {.Dock = DockStyle.Fill}
         Controls.Add(page)
         page.BringToFront()
+        Text = "Explanation"
         If TypeOf model Is InteractiveSession Then DirectCast(model, InteractiveSession).Attach(page)
         Dim browser As ProblemBrowser = TryCast(model, ProblemBrowser)
         If browser Is Nothing Then Return
+        Text = "Homework"
         Controls.Add(_exams)
         Controls.Add(_homework)
-        _exams.BringToFront()
         _homework.BringToFront()
+        _exams.BringToFront()
         page.BringToFront()
         AddHandler _homework.SelectedIndexChanged, Sub() If Not _syncing Then browser.SelectedHomework = CType(_homework.SelectedItem, ProblemBrowser.ListItem)
         AddHandler _exams.SelectedIndexChanged, Sub() If Not _syncing Then browser.SelectedExam = CType(_exams.SelectedItem, ProblemBrowser.ListItem)

@@ -164,6 +164,7 @@ Public Class TupleEditorWindow
     Public Sub New(ByVal model As TupleEditorViewModel)
         MyBase.New(model)
         _editor = model
+        Text = "Tuple editor"
         Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 3}
         For Each pair In {Tuple.Create("Constants", model.PrimaryRows), Tuple.Create("Unary predicates", model.SecondaryRows), Tuple.Create("Binary relations", model.TertiaryRows)}
             Dim rows As Collections.ObjectModel.ObservableCollection(Of TupleEditorViewModel.TupleRow) = pair.Item2
@@ -251,6 +252,7 @@ Public Class WorldWindow
     Public Sub New(ByVal model As LocalWorkspace)
         MyBase.New(model)
         _world = model
+        Text = "World"
         _kind.Items.AddRange({"Circle", "Square", "Triangle"})
         _size.Items.AddRange({"1 small", "2 medium", "3 large"})
         _kind.SelectedIndex = 0
