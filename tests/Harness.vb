@@ -21,6 +21,7 @@ Public Class Harness
         WindowsFormsSynchronizationContext.AutoInstall = False
         Page = New DocumentSource()
         Controller = New ApplicationContext()
+        StartStubServer()
         UpdateSettings.TrackStatistics = False
         UpdateSettings.AllowPrerelease = False
         UpdateSettings.NotifyOnUpdate = False
@@ -38,6 +39,19 @@ Public Class Harness
                                                              request.Result.Choice = If(answer Is Nothing, DialogRequest.DialogChoice.Decline, DialogRequest.DialogChoice.Accept)
                                                          End Sub
         AddHandler ViewModelBase.ControllerMessagePosted, Sub(sender, values) Posted.Add(values)
+    End Sub
+
+    ''' <summary>Starts the stub server of the homework site and the feed unless it runs already.</summary>
+    Private Shared Sub StartStubServer()
+        Try
+            Call New Net.WebClient().DownloadString(UpdateSettings.FeedUrl & "version.xml")
+        Catch ex As Net.WebException
+            Dim server As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/StubServer/bin/Debug/net48/StubServer.exe")
+            Dim address As String = New Uri(UpdateSettings.FeedUrl).GetLeftPart(UriPartial.Authority) & "/"
+            Dim stub As Process = Process.Start(New ProcessStartInfo("mono", """" & server & """ " & address) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            stub.StandardOutput.ReadLine()
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() stub.Kill()
+        End Try
     End Sub
 
     ''' <summary>Clears what earlier tests left and queues the dialog answers of this one.</summary>

@@ -78,7 +78,7 @@ Public Class WorkbenchTests
     Public Sub ProvesEqualitiesAndSkipsBlankPremises()
         Dim spass As New SpassSolver()
         Assert.True(spass.Prove("a = b ∨ a ≠ b"))
-        Assert.False(spass.Prove("f(a) = a", " ", "∀x: x = f(x) → P(x)"))
+        Assert.False(New SpassSolver().Prove("f(a) = a", " ", "∀x: x = f(x) → P(x)"))
     End Sub
 
 End Class
