@@ -48,7 +48,7 @@ Public Class Harness
         Catch ex As Net.WebException
             Dim server As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/StubServer/bin/Debug/net48/StubServer.exe")
             Dim address As String = New Uri(UpdateSettings.FeedUrl).GetLeftPart(UriPartial.Authority) & "/"
-            Dim stub As Process = Process.Start(New ProcessStartInfo("mono", """" & server & """ " & address) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim stub As Process = Process.Start(New ProcessStartInfo("mono", """" & server & """ " & address) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
             stub.StandardOutput.ReadLine()
             AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() stub.Kill()
         End Try
