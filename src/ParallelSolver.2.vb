@@ -15,7 +15,6 @@ Partial Public Class ParallelSolver(Of T As {Solver, New})
                 Impl2.Cancel()
             End If
         Catch ex As OperationCanceledException
-            impl1IsCanceled = True
         Catch ex As Exception
             impl1Exc = ex
         End Try
@@ -32,7 +31,6 @@ Partial Public Class ParallelSolver(Of T As {Solver, New})
                 Impl1.Cancel()
             End If
         Catch ex As OperationCanceledException
-            impl2IsCanceled = True
         Catch ex As Exception
             impl2Exc = ex
         End Try

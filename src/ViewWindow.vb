@@ -42,7 +42,13 @@ Public Class ViewWindow
 
     Protected Sub AddCommand(ByVal name As String, ByVal action As Action)
         Dim button As New Button With {.Text = Regex.Replace(name, "(?<=[a-z])(?=[A-Z])", " "), .AutoSize = True}
-        AddHandler button.Click, Sub() action()
+        AddHandler button.Click, Sub()
+                                     Try
+                                         action()
+                                     Catch ex As Exception
+                                         MessageNotifier.Show(Model.Context, If(ex.InnerException, ex).Message, Text, MessageNotifier.MessageSeverity.Error, MessageNotifier.MessageButtons.Ok, Nothing)
+                                     End Try
+                                 End Sub
         Commands.Controls.Add(button)
     End Sub
 

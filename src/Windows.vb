@@ -73,7 +73,7 @@ Public Class MainWindow
         For Each page In pages
             Dim keys As New FlowLayoutPanel With {.Dock = DockStyle.Fill}
             For Each label As String In page.Value
-                Dim key As New Button With {.Text = label, .AutoSize = True, .MinimumSize = New Size(40, 30)}
+                Dim key As New Button With {.Text = label, .UseMnemonic = False, .AutoSize = True, .MinimumSize = New Size(40, 30)}
                 AddHandler key.Click, Sub() _panel.HandleKeyInput(label)
                 keys.Controls.Add(key)
             Next
@@ -95,7 +95,11 @@ Public Class MainWindow
     End Sub
 
     Public Overrides Sub Receive(ByVal values As Object())
-        If values(0).Equals(MainPanel.MessageKind.Text) Then _panel.Document.Text = CStr(values(1))
+        If values(0).Equals(MainPanel.MessageKind.Text) AndAlso _panel.Document.SelectionLength > 0 Then
+            _panel.Document.ReplaceSelection(CStr(values(1)))
+        ElseIf values(0).Equals(MainPanel.MessageKind.Text) Then
+            _panel.Document.Text = CStr(values(1))
+        End If
         If values(0).Equals(MainPanel.MessageKind.Info) Then FillKeypad()
     End Sub
 
@@ -106,12 +110,23 @@ Public Class PaletteWindow
     Inherits ViewWindow
 
     Private ReadOnly _tree As New TreeView With {.Dock = DockStyle.Fill, .CheckBoxes = True, .Font = New Font(FontFamily.GenericSansSerif, 11)}
+    Private Shared ReadOnly Colours As Color() = {Color.Black, Color.Blue, Color.DarkGreen, Color.Gray, Color.Purple, Color.DarkRed}
 
     Public Sub New(ByVal model As LibraryViewModel)
         MyBase.New(model)
         Controls.Add(_tree)
         _tree.BringToFront()
+        AddHandler _tree.AfterCheck, AddressOf OnCheck
         ShowTree()
+    End Sub
+
+    ''' <summary>A formula's check box is its IsChecked state, shown in its label and colour.</summary>
+    Private Sub OnCheck(ByVal sender As Object, ByVal e As TreeViewEventArgs)
+        Dim item As CheckItem = TryCast(e.Node.Tag, CheckItem)
+        If item Is Nothing OrElse item.IsChecked = e.Node.Checked Then Return
+        item.IsChecked = e.Node.Checked
+        e.Node.Text = item.GetLabel()
+        e.Node.ForeColor = Colours(item.GetKind())
     End Sub
 
     Private Sub ShowTree()
@@ -122,8 +137,7 @@ Public Class PaletteWindow
     End Sub
 
     Private Function CreateNode(ByVal item As PaletteNode) As TreeNode
-        Dim colours As Color() = {Color.Black, Color.Blue, Color.DarkGreen, Color.Gray, Color.Purple, Color.DarkRed}
-        Dim node As New TreeNode(item.GetLabel()) With {.Tag = item, .ForeColor = colours(item.GetKind())}
+        Dim node As New TreeNode(item.GetLabel()) With {.Tag = item, .ForeColor = Colours(item.GetKind()), .Checked = TypeOf item Is CheckItem AndAlso DirectCast(item, CheckItem).IsChecked}
         For index As Integer = 0 To item.GetChildCount() - 1
             node.Nodes.Add(CreateNode(DirectCast(item.GetChild(index), PaletteNode)))
         Next
@@ -160,6 +174,7 @@ Public Class TupleEditorWindow
     Private ReadOnly _size As New NumericUpDown With {.Minimum = 0, .Maximum = 9, .Dock = DockStyle.Top}
     Private ReadOnly _tables As New List(Of DataGridView)
     Private _committing As Boolean
+    Private _filling As Boolean
 
     Public Sub New(ByVal model As TupleEditorViewModel)
         MyBase.New(model)
@@ -180,7 +195,11 @@ Public Class TupleEditorWindow
             layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33))
         Next
         _size.Value = model.Count
-        AddHandler _size.ValueChanged, Sub() model.Count = CInt(_size.Value)
+        AddHandler _size.ValueChanged, Sub()
+                                           If model.Count = CInt(_size.Value) Then Return
+                                           model.Count = CInt(_size.Value)
+                                           model.RaiseEditing()
+                                       End Sub
         AddHandler model.PropertyChanged, Sub() OnUiThread(Sub() _size.Value = model.Count)
         Controls.Add(layout)
         Controls.Add(_size)
@@ -202,14 +221,17 @@ Public Class TupleEditorWindow
     End Property
 
     Private Sub Fill(ByVal table As DataGridView, ByVal rows As IList(Of TupleEditorViewModel.TupleRow))
+        _filling = True
         table.Rows.Clear()
         For Each row As TupleEditorViewModel.TupleRow In rows
             table.Rows.Add(row.Name, row.TuplesString)
         Next
+        _filling = False
     End Sub
 
     ''' <summary>The table's rows go back into the view model; the edit is announced.</summary>
     Private Sub Commit(ByVal table As DataGridView, ByVal rows As IList(Of TupleEditorViewModel.TupleRow))
+        If _filling Then Return
         _committing = True
         rows.Clear()
         For Each row As DataGridViewRow In table.Rows

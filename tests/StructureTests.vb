@@ -86,6 +86,25 @@ Public Class StructureTests
     End Function
 
     <Fact>
+    Public Async Function ReloadAfterACellEditLeavesOneRowPerName() As Task
+        Harness.Start()
+        Dim editor As TupleEditorViewModel = Load(4, "a=1", "Even=2 4")
+        Dim unary As DataGridView = AllControls(Harness.Controller.GetWindow(editor)).OfType(Of DataGridView).ElementAt(1)
+        unary.Rows.Add("e2", "2")
+        unary.CurrentCell = unary.Rows(1).Cells(1)
+        unary.BeginEdit(False)
+        unary.EndEdit()
+        unary.CurrentCell = unary.Rows(2).Cells(1)
+        editor.ReloadAsync()
+        Await Harness.WaitFor(Function() editor.PrimaryRows.Count = 5)
+        Assert.Equal({"Even", "e2"}, editor.SecondaryRows.Select(Function(row) row.Name))
+    End Function
+
+    Private Shared Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control).SelectMany(Function(child) {child}.Concat(AllControls(child)))
+    End Function
+
+    <Fact>
     Public Async Function ReloadNamesEveryElement() As Task
         Harness.Start()
         Dim editor As TupleEditorViewModel = Load(3, "a=1", "e2=1")

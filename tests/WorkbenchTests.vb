@@ -42,6 +42,20 @@ Public Class WorkbenchTests
     End Function
 
     <Fact>
+    Public Async Function SplitOfASelectedStatementKeepsTheOthers() As Task
+        Harness.Start()
+        Dim panel As MainPanel = Harness.Workbench("")
+        Dim window As ViewWindow = Harness.Controller.GetWindow(panel)
+        panel.BaseDocument.Text = "P(a); (Q(a) ∧ R(a))"
+        panel.Document = panel.BaseDocument
+        panel.BaseDocument.Select(6, 13)
+        panel.ApplyInputAsync()
+        Await Harness.WaitFor(Function() Posted(MainPanel.MessageKind.Text) IsNot Nothing)
+        window.Receive(Harness.Posted.Last())
+        Assert.Equal("P(a); Q(a) ;" & Environment.NewLine & "R(a) ;" & Environment.NewLine, panel.BaseDocument.Text)
+    End Function
+
+    <Fact>
     Public Sub ConvertsBetweenPlainAndUnicodeSymbols()
         Harness.Start()
         Dim panel As MainPanel = Harness.Workbench("∀x: (P(x) → ¬Q(x) ∨ x ≠ a)")
@@ -72,6 +86,17 @@ Public Class WorkbenchTests
         Assert.Equal(TextTable.DecodeAt5206Len78(), Await Verdict(AddressOf panel.CheckDocumentsAsync))
         panel.RightDocument.Text = "P(a) ∨ ∃y: Q(y)"
         Assert.Equal(TextTable.DecodeAt3348Len88(), Await Verdict(AddressOf panel.CheckDocumentsAsync))
+    End Function
+
+    <Fact>
+    Public Async Function AStoppedEquivalenceReportsTheCancellation() As Task
+        ' SPASS runs on without end in one direction (commutativity and associativity do not give idempotence).
+        Dim ac As String = "(∀x: ∀y: m(x, y) = m(y, x)) ∧ ∀x: ∀y: ∀z: m(m(x, y), z) = m(x, m(y, z))"
+        Dim panel As MainPanel = Harness.Workbench("", ac, ac & " ∧ ∀x: m(x, x) = x")
+        Dim message As Task(Of String) = Verdict(AddressOf panel.CheckDocumentsAsync)
+        Await Task.Delay(3000)
+        panel.ResetDiffer()
+        Assert.Equal(TextTable.DecodeAt35996Len22() & TextTable.DecodeAt712Len10() & TextTable.ReadText004(), Await message)
     End Function
 
     <Fact>
