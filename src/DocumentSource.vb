@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Page view of the session and of the homework browser. Stand-in for an HTML engine, which
-''' does not run under Mono: it shows a page's text with the tags left out.
+''' does not run under Mono: it shows a page's text with the tags left out, and its links.
 ''' </summary>
 Public Class DocumentSource
     Inherits UserControl
@@ -8,15 +8,26 @@ Public Class DocumentSource
     Public Event XStartsDownloading As EventHandler
     Public Event XEndsDownloading As EventHandler
     Public Event XDocumentLoadedOrCancelled As EventHandler
+    ''' <summary>The user followed a link; the window decides where it leads.</summary>
+    Public Event LinkFollowed As EventHandler(Of Uri)
 
-    Private ReadOnly _view As New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical, .Dock = DockStyle.Fill}
+    Private ReadOnly _view As New LinkLabel With {.AutoSize = True, .Location = New Point(4, 4)}
     Private ReadOnly _client As New WebClient With {.Encoding = System.Text.Encoding.UTF8}
     Private _address As Uri
     Private _html As String = String.Empty
     Private _loadedHtml As String = String.Empty
 
     Public Sub New()
+        AutoScroll = True
+        BackColor = SystemColors.Window
         Controls.Add(_view)
+        AddHandler _view.LinkClicked, Sub(sender, e) RaiseEvent LinkFollowed(Me, DirectCast(e.Link.LinkData, Uri))
+    End Sub
+
+    ''' <summary>The text wraps at the view's width.</summary>
+    Protected Overrides Sub OnResize(e As EventArgs)
+        MyBase.OnResize(e)
+        _view.MaximumSize = New Size(Math.Max(1, ClientSize.Width - 20), 0)
     End Sub
 
     ''' <summary>The address; setting it downloads the page.</summary>
@@ -65,10 +76,36 @@ Public Class DocumentSource
         Show(html)
     End Sub
 
+    ''' <summary>Shows the text; each link's text, marked by ChrW(1) and ChrW(2), can be followed.</summary>
     Private Overloads Sub Show(ByVal html As String)
-        Dim text As String = Regex.Replace(html, "<(br\s*/?|/p|/div|/h\d|/li|/tr|/title)>", vbCrLf, RegexOptions.IgnoreCase)
+        Dim targets As New List(Of String)
+        Dim text As String = Regex.Replace(html, "<a\b[^>]*\bhref=""([^""]*)""[^>]*>", Function(link)
+                                                                                    targets.Add(WebUtility.HtmlDecode(link.Groups(1).Value))
+                                                                                    Return ChrW(1)
+                                                                                End Function, RegexOptions.IgnoreCase)
+        text = Regex.Replace(text, "</a>", ChrW(2), RegexOptions.IgnoreCase)
+        text = Regex.Replace(text, "<(br\s*/?|/p|/div|/h\d|/li|/tr|/title)>", vbCrLf, RegexOptions.IgnoreCase)
         text = Regex.Replace(text, "<(script|style)[^>]*>.*?</\1>|<[^>]*>", String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        _view.Text = WebUtility.HtmlDecode(text).Trim()
+        Dim shown As New Text.StringBuilder()
+        Dim links As New List(Of LinkLabel.Link)
+        Dim opened As Integer = 0
+        Dim start As Integer = -1
+        For Each c As Char In WebUtility.HtmlDecode(text).Trim()
+            If c = ChrW(1) Then
+                start = shown.Length
+                opened += 1
+            ElseIf c = ChrW(2) Then
+                If start >= 0 Then links.Add(New LinkLabel.Link(start, shown.Length - start, New Uri(If(_address, New Uri("about:blank")), targets(opened - 1))))
+                start = -1
+            Else
+                shown.Append(c)
+            End If
+        Next
+        _view.Text = shown.ToString()
+        _view.Links.Clear()
+        For Each link As LinkLabel.Link In links
+            _view.Links.Add(link)
+        Next
     End Sub
 
     ''' <summary>The value of the page's form field of that name, empty when absent.</summary>

@@ -113,6 +113,7 @@ Public Class PageWindow
         Dim page As New DocumentSource With {.Dock = DockStyle.Fill}
         Controls.Add(page)
         page.BringToFront()
+        AddHandler page.LinkFollowed, AddressOf OnLinkFollowed
         Text = "Explanation"
         If TypeOf model Is InteractiveSession Then DirectCast(model, InteractiveSession).Attach(page)
         Dim browser As ProblemBrowser = TryCast(model, ProblemBrowser)
@@ -127,6 +128,19 @@ Public Class PageWindow
         AddHandler _exams.SelectedIndexChanged, Sub() If Not _syncing Then browser.SelectedExam = CType(_exams.SelectedItem, ProblemBrowser.ListItem)
         AddHandler browser.PropertyChanged, Sub() OnUiThread(AddressOf ShowLists)
         browser.AttachDocument(page)
+    End Sub
+
+    ''' <summary>
+    ''' A followed link: the session explains the formula of an about:blank#formula link, the
+    ''' browser opens a link that it allows in its page.
+    ''' </summary>
+    Private Sub OnLinkFollowed(ByVal sender As Object, ByVal address As Uri)
+        Dim formulaLink As String = TextTable.DecodeAt41844Len22() & "#"
+        If TypeOf Model Is InteractiveSession AndAlso address.OriginalString.StartsWith(formulaLink) Then
+            DirectCast(Model, InteractiveSession).EvaluateCode(WebUtility.UrlDecode(address.OriginalString.Substring(formulaLink.Length)))
+        ElseIf TypeOf Model Is ProblemBrowser AndAlso DirectCast(Model, ProblemBrowser).IsAllowedLink(address) Then
+            DirectCast(sender, DocumentSource).bih = address
+        End If
     End Sub
 
     ''' <summary>The homework and exam lists follow the browser's lists and selection.</summary>

@@ -13,14 +13,14 @@ Public Class Harness
     Public Shared ReadOnly Answers As New Queue(Of String)
     Public Shared Reply As MessageNotifier.MessageStatus = MessageNotifier.MessageStatus.Ok
 
-    ''' <summary>The page view a window would attach to the session.</summary>
+    ''' <summary>The page view that the session's window attaches to the session.</summary>
     Public Shared ReadOnly Page As DocumentSource
 
     Shared Sub New()
         ' No window runs a message loop here, so awaits must not return to a forms context.
         WindowsFormsSynchronizationContext.AutoInstall = False
-        Page = New DocumentSource()
         Controller = New ApplicationContext()
+        Page = Controller.GetWindow(Controller.Session).Controls.OfType(Of DocumentSource).Single()
         StartStubServer()
         UpdateSettings.TrackStatistics = False
         UpdateSettings.AllowPrerelease = False

@@ -4,7 +4,6 @@ Public Class SessionTests
     Private Shared Function Session(ByVal statement As String) As InteractiveSession
         Harness.Start()
         Harness.Workbench(statement)
-        Harness.Controller.Session.Attach(Harness.Page)
         Harness.Controller.Session.Reset()
         Return Harness.Controller.Session
     End Function
@@ -14,7 +13,7 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Async Function ExplainsAQuantifiedStatementElementByElementAndGoesBack() As Task
+    Public Async Function ExplainsAQuantifiedStatementFollowsAStepAndGoesBack() As Task
         Dim run As InteractiveSession = Session("∀x: P(x)")
         LoadStructure()
         run.RunRemote()
@@ -23,9 +22,11 @@ Public Class SessionTests
         Assert.Contains("P(a) is true", explanation)
         Assert.Contains("P(b) is false", explanation)
         Assert.False(run.CanGoBack)
-        run.EvaluateCode("P(a)")
+        ' The user clicks the first step's link, the one of x = a.
+        Dim view As LinkLabel = Harness.Page.Controls.OfType(Of LinkLabel).Single()
+        GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(view, {New LinkLabelLinkClickedEventArgs(view.Links(0))})
         Await Harness.WaitFor(Function() run.CanGoBack)
-        Assert.NotEqual(explanation, Harness.Page.PageText)
+        Assert.StartsWith("P(a) is true", Harness.Page.PageText)
         run.GoBack()
         Assert.Equal(explanation, Harness.Page.PageText)
         Assert.False(run.CanGoBack)
