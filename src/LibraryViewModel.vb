@@ -135,7 +135,7 @@ Public Class LibraryViewModel
     End Sub
     ''' <summary>
     ''' Unlike the other item actions there is no Try here, so a failure reaches the caller and
-    ''' no state is posted. ClearMarks runs before ar.
+    ''' no state is posted. ClearMarks runs before ClearChecked.
     ''' </summary>
     Public Sub ResetItems()
         Me.Library.ClearMarks()
@@ -191,7 +191,7 @@ Public Class LibraryViewModel
 #Region "Bit"
     Public Async Function RunChecksAsync() As Task
         ' Because of OrElse, confirmation is asked only when the library is not initialized.
-        ' Any answer other than Si posts Unknown.
+        ' Any answer other than Yes posts Unknown.
         If Me.Library.IsInitialized OrElse (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt17208Len132()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
             Dim comentario As String = LogicSymbols.UniversalQuantifier() & CStr(TextTable.DecodeAt6928Len30()) & LogicSymbols.StrictImplication() & CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.ExistentialQuantifier() & CStr(TextTable.DecodeAt1812Len30()) & LogicSymbols.Conjunction() & CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Negation() & CStr(TextTable.DecodeAt820Len106())
             If Not UpdateSettings.NotifyOnUpdate Then

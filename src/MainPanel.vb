@@ -31,7 +31,7 @@ Public Class MainPanel
         Set(ByVal value As ContentModel)
             ' In all parts, only one dataset can be active.
             CurrentDocument = value
-            ' Identity is checked with Is, so only the exact new instance keeps its bin. Setting
+            ' Identity is checked with Is, so only the exact new instance keeps its SelectionLength. Setting
             ' Nothing resets every non-null document.
             If Not (value Is Me.BaseDocument) AndAlso Not (Me.BaseDocument Is Nothing) Then
                 Me.BaseDocument.SelectionLength = 0
@@ -46,7 +46,7 @@ Public Class MainPanel
         End Set
     End Property
     ''' <summary>
-    ''' Assigning this field directly skips the bin reset and the change notification done by
+    ''' Assigning this field directly skips the SelectionLength reset and the change notification done by
     ''' Document.
     ''' </summary>
     Public CurrentDocument As ContentModel = Nothing

@@ -143,7 +143,7 @@ Public Module UpdateSettings
     ''' <summary>Reads the file; a missing one is written with the defaults.</summary>
     Public Sub LoadFromFile()
         Try
-            Dim doc As New XmlDocument With {.XmlResolver = Nothing}
+            Dim doc As New XmlDocument()
             doc.Load(_fileName)
             For Each node As XmlNode In doc.DocumentElement
                 If _options.ContainsKey(node.Name) Then _options(node.Name) = node.InnerText
@@ -157,7 +157,7 @@ Public Module UpdateSettings
     ''' <summary>Reads the feed's version document and keeps its figures.</summary>
     Public Async Function CheckForUpdateAsync() As Task(Of CheckResult)
         Try
-            Dim doc As New XmlDocument With {.XmlResolver = Nothing}
+            Dim doc As New XmlDocument()
             doc.LoadXml(Await New WebClient().DownloadStringTaskAsync(FeedUrl & "version.xml"))
             Dim latest As Version = Version.Parse(doc.DocumentElement.GetAttribute("latest"))
             Dim required As Boolean = CurrentVersion < Version.Parse(doc.DocumentElement.GetAttribute("minimum"))

@@ -48,9 +48,11 @@ Public Class Harness
         Catch ex As Net.WebException
             Dim server As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/StubServer/bin/Debug/net48/StubServer.exe")
             Dim address As String = New Uri(UpdateSettings.FeedUrl).GetLeftPart(UriPartial.Authority) & "/"
-            Dim stub As Process = Process.Start(New ProcessStartInfo("mono", """" & server & """ " & address) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim stub As Process = Process.Start(New ProcessStartInfo("mono", """" & server & """ " & address) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             stub.StandardOutput.ReadLine()
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() stub.Kill()
+            ' The stub logs every request: its output is read on, so it never waits on a full pipe.
+            stub.StandardOutput.ReadToEndAsync()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() stub.Kill()
         End Try
     End Sub
 

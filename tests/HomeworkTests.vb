@@ -48,7 +48,7 @@ Public Class HomeworkTests
     <Fact>
     Public Async Function TheLicenceRefusesActivationSubmissionAndFeedback() As Task
         Await OpenAsync("hw2", "ex1")
-        Dim refusal As Exception = Await Assert.ThrowsAsync(Of VersionException)(Function() ActivationClient.ActivateAsync("ABCD-1234", "machine"))
+        Dim refusal As Exception = Await Assert.ThrowsAsync(Of VersionException)(Function() ActivationClient.ActivateAsync(TextTable.DecodeAt10462Len12() & "probe", "machine"))
         Assert.Equal(TextTable.DecodeAt9798Len68(), refusal.Message)
         Assert.False(ActivationClient.IsResolved)
         Browser.SubmitAsync()
@@ -65,7 +65,8 @@ Public Class HomeworkTests
         Assert.Contains("hw2", receipt)
         Assert.Contains("accepted", receipt)
         Assert.DoesNotContain("accepted", Await ItemRules.pv(request, "P(a)", ItemRules.ItemState.Closed, "key", "machine"))
-        Assert.Equal("No counterexample found for: ¬({P(a)}↔{P(b)})", Await New RemoteService().oa({"¬({P(a)}↔{P(b)})"}))
+        Assert.Equal("No counterexample found for: ¬({P(a) ∧ Q(a)}↔{Q(a) ∧ P(a)})", Await New RemoteService().oa({"¬({P(a) ∧ Q(a)}↔{Q(a) ∧ P(a)})"}))
+        Assert.Equal("A counterexample exists for: ¬({P(a)}↔{P(b)})", Await New RemoteService().oa({"¬({P(a)}↔{P(b)})"}))
         Assert.Equal(UpdateSettings.CheckResult.UpToDate, Await UpdateSettings.CheckForUpdateAsync())
         Assert.False(UpdateSettings.IsUpdateRequired)
     End Function

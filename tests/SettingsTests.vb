@@ -1,12 +1,15 @@
-''' <summary>The signature file and the notation options of UpdateSettings.</summary>
+''' <summary>The signature dialog and file, and the notation options of UpdateSettings.</summary>
 Public Class SettingsTests
 
     <Fact>
-    Public Sub SavesAndReadsBackTheSignature()
+    Public Async Function TheSignatureDialogStoresTheSignatureAndRenewsTheKeys() As Task
         Dim saved As String = SignatureSettings.Signature
         Try
-            SignatureSettings.Signature = " P(*) ;; Q(*,*) ;"
+            Harness.Start(" P(*) ;; Q(*,*) ;")
+            Await Harness.Workbench("").LoadFileListAsync()
             Assert.Equal("P(*);Q(*,*)" & String.Concat(Enumerable.Repeat(TextTable.TextAt43912Len8(), 12)), SignatureSettings.Signature)
+            Assert.Equal(MainPanel.MessageKind.Info, Harness.Posted.Single()(0))
+            Assert.Equal({"P(*)", "Q(*,*)", "*"}, CType(Harness.Posted.Single()(1), String()).Take(3))
             Dim file As XmlDocument = SignatureSettings.BuildXmlDocument()
             SignatureSettings.Signature = saved
             SignatureSettings.ReadXml(file)
@@ -19,7 +22,7 @@ Public Class SettingsTests
         Finally
             SignatureSettings.Signature = saved
         End Try
-    End Sub
+    End Function
 
     <Fact>
     Public Sub OptionsChangeTheNotation()

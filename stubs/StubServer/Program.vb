@@ -1,14 +1,15 @@
 ' Stand-in for the homework site and the product feed: a small loopback HTTP server.
-' Serves fixed page files from the site folder and builds every other answer from what is sent.
+' Serves fixed page files from the site folder, answers the remote service with SPASS through the
+' program's own SpassSolver, and builds every other answer from what is sent.
 Module Program
 
-    Private SiteDir As String
+    ' stubs/site, seen from stubs/StubServer/bin/Debug/net48/.
+    Private ReadOnly SiteDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "site"))
     Private KeptDir As String = Path.Combine(Path.GetTempPath(), "appeditor-stub")
 
     Sub Main(args As String())
         Dim prefix As String = If(args.Length > 0, args(0), "http://localhost:8765/")
         If Not prefix.EndsWith("/") Then prefix &= "/"
-        SiteDir = If(args.Length > 1, Path.GetFullPath(args(1)), FindSite())
         Directory.CreateDirectory(KeptDir)
         Dim listener As New HttpListener()
         listener.Prefixes.Add(prefix)
@@ -27,17 +28,6 @@ Module Program
             End Try
         Loop
     End Sub
-
-    ' Search upward from the executable for a folder named "site" beside "StubServer".
-    Private Function FindSite() As String
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing
-            Dim candidate As String = Path.Combine(dir.FullName, "site")
-            If Directory.Exists(candidate) AndAlso Directory.Exists(Path.Combine(dir.FullName, "StubServer")) Then Return candidate
-            dir = dir.Parent
-        End While
-        Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "site"))
-    End Function
 
     Private Sub Handle(ctx As HttpListenerContext)
         Dim method As String = ctx.Request.HttpMethod.ToUpperInvariant()
@@ -61,13 +51,16 @@ Module Program
             Send(ctx, 200, "text/html", "<p>Feedback</p><!--reply-->Thank you: feedback from client " &
                  HttpUtility.HtmlEncode(f("client")) & " recorded.<!--reply-->")
         ElseIf method = "POST" AndAlso p = "/feed/activate" Then
-            ' A licence server stand-in: it never accepts a key.
-            Dim f As NameValueCollection = ReadForm(ctx)
-            Send(ctx, 200, "text/plain", "KEY_REFUSED: the key " & OneLine(f("key")) & " is not valid here.")
+            ' A licence server stand-in: it never accepts a key, and repeats nothing it was sent.
+            Send(ctx, 200, "text/plain", "KEY_REFUSED: this licence server accepts no key.")
         ElseIf method = "POST" AndAlso p = "/feed/remote" Then
-            Dim body As String = ReadBody(ctx)
-            Dim first As String = body.Replace(vbCr, "").Split(ControlChars.Lf)(0)
-            Send(ctx, 200, "text/plain", "No counterexample found for: " & first)
+            ' Sent ¬(solution ↔ answer): when SPASS proves its negation, the two agree everywhere.
+            Dim first As String = ReadBody(ctx).Replace(vbCr, "").Split(ControlChars.Lf)(0)
+            If New App.Editor.SpassSolver().Prove("¬(" & first & ")") Then
+                Send(ctx, 200, "text/plain", "No counterexample found for: " & first)
+            Else
+                Send(ctx, 200, "text/plain", "A counterexample exists for: " & first)
+            End If
         Else
             Send(ctx, 404, "text/plain", "Not found: " & method & " " & p)
         End If
@@ -96,9 +89,7 @@ Module Program
         For Each k As String In f.AllKeys
             sb.AppendLine(k & ": " & If(f(k), "").Replace(vbCr, "").Replace(vbLf, vbLf & "    "))
         Next
-        SyncLock KeptDir
-            File.AppendAllText(Path.Combine(KeptDir, fileName), sb.ToString(), New UTF8Encoding(False))
-        End SyncLock
+        File.AppendAllText(Path.Combine(KeptDir, fileName), sb.ToString(), New UTF8Encoding(False))
     End Sub
 
     Private Function OneLine(s As String) As String
