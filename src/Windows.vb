@@ -95,10 +95,8 @@ Public Class MainWindow
     End Sub
 
     Public Overrides Sub Receive(ByVal values As Object())
-        If values(0).Equals(MainPanel.MessageKind.Text) AndAlso _panel.Document.SelectionLength > 0 Then
-            _panel.Document.ReplaceSelection(CStr(values(1)))
-        ElseIf values(0).Equals(MainPanel.MessageKind.Text) Then
-            _panel.Document.Text = CStr(values(1))
+        If values(0).Equals(MainPanel.MessageKind.Text) Then
+            If _panel.Document.SelectionLength > 0 Then _panel.Document.ReplaceSelection(CStr(values(1))) Else _panel.Document.Text = CStr(values(1))
         End If
         If values(0).Equals(MainPanel.MessageKind.Info) Then FillKeypad()
     End Sub
