@@ -90,6 +90,7 @@ Public Class StructureTests
         Harness.Start()
         Dim editor As TupleEditorViewModel = Load(4, "a=1", "Even=2 4")
         Dim unary As DataGridView = AllControls(Harness.Controller.GetWindow(editor)).OfType(Of DataGridView).ElementAt(1)
+        ' As the user adds e2 = 2 and presses Enter: the edit ends, the current cell moves to the new row.
         unary.Rows.Add("e2", "2")
         unary.CurrentCell = unary.Rows(1).Cells(1)
         unary.BeginEdit(False)
