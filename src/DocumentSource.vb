@@ -11,7 +11,7 @@ Public Class DocumentSource
     ''' <summary>The user followed a link; the window decides where it leads.</summary>
     Public Event LinkFollowed As EventHandler(Of Uri)
 
-    Private ReadOnly _view As New LinkLabel With {.AutoSize = True, .Location = New Point(4, 4)}
+    Private WithEvents _view As New LinkLabel With {.AutoSize = True, .Location = New Point(4, 4)}
     Private ReadOnly _client As New WebClient With {.Encoding = System.Text.Encoding.UTF8}
     Private _address As Uri
     Private _html As String = String.Empty
@@ -21,7 +21,10 @@ Public Class DocumentSource
         AutoScroll = True
         BackColor = SystemColors.Window
         Controls.Add(_view)
-        AddHandler _view.LinkClicked, Sub(sender, e) RaiseEvent LinkFollowed(Me, DirectCast(e.Link.LinkData, Uri))
+    End Sub
+
+    Private Sub OnLinkClicked(ByVal sender As Object, ByVal e As LinkLabelLinkClickedEventArgs) Handles _view.LinkClicked
+        RaiseEvent LinkFollowed(Me, DirectCast(e.Link.LinkData, Uri))
     End Sub
 
     ''' <summary>The text wraps at the view's width.</summary>
@@ -101,11 +104,16 @@ Public Class DocumentSource
                 shown.Append(c)
             End If
         Next
-        _view.Text = shown.ToString()
+        ' Each page gets a new label: under Mono a label keeps the index of the link last clicked,
+        ' which can lie past the next page's links.
+        Dim old As LinkLabel = _view
+        _view = New LinkLabel With {.AutoSize = True, .Location = old.Location, .MaximumSize = old.MaximumSize, .Text = shown.ToString()}
         _view.Links.Clear()
         For Each link As LinkLabel.Link In links
             _view.Links.Add(link)
         Next
+        Controls.Add(_view)
+        old.Dispose()
     End Sub
 
     ''' <summary>The value of the page's form field of that name, empty when absent.</summary>

@@ -32,6 +32,32 @@ Public Class SessionTests
         Assert.False(run.CanGoBack)
     End Function
 
+    ''' <summary>A mouse click, as the window system sends it, on the link of that index in the page.</summary>
+    Private Shared Sub ClickLink(ByVal index As Integer)
+        Dim view As LinkLabel = Harness.Page.Controls.OfType(Of LinkLabel).Single()
+        Dim handle As IntPtr = view.Handle
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim inLink = Function(x As Integer, y As Integer) GetType(LinkLabel).GetMethod("PointInLink", flags).Invoke(view, {x, y}) Is view.Links(index)
+        Dim spot As Drawing.Point = (From y In Enumerable.Range(0, view.Height) From x In Enumerable.Range(0, view.Width) Where inLink(x, y) Select New Drawing.Point(x, y)).First()
+        For Each button As Integer In {&H201, &H202}
+            GetType(Control).GetMethod("WndProc", flags).Invoke(view, {Message.Create(handle, button, New IntPtr(1), New IntPtr(spot.Y << 16 Or spot.X))})
+        Next
+    End Sub
+
+    <Fact>
+    Public Async Function AClickOnAPageAfterAFollowedLinkPastItsLinks() As Task
+        Dim run As InteractiveSession = Session("∀x: (P(x) → ∃y: R(y, x))")
+        Harness.Controller.TupleEditor.LoadTuples(New PuzzleDefinition("3", New Dictionary(Of String, String) From {{"a", "1"}, {"b", "2"}, {"c", "3"}}, New Dictionary(Of String, String) From {{"P", "1"}}, New Dictionary(Of String, String) From {{"R", "(1,1)"}}))
+        run.RunRemote()
+        Await Harness.WaitFor(Function() run.Status = InteractiveSession.SessionStatus.RemotePaused)
+        ClickLink(2)
+        Await Harness.WaitFor(Function() run.CanGoBack)
+        Dim page As String = Harness.Page.PageText
+        ClickLink(0)
+        Await Harness.WaitFor(Function() Harness.Page.PageText <> page)
+        Assert.StartsWith("P(c)", Harness.Page.PageText)
+    End Function
+
     <Fact>
     Public Async Function AnEditOfTheTupleEditorStopsTheRun() As Task
         Dim run As InteractiveSession = Session("∃x: P(x)")
