@@ -580,7 +580,7 @@ Public Class ProblemBrowser
     End Sub
 
     Public Sub CancelLoading()
-        Me.Document2.uc()
+        Me.Document2?.uc()
     End Sub
 
     ''' <summary>Affiche la page d'accueil.</summary>
