@@ -193,9 +193,14 @@ Public Class TupleEditorWindow
             layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33))
         Next
         _size.Value = model.Count
-        AddHandler _size.ValueChanged, Sub()
+        AddHandler _size.ValueChanged, Async Sub()
                                            If model.Count = CInt(_size.Value) Then Return
                                            model.Count = CInt(_size.Value)
+                                           ' A click on an arrow is announced once the button is up: Mono's spinner
+                                           ' misses a release made while a message box is open, and counts on.
+                                           Do Until Control.MouseButtons = MouseButtons.None
+                                               Await Task.Delay(50)
+                                           Loop
                                            model.RaiseEditing()
                                        End Sub
         AddHandler model.PropertyChanged, Sub() OnUiThread(Sub() _size.Value = model.Count)
