@@ -11,7 +11,7 @@ Public Class DocumentSource
     ''' <summary>The user followed a link; the window decides where it leads.</summary>
     Public Event LinkFollowed As EventHandler(Of Uri)
 
-    Private WithEvents _view As New LinkLabel With {.AutoSize = True, .Location = New Point(4, 4)}
+    Private WithEvents _view As New LinkLabel With {.AutoSize = True, .UseMnemonic = False, .Location = New Point(4, 4)}
     Private ReadOnly _client As New WebClient With {.Encoding = System.Text.Encoding.UTF8}
     Private _address As Uri
     Private _html As String = String.Empty
@@ -107,7 +107,7 @@ Public Class DocumentSource
         ' Each page gets a new label: under Mono a label keeps the index of the link last clicked,
         ' which can lie past the next page's links.
         Dim old As LinkLabel = _view
-        _view = New LinkLabel With {.AutoSize = True, .Location = old.Location, .MaximumSize = old.MaximumSize, .Text = shown.ToString()}
+        _view = New LinkLabel With {.AutoSize = True, .UseMnemonic = False, .Location = old.Location, .MaximumSize = old.MaximumSize, .Text = shown.ToString()}
         _view.Links.Clear()
         For Each link As LinkLabel.Link In links
             _view.Links.Add(link)
