@@ -31,6 +31,12 @@ Public Class DocumentSource
     Protected Overrides Sub OnResize(e As EventArgs)
         MyBase.OnResize(e)
         _view.MaximumSize = New Size(Math.Max(1, ClientSize.Width - 20), 0)
+        FitHeight()
+    End Sub
+
+    ''' <summary>Under Mono an AutoSize label is only as tall as its unwrapped lines; this makes room for the wrapped ones.</summary>
+    Private Sub FitHeight()
+        _view.MinimumSize = New Size(0, TextRenderer.MeasureText(_view.Text, _view.Font, New Size(_view.MaximumSize.Width, 0), TextFormatFlags.WordBreak).Height)
     End Sub
 
     ''' <summary>The address; setting it downloads the page.</summary>
@@ -108,6 +114,7 @@ Public Class DocumentSource
         ' which can lie past the next page's links.
         Dim old As LinkLabel = _view
         _view = New LinkLabel With {.AutoSize = True, .UseMnemonic = False, .Location = old.Location, .MaximumSize = old.MaximumSize, .Text = shown.ToString()}
+        FitHeight()
         _view.Links.Clear()
         For Each link As LinkLabel.Link In links
             _view.Links.Add(link)
