@@ -85,9 +85,11 @@ Public Class SpassSolver
         ' for input.
         SpassProcess.StandardInput.Close()
 
-        ' Both reads block until the process closes its streams.
+        ' Both reads run until the process closes its streams. Standard error is read at the
+        ' same time, so a full error pipe cannot block the process while its output is read.
+        Dim errorReading As Task(Of String) = SpassProcess.StandardError.ReadToEndAsync()
         output = SpassProcess.StandardOutput.ReadToEnd()
-        errors = SpassProcess.StandardError.ReadToEnd()
+        errors = errorReading.Result
 
         ' One marker means proved (True) and another means not proved (False). Empty output and
         ' empty stderr are treated as cancellation, and any other result throws with the stderr
