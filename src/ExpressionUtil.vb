@@ -853,6 +853,9 @@ Public Class ExpressionUtil
                         rightPart = StripOuterGroups(rightPart)
                         result = openBracket & MainOperator(text) & leftPart & TextTable.DecodeAt1202Len4() & NormalizeCore(rightPart, True) & closeBracket
                     End If
+                Else
+                    ' Without the option the header stays in brackets, and the body follows it.
+                    result = TextTable.ReadText077() & MainOperator(text) & leftPart & TextTable.DecodeAt648Len2() & NormalizeCore(rightPart, convertHeaders)
                 End If
 
             Case Chr(40)

@@ -38,6 +38,7 @@ Public Class SettingsTests
                 panel.HandleKeyInput(key)
             Next
             Assert.Equal("(∀x)P(x)", panel.BaseDocument.Text)
+            Assert.Equal("(∀x)(P(x) → Q(x))", ExpressionUtil.Normalize("(∀x) (P(x)→Q(x))"))
             UpdateSettings.AutoCheckEnabled = True
             Assert.Equal({"⇒", "⇔"}, MainPanel.GetMenuLabels().Skip(7).Take(2).Select(Function(label) label.Trim()))
             Assert.Equal("P ⇒ Q", ExpressionUtil.ToTrueLiterals("P > Q"))
