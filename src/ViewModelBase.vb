@@ -83,7 +83,7 @@ Public MustInherit Class ViewModelBase
         MessageNotifier.Show(Me.Context, TextTable.ReadText085(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Me.Document)
     End Sub
     Public Sub ShowWarning()
-        MessageNotifier.Show(Me.Context, TextTable.ReadText083(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Me.Document)
+        MessageNotifier.Show(Me.Context, TextTable.ReadText083(), TextTable.ReadText084(), MessageNotifier.MessageSeverity.Warning, MessageNotifier.MessageButtons.OkCancel, Me.Document)
     End Sub
 
 
