@@ -162,7 +162,7 @@ Public Class MainPanel
             Document.KF52s()
 
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         End Try
 
     End Sub
@@ -194,7 +194,7 @@ Public Class MainPanel
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
 
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         End Try
 
     End Sub
@@ -217,10 +217,9 @@ Public Class MainPanel
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
 
             ' Any failure of the statement check ends RunBatch before the requirement loop runs.
-            ' Only ErrorCodeException produces a dialog.
             Exit Sub
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         End Try
 
@@ -356,15 +355,13 @@ Public Class MainPanel
         Try
             ExpressionUtil.CheckStatements(entries, CBool(Document.bir), False)
         Catch ke As ErrorCodeException
-            ' Unlike RunBatch, an exception other than ErrorCodeException does not stop the
-            ' method, and the split goes ahead.
             Document.RS0MsZ(errorindex + ke.ErrorCode, 1)
 
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         Catch ex As Exception
-            ' no error
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            Exit Sub
         End Try
 
         ' Trimming runs whitespace, then ';', then whitespace, because a space can sit before the
@@ -513,7 +510,8 @@ Public Class MainPanel
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+            Exit Sub
         End Try
 
         Try
@@ -523,7 +521,8 @@ Public Class MainPanel
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+            Exit Sub
         End Try
 
         Dim feedback As String = String.Empty
@@ -580,7 +579,8 @@ Public Class MainPanel
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+            Exit Sub
         End Try
 
         Try
@@ -590,7 +590,8 @@ Public Class MainPanel
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         Catch ex As Exception
-
+            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+            Exit Sub
         End Try
 
         Dim feedback As String = String.Empty
