@@ -88,7 +88,7 @@ Partial Public Class InteractiveSession
     Private Function _ValidateCThree() As String
 
         ' This is Nothing when no MainPanel has been registered or it has no document.
-        Dim _Result As String = ViewModelBase.GetInstance(Of MainPanel)()?.Document?.bim
+        Dim _Result As String = ViewModelBase.GetInstance(Of MainPanel)()?.Document?.TextToCheck
 
         If _Result Is Nothing Then Return Nothing Else _Result = _Result.Trim.Trim(";"c).Trim
 

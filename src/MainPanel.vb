@@ -148,18 +148,18 @@ Public Class MainPanel
 
         Try
             ' The "˽" key inserts the DecodeAt6Len2 text rather than the glyph itself. Keys other
-            ' than the three special ones are inserted verbatim, and KF52s runs after every key.
+            ' than the three special ones are inserted verbatim, and the box takes the focus after every key.
             If arg = "˽"c.ToString() Then
-                Document.uq(CStr(TextTable.DecodeAt6Len2()))
+                Document.SmartWrite(CStr(TextTable.DecodeAt6Len2()))
             ElseIf arg = "↵"c.ToString() Then
-                Document.ul()
+                Document.InsertLineBreak()
             ElseIf arg = "←"c.ToString() Then
-                Document.I6gAIZ()
+                Document.DeleteBackward()
             Else
-                Document.uq(arg)
+                Document.SmartWrite(arg)
             End If
 
-            Document.KF52s()
+            Document.Focus()
 
         Catch ex As Exception
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
@@ -169,8 +169,8 @@ Public Class MainPanel
 
     Public Sub RunSingle()
 
-        Dim entries As String = Document.bim
-        Dim errorindex As Integer = Document.bio
+        Dim entries As String = Document.TextToCheck
+        Dim errorindex As Integer = Document.TextToCheckStart
 
         ' Input made only of whitespace and occurrences of the DecodeAt246Len2 text counts as
         ' empty.
@@ -181,7 +181,7 @@ Public Class MainPanel
 
         Try
             ' RunSingle passes True as the last argument where RunBatch passes False.
-            ExpressionUtil.CheckStatements(entries, CBool(Document.bir), True)
+            ExpressionUtil.CheckStatements(entries, Document.UseDocumentIndex, True)
 
             ' The success dialog offers OkCancel, but its result is not used.
             MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText207()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Document)
@@ -189,7 +189,7 @@ Public Class MainPanel
         Catch ke As ErrorCodeException
             ' ErrorCode is an offset from the start index read into errorindex. For example,
             ' errorindex 10 and ErrorCode 4 give position 14, passed with 1.
-            Document.RS0MsZ(errorindex + ke.ErrorCode, 1)
+            Document.SelectAndScroll(errorindex + ke.ErrorCode, 1)
 
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
 
@@ -201,8 +201,8 @@ Public Class MainPanel
 
     Public Sub RunBatch()
 
-        Dim entries As String = Document.bim
-        Dim errorindex As Integer = Document.bio
+        Dim entries As String = Document.TextToCheck
+        Dim errorindex As Integer = Document.TextToCheckStart
 
         If entries.Replace(CStr(TextTable.DecodeAt246Len2()), String.Empty).Trim() = String.Empty Then
             MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText205()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
@@ -210,9 +210,9 @@ Public Class MainPanel
         End If
 
         Try
-            ExpressionUtil.CheckStatements(entries, CBool(Document.bir), False)
+            ExpressionUtil.CheckStatements(entries, Document.UseDocumentIndex, False)
         Catch ke As ErrorCodeException
-            Document.RS0MsZ(errorindex + ke.ErrorCode, 1)
+            Document.SelectAndScroll(errorindex + ke.ErrorCode, 1)
 
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
 
@@ -314,15 +314,15 @@ Public Class MainPanel
     Public Sub SendFormattedA()
         ' With the null-conditional, a missing Document makes the whole test Nothing, so nothing
         ' is posted.
-        If Not Document?.bim Is Nothing Then
-            Me.PostMessage(MessageKind.Text, ExpressionUtil.ToFalseLiterals(Document.bim))
+        If Not Document?.TextToCheck Is Nothing Then
+            Me.PostMessage(MessageKind.Text, ExpressionUtil.ToFalseLiterals(Document.TextToCheck))
 
         End If
     End Sub
 
     Public Sub SendFormattedB()
-        If Not Document?.bim Is Nothing Then
-            Me.PostMessage(MessageKind.Text, ExpressionUtil.ToTrueLiterals(Document.bim))
+        If Not Document?.TextToCheck Is Nothing Then
+            Me.PostMessage(MessageKind.Text, ExpressionUtil.ToTrueLiterals(Document.TextToCheck))
 
         End If
     End Sub
@@ -342,8 +342,8 @@ Public Class MainPanel
     ''' </summary>
     Public Async Sub ApplyInputAsync()
 
-        Dim entries As String = Document.bim
-        Dim errorindex As Integer = Document.bio
+        Dim entries As String = Document.TextToCheck
+        Dim errorindex As Integer = Document.TextToCheckStart
 
         ' Here input containing the DecodeAt246Len2 text is rejected outright, whereas RunSingle
         ' and RunBatch only remove it before testing for emptiness.
@@ -353,9 +353,9 @@ Public Class MainPanel
         End If
 
         Try
-            ExpressionUtil.CheckStatements(entries, CBool(Document.bir), False)
+            ExpressionUtil.CheckStatements(entries, Document.UseDocumentIndex, False)
         Catch ke As ErrorCodeException
-            Document.RS0MsZ(errorindex + ke.ErrorCode, 1)
+            Document.SelectAndScroll(errorindex + ke.ErrorCode, 1)
 
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
@@ -506,7 +506,7 @@ Public Class MainPanel
         Catch ke As ErrorCodeException
             ' Here ErrorCode is passed as a position on its own, with no start index added, unlike
             ' the handlers in RunSingle, RunBatch and ApplyInputAsync.
-            LeftDocument.RS0MsZ(ke.ErrorCode, 1)
+            LeftDocument.SelectAndScroll(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         Catch ex As Exception
@@ -517,7 +517,7 @@ Public Class MainPanel
         Try
             ExpressionUtil.CheckStatements(RightDocument.Text, False, False)
         Catch ke As ErrorCodeException
-            RightDocument.RS0MsZ(ke.ErrorCode, 1)
+            RightDocument.SelectAndScroll(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         Catch ex As Exception
@@ -575,7 +575,7 @@ Public Class MainPanel
         Try
             ExpressionUtil.CheckStatements(LeftDocument.Text, False, False)
         Catch ke As ErrorCodeException
-            LeftDocument.RS0MsZ(ke.ErrorCode, 1)
+            LeftDocument.SelectAndScroll(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         Catch ex As Exception
@@ -586,7 +586,7 @@ Public Class MainPanel
         Try
             ExpressionUtil.CheckStatements(RightDocument.Text, False, False)
         Catch ke As ErrorCodeException
-            RightDocument.RS0MsZ(ke.ErrorCode, 1)
+            RightDocument.SelectAndScroll(ke.ErrorCode, 1)
             MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         Catch ex As Exception
