@@ -40,7 +40,7 @@ Public Class DocumentSource
     End Sub
 
     ''' <summary>The address; setting it downloads the page.</summary>
-    Public Property bih As Uri
+    Public Property Address As Uri
         Get
             Return _address
         End Get
@@ -51,7 +51,7 @@ Public Class DocumentSource
     End Property
 
     ''' <summary>Whether the page is one of the feed's.</summary>
-    Public ReadOnly Property bii As Boolean
+    Public ReadOnly Property IsFeedPage As Boolean
         Get
             Return _address IsNot Nothing AndAlso _address.OriginalString.StartsWith(UpdateSettings.FeedUrl)
         End Get
@@ -73,13 +73,13 @@ Public Class DocumentSource
             html = "<p>" & WebUtility.HtmlEncode(ex.Message) & "</p>"
         End Try
         _loadedHtml = html
-        ud(html, _address)
+        ShowHtml(html, _address)
         RaiseEvent XEndsDownloading(Me, EventArgs.Empty)
         RaiseEvent XDocumentLoadedOrCancelled(Me, EventArgs.Empty)
     End Sub
 
     ''' <summary>Shows the given HTML under the given address; Nothing keeps the address.</summary>
-    Public Sub ud(ByVal html As String, ByVal address As Uri)
+    Public Sub ShowHtml(ByVal html As String, ByVal address As Uri)
         If address IsNot Nothing Then _address = address
         _html = html
         Show(html)
@@ -124,7 +124,7 @@ Public Class DocumentSource
     End Sub
 
     ''' <summary>The value of the page's form field of that name, empty when absent.</summary>
-    Public Function ue(ByVal name As String) As String
+    Public Function GetFieldValue(ByVal name As String) As String
         For Each field As Match In Regex.Matches(_html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
             If Regex.IsMatch(field.Value, "\bname=""" & Regex.Escape(name) & """", RegexOptions.IgnoreCase) Then
                 Return WebUtility.HtmlDecode(Regex.Match(field.Value, "\bvalue=""([^""]*)""", RegexOptions.IgnoreCase).Groups(1).Value)
@@ -133,23 +133,23 @@ Public Class DocumentSource
         Return String.Empty
     End Function
 
-    Public Sub JTOyF()
-        If _address IsNot Nothing Then bih = _address
+    Public Sub Reload()
+        If _address IsNot Nothing Then Address = _address
     End Sub
 
-    Public Sub uc()
+    Public Sub CancelDownload()
         _client.CancelAsync()
     End Sub
 
     ''' <summary>Saves the page's HTML to a file the user picks.</summary>
-    Public Sub qgrYJ()
+    Public Sub SaveHtml()
         Using dialog As New SaveFileDialog With {.Filter = "HTML|*.html"}
             If dialog.ShowDialog() = DialogResult.OK Then IO.File.WriteAllText(dialog.FileName, _html)
         End Using
     End Sub
 
     ''' <summary>Shows the page again as it was loaded.</summary>
-    Public Sub krDFCZ()
+    Public Sub ShowLoadedPage()
         _html = _loadedHtml
         Show(_html)
     End Sub

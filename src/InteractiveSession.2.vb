@@ -58,32 +58,32 @@ Partial Public Class InteractiveSession
                 Select Case value
                     Case SessionStatus.Ready
                         Me.StatusText = TextTable.ReadText097()
-                        _output.ud(Me.GetPromptText(), Nothing)
+                        _output.ShowHtml(Me.GetPromptText(), Nothing)
                     Case SessionStatus.LocalRunning
                         Me.StatusText = TextTable.ReadText106()
-                        _output.ud(TextTable.ReadText107(), Nothing)
+                        _output.ShowHtml(TextTable.ReadText107(), Nothing)
                     Case SessionStatus.RemoteRunning
                         Me.StatusText = TextTable.ReadText108()
-                        _output.ud(TextTable.ReadText109(), Nothing)
+                        _output.ShowHtml(TextTable.ReadText109(), Nothing)
                     Case SessionStatus.LocalPaused
                         Me.StatusText = TextTable.ReadText106()
                     Case SessionStatus.RemotePaused
                         Me.StatusText = TextTable.ReadText108()
                     Case SessionStatus.LocalEdited
                         Me.StatusText = TextTable.ReadText110()
-                        _output.ud(TextTable.ReadText111(), Nothing)
+                        _output.ShowHtml(TextTable.ReadText111(), Nothing)
                         ' The run is cancelled and history dropped, because results from
                         ' before the edit no longer match the definition.
                         Me.CancelEvaluation()
                         Me._ClearExplanationStack()
                     Case SessionStatus.RemoteEdited
                         Me.StatusText = TextTable.ReadText110()
-                        _output.ud(TextTable.ReadText112(), Nothing)
+                        _output.ShowHtml(TextTable.ReadText112(), Nothing)
                         Me.CancelEvaluation()
                         Me._ClearExplanationStack()
                     Case SessionStatus.Stopped
                         Me.StatusText = TextTable.ReadText113()
-                        _output.ud(Me.GetPromptText(), Nothing)
+                        _output.ShowHtml(Me.GetPromptText(), Nothing)
                         Me.CancelEvaluation()
                         Me._ClearExplanationStack()
                 End Select

@@ -40,7 +40,7 @@ Partial Public Class InteractiveSession
 
         Try
             _ReadResult = Await Me._translator.ConvertAsync(_CThree)
-            _output.ud(_ReadResult, Nothing)
+            _output.ShowHtml(_ReadResult, Nothing)
 
             ' The status becomes paused before the push, so the history entry records the
             ' paused state that GoBack restores.

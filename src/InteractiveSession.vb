@@ -49,7 +49,7 @@ Partial Public Class InteractiveSession
 
             Dim _Item As HistoryEntry = _ExplanationStack.Peek
 
-            _output.ud(_Item.Explanation, Nothing)
+            _output.ShowHtml(_Item.Explanation, Nothing)
             ' Stored states are taken after running has become paused, so this only updates
             ' StatusText. The Edited and Stopped branches of the setter would clear this
             ' stack.

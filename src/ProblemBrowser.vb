@@ -295,8 +295,8 @@ Public Class ProblemBrowser
             End If
 
             ' The state comes from the fields of the loaded document, not from the list selection.
-            Dim ma As String = Document2.ue(TextTable.ReadText120())
-            Dim ls As String = Document2.ue(TextTable.ReadText121())
+            Dim ma As String = Document2.GetFieldValue(TextTable.ReadText120())
+            Dim ls As String = Document2.GetFieldValue(TextTable.ReadText121())
             Dim t As ItemRules.ItemState = Me.GetItemState(ma, ls)
             Select Case t
                 Case ItemRules.ItemState.Unknown
@@ -487,7 +487,7 @@ Public Class ProblemBrowser
         ' stays displayed.
         If e Is Nothing OrElse ss Is Nothing Then Return
         Try
-            Me.Document2.bih = New Uri(UpdateSettings.GetDownloadLink() & TextTable.ReadText138() & e & TextTable.ReadText139() & ss & TextTable.ReadText140())
+            Me.Document2.Address = New Uri(UpdateSettings.GetDownloadLink() & TextTable.ReadText138() & e & TextTable.ReadText139() & ss & TextTable.ReadText140())
         Catch ex As Exception
 
         End Try
@@ -538,11 +538,11 @@ Public Class ProblemBrowser
     End Function
 
     Public Sub SaveDocument()
-        Me.Document2.qgrYJ()
+        Me.Document2.SaveHtml()
     End Sub
 
     Public Sub ResetChanges()
-        Me.Document2.krDFCZ()
+        Me.Document2.ShowLoadedPage()
     End Sub
 
     ''' <summary>Recharge le catalogue ou le document affiché.</summary>
@@ -550,17 +550,17 @@ Public Class ProblemBrowser
         Try
             ' With no catalog, or when the home page is displayed, the catalog is cleared and
             ' downloaded again. Otherwise only the current page is reloaded.
-            If Me._catalog Is Nothing OrElse Me.Document2.bih.AbsolutePath = Me.HomeUri.AbsolutePath Then
+            If Me._catalog Is Nothing OrElse Me.Document2.Address.AbsolutePath = Me.HomeUri.AbsolutePath Then
                 Me.HomeworkItems = New List(Of ListItem)
                 Me._catalog = Nothing
                 ' When an update is required, the home page is not navigated to; the built
                 ' introduction is shown instead.
                 If UpdateSettings.IsUpdateRequired = False Then
-                    If Me.Document2.bih.AbsolutePath = Me.HomeUri.AbsolutePath Then
-                        Me.Document2.JTOyF()
+                    If Me.Document2.Address.AbsolutePath = Me.HomeUri.AbsolutePath Then
+                        Me.Document2.Reload()
 
                     Else
-                        Me.Document2.bih = Me.HomeUri
+                        Me.Document2.Address = Me.HomeUri
                     End If
                 Else
                     Me.ShowIntroduction()
@@ -570,9 +570,9 @@ Public Class ProblemBrowser
                 Me.LoadDocumentAsync()
 
             Else
-                Me.Document2.JTOyF()
-                ' Reloading a page for which bii is set also uploads the feedback.
-                If Me.Document2.bii Then Me.UploadFeedbackAsync()
+                Me.Document2.Reload()
+                ' Reloading a page for which IsFeedPage is set also uploads the feedback.
+                If Me.Document2.IsFeedPage Then Me.UploadFeedbackAsync()
             End If
         Catch ex As Exception
 
@@ -580,7 +580,7 @@ Public Class ProblemBrowser
     End Sub
 
     Public Sub CancelLoading()
-        Me.Document2?.uc()
+        Me.Document2?.CancelDownload()
     End Sub
 
     ''' <summary>Affiche la page d'accueil.</summary>
@@ -588,10 +588,10 @@ Public Class ProblemBrowser
         ' When an update is required, the generated text is shown with HomeUri as its address
         ' instead of loading the page.
         If UpdateSettings.IsUpdateRequired Then
-            Me.Document2.ud(Me.BuildIntroduction(), Me.HomeUri)
+            Me.Document2.ShowHtml(Me.BuildIntroduction(), Me.HomeUri)
 
         Else
-            Me.Document2.bih = Me.HomeUri
+            Me.Document2.Address = Me.HomeUri
         End If
 
     End Sub
@@ -635,12 +635,12 @@ Public Class ProblemBrowser
         ' Nothing means no identification. Callers show their own message for that case.
         If Me.IsAuthenticated = False Then Return Nothing
 
-        Dim t1 = Me.Document2.ue(TextTable.ReadText120()).Trim
-        Dim t2 = Me.Document2.ue(TextTable.ReadText121()).Trim
-        Dim t3 = Me.Document2.ue(TextTable.ReadText122()).Trim
-        Dim t4 = Me.Document2.ue(TextTable.ReadText123()).Trim
-        Dim t5 = Me.Document2.ue(TextTable.ReadText124()).Trim
-        Dim t6 = Me.Document2.ue(TextTable.ReadText125()).Trim
+        Dim t1 = Me.Document2.GetFieldValue(TextTable.ReadText120()).Trim
+        Dim t2 = Me.Document2.GetFieldValue(TextTable.ReadText121()).Trim
+        Dim t3 = Me.Document2.GetFieldValue(TextTable.ReadText122()).Trim
+        Dim t4 = Me.Document2.GetFieldValue(TextTable.ReadText123()).Trim
+        Dim t5 = Me.Document2.GetFieldValue(TextTable.ReadText124()).Trim
+        Dim t6 = Me.Document2.GetFieldValue(TextTable.ReadText125()).Trim
         ' All six fields are trimmed, and each must be non-empty after trimming.
         If t1 = String.Empty OrElse t2 = String.Empty OrElse t3 = String.Empty OrElse t4 = String.Empty OrElse t5 = String.Empty OrElse t6 = String.Empty Then Throw New SyntaxException(TextTable.ReadText126())
 
@@ -675,14 +675,14 @@ Public Class ProblemBrowser
     Private Sub UpdateAuthentication()
         ' In VB, Nothing compares equal to String.Empty, so a missing field also counts as
         ' unauthenticated.
-        IsAuthenticated = (Document2.ue(TextTable.ReadText120()) <> String.Empty)
+        IsAuthenticated = (Document2.GetFieldValue(TextTable.ReadText120()) <> String.Empty)
     End Sub
 
 
     ''' <summary>Synchronise la sélection avec le document chargé.</summary>
     Private Sub SyncSelection()
-        Dim ma = Document2.ue(TextTable.ReadText120())
-        Dim ls = Document2.ue(TextTable.ReadText121())
+        Dim ma = Document2.GetFieldValue(TextTable.ReadText120())
+        Dim ls = Document2.GetFieldValue(TextTable.ReadText121())
         If ma = String.Empty OrElse ls = String.Empty Then
             Me.SelectedHomework = Nothing
         Else
@@ -926,7 +926,7 @@ Public Class ProblemBrowser
             ' A response containing this marker is replaced by a fixed text.
             If e.Contains(TextTable.DecodeAt6462Len52()) Then e = TextTable.DecodeAt26628Len120()
             ' Nothing as the address shows the response as text without navigating.
-            Me.Document2.ud(e, Nothing)
+            Me.Document2.ShowHtml(e, Nothing)
             Me.IsDownloading = False
 
         Catch ex As Exception

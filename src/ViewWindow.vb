@@ -139,7 +139,7 @@ Public Class PageWindow
         If TypeOf Model Is InteractiveSession AndAlso address.OriginalString.StartsWith(formulaLink) Then
             DirectCast(Model, InteractiveSession).EvaluateCode(WebUtility.UrlDecode(address.OriginalString.Substring(formulaLink.Length)))
         ElseIf TypeOf Model Is ProblemBrowser AndAlso DirectCast(Model, ProblemBrowser).IsAllowedLink(address) Then
-            DirectCast(sender, DocumentSource).bih = address
+            DirectCast(sender, DocumentSource).Address = address
         End If
     End Sub
 

@@ -13,7 +13,7 @@ Public Class HomeworkTests
         Await Harness.WaitFor(Function() Browser.HomeworkItems.Count = 2)
         Browser.SelectedHomework = Browser.HomeworkItems.Single(Function(item) item.Text = homework)
         Browser.SelectedExam = Browser.ExamItems.Single(Function(item) item.Text = exam)
-        Await Harness.WaitFor(Function() Browser.IsAuthenticated AndAlso Browser.Document2.ue("exam") = exam AndAlso Not Browser.IsBusy)
+        Await Harness.WaitFor(Function() Browser.IsAuthenticated AndAlso Browser.Document2.GetFieldValue("exam") = exam AndAlso Not Browser.IsBusy)
         Return Browser.Document2
     End Function
 
@@ -22,14 +22,14 @@ Public Class HomeworkTests
         Dim page As DocumentSource = Await OpenAsync("hw1", "ex2")
         Assert.Equal({"HW1", "HW2"}, Browser.HomeworkItems.Select(Function(item) item.ToString()))
         Assert.Equal({"ex1", "ex2"}, Browser.ExamItems.Select(Function(item) item.Text))
-        Assert.Equal("hw1", page.ue("homework"))
+        Assert.Equal("hw1", page.GetFieldValue("homework"))
         Assert.Equal(TextTable.ReadText159(), Browser.StatusText)
         Assert.Equal(ItemRules.ItemState.Open, Browser.GetItemState("hw2", "ex1"))
         Assert.Equal(ItemRules.ItemState.Unknown, Browser.GetItemState("hw3", "ex1"))
         Browser.ShowIntroduction()
         Await Harness.WaitFor(Function() Not Browser.IsAuthenticated AndAlso Not Browser.IsBusy)
         Assert.Null(Browser.SelectedHomework)
-        Assert.Equal(Browser.HomeUri, page.bih)
+        Assert.Equal(Browser.HomeUri, page.Address)
     End Function
 
     <Fact>
@@ -42,7 +42,7 @@ Public Class HomeworkTests
         Await OpenAsync("hw1", "ex2")
         Browser.RunRequestAsync()
         Await Harness.WaitFor(Function() panel.BaseDocument.Text <> "")
-        Assert.Equal(Browser.Document2.ue("content"), panel.BaseDocument.Text)
+        Assert.Equal(Browser.Document2.GetFieldValue("content"), panel.BaseDocument.Text)
     End Function
 
     <Fact>
