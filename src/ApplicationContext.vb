@@ -40,7 +40,7 @@ Public Class ApplicationContext
     End Sub
 
     ''' <summary>Commands that view models hand to the controller.</summary>
-    Public Function IuIGCZ(ByVal command As [Enum], ByVal parameters As Object()) As Object
+    Public Function ExecuteCommand(ByVal command As [Enum], ByVal parameters As Object()) As Object
         Dim table As TupleEditorWindow = Nothing
         If _windows.ContainsKey(TupleEditor) Then table = DirectCast(_windows(TupleEditor), TupleEditorWindow)
         If command.Equals(MainPanel.SlotKind.Unset) Then

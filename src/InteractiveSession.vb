@@ -138,7 +138,7 @@ Partial Public Class InteractiveSession
                 Exit Sub
             End If
 
-            Dim _E2s As GridBase = _E2Editor.xq
+            Dim _E2s As GridBase = _E2Editor.Board
 
             If _E2s Is Nothing Then
                 MessageNotifier.Show(Me.Context, TextTable.ReadText093(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)

@@ -5,15 +5,15 @@ Public Class LocalWorkspace
     ''' <summary>Raised on every change to the world.</summary>
     Public Shared Event Editing As EventHandler
 
-    Public ReadOnly xq As New Grid(8)
+    Public ReadOnly Board As New Grid(8)
     Public Property Notes As String = String.Empty
     Public Property NotesCaption As String = String.Empty
 
     Public Sub New(ByVal context As ApplicationContext)
         MyBase.New(context)
-        For row As Integer = 0 To xq.Size - 1
-            For column As Integer = 0 To xq.Size - 1
-                AddHandler xq(row, column).Changed, Sub(sender, e) RaiseEvent Editing(Me, EventArgs.Empty)
+        For row As Integer = 0 To Board.Size - 1
+            For column As Integer = 0 To Board.Size - 1
+                AddHandler Board(row, column).Changed, Sub(sender, e) RaiseEvent Editing(Me, EventArgs.Empty)
             Next
         Next
     End Sub
@@ -31,7 +31,7 @@ Public Class LocalWorkspace
     End Sub
 
     ''' <summary>Shows a text under a caption in the notes, replacing them unless append.</summary>
-    Public Sub yw(ByVal text As String, ByVal caption As String, ByVal address As Uri, ByVal show As Boolean, ByVal append As Boolean)
+    Public Sub ShowNotes(ByVal text As String, ByVal caption As String, ByVal address As Uri, ByVal show As Boolean, ByVal append As Boolean)
         NotesCaption = caption
         Notes = If(append, Notes & Environment.NewLine & text, text)
         RaisePropertyChanged(NameOf(Notes))
@@ -45,7 +45,7 @@ Public Class LocalWorkspace
 
     Public Sub NameWord(ByVal cell As Cell, ByVal name As String)
         Try
-            xq.AssignWord(cell, name)
+            Board.AssignWord(cell, name)
         Catch ex As Exception
             MessageNotifier.Show(Context, ex.Message, "World", MessageNotifier.MessageSeverity.Error, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
@@ -56,7 +56,7 @@ Public Class LocalWorkspace
     End Sub
 
     Public Sub ClearAll()
-        xq.ClearAll()
+        Board.ClearAll()
     End Sub
 
 End Class

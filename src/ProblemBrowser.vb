@@ -875,7 +875,7 @@ Public Class ProblemBrowser
             ViewModelBase.RaiseShowViewRequested2(Of LocalWorkspace)()
             Dim tph As LocalWorkspace = ViewModelBase.GetInstance(Of LocalWorkspace)()
             Dim caption As String = TextTable.DecodeAt24580Len218()
-            If tph IsNot Nothing Then tph.yw(answer, caption, Nothing, True, False)
+            If tph IsNot Nothing Then tph.ShowNotes(answer, caption, Nothing, True, False)
 
         Catch ex As InvalidOperationException
             Me.IsSending = False

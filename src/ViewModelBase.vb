@@ -70,7 +70,7 @@ Public MustInherit Class ViewModelBase
     End Sub
 
     Public Function ExecuteCommand(ByVal Command As [Enum], Optional ByVal ParameterCollection As Object() = Nothing) As Object
-        Return Me.Context.IuIGCZ(Command, ParameterCollection)
+        Return Me.Context.ExecuteCommand(Command, ParameterCollection)
     End Function
 
     Protected Sub RaisePropertyChanged(<CallerMemberName> Optional propertyName As String = Nothing)

@@ -285,12 +285,12 @@ Public Class WorldWindow
         Commands.Controls.AddRange(New Control() {_kind, _size, _name})
         AddCommand("Name", Sub() If _selected IsNot Nothing Then model.NameWord(_selected, _name.Text))
         AddCommand("Remove", Sub() If _selected IsNot Nothing Then model.RemoveWord(_selected))
-        Dim board As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = model.xq.Size, .RowCount = model.xq.Size}
-        For row As Integer = 0 To model.xq.Size - 1
+        Dim board As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = model.Board.Size, .RowCount = model.Board.Size}
+        For row As Integer = 0 To model.Board.Size - 1
             board.RowStyles.Add(New RowStyle(SizeType.Percent, 12.5F))
             board.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 12.5F))
-            For column As Integer = 0 To model.xq.Size - 1
-                Dim cell As Cell = model.xq(row, column)
+            For column As Integer = 0 To model.Board.Size - 1
+                Dim cell As Cell = model.Board(row, column)
                 Dim view As New Button With {.Dock = DockStyle.Fill, .Font = New Font(FontFamily.GenericSansSerif, 14)}
                 AddHandler view.Click, Sub() OnCellClick(cell)
                 AddHandler cell.Changed, Sub() ShowCell(cell, view)

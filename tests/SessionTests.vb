@@ -91,15 +91,15 @@ Public Class SessionTests
         world.ClearAll()
         run.RunLocal()
         Assert.Equal(TextTable.DecodeAt33226Len46(), Harness.LastMessage())
-        world.PlaceWord(world.xq(0, 0), "Circle", 1)
-        world.NameWord(world.xq(0, 0), "c")
-        world.PlaceWord(world.xq(1, 1), "Square", 3)
-        world.NameWord(world.xq(1, 1), "s")
+        world.PlaceWord(world.Board(0, 0), "Circle", 1)
+        world.NameWord(world.Board(0, 0), "c")
+        world.PlaceWord(world.Board(1, 1), "Square", 3)
+        world.NameWord(world.Board(1, 1), "s")
         run.RunLocal()
         Await Harness.WaitFor(Function() run.Status = InteractiveSession.SessionStatus.LocalPaused)
         Assert.Contains("Circle(c) ∧ Small(c) is true", Harness.Page.PageText)
         Assert.Contains("Circle(s) ∧ Small(s) is false", Harness.Page.PageText)
-        world.RemoveWord(world.xq(1, 1))
+        world.RemoveWord(world.Board(1, 1))
         Assert.Equal(InteractiveSession.SessionStatus.LocalEdited, run.Status)
     End Function
 
@@ -112,7 +112,7 @@ Public Class WorldTests
     Public Sub PlacesAndNamesShapes()
         Harness.Start()
         Dim world As New LocalWorkspace(Harness.Controller)
-        Dim grid As Grid = world.xq
+        Dim grid As Grid = world.Board
         Assert.True(grid.IsUnset())
         world.PlaceWord(grid(0, 0), "Circle", 1)
         world.PlaceWord(grid(0, 1), "Square", 2)
