@@ -8,20 +8,20 @@ Public Class ConstraintSystem(Of T)
     Public Delegate Function PairPredicate(ByVal first As T, ByVal second As T) As Boolean
 
     ''' <summary>The domain.</summary>
-    Public ajy As New List(Of T)
+    Public Domain As New List(Of T)
     ''' <summary>Constants: name to element.</summary>
-    Public akc As New Dictionary(Of String, T)
+    Public Constants As New Dictionary(Of String, T)
     ''' <summary>Unary predicates.</summary>
-    Public ajz As New Dictionary(Of String, ValuePredicate)
+    Public UnaryPredicates As New Dictionary(Of String, ValuePredicate)
     ''' <summary>Binary relations.</summary>
-    Public aka As New Dictionary(Of String, PairPredicate)
+    Public BinaryRelations As New Dictionary(Of String, PairPredicate)
 
     ''' <summary>For each element in domain order, the first constant naming it.</summary>
-    Public Function ix() As List(Of String)
+    Public Function GetElementNames() As List(Of String)
         Dim names As New List(Of String)
-        For Each element As T In ajy
+        For Each element As T In Domain
             Dim name As String = Nothing
-            For Each pair As KeyValuePair(Of String, T) In akc
+            For Each pair As KeyValuePair(Of String, T) In Constants
                 If Equals(pair.Value, element) Then name = pair.Key : Exit For
             Next
             If name Is Nothing Then Throw New ApplicationException("No constant names the element " & element.ToString() & ".")
@@ -30,13 +30,13 @@ Public Class ConstraintSystem(Of T)
         Return names
     End Function
 
-    Public Function iz(ByVal statement As String, Optional ByVal cancellation As CancellationTokenSource = Nothing) As Boolean
+    Public Function Holds(ByVal statement As String, Optional ByVal cancellation As CancellationTokenSource = Nothing) As Boolean
         ExpressionUtil.CheckSyntax(statement)
         Return Evaluate(statement, New Dictionary(Of String, T), cancellation)
     End Function
 
-    Public Function ja(ByVal statement As String, Optional ByVal cancellation As CancellationTokenSource = Nothing) As Task(Of Boolean)
-        Return Task.Run(Function() iz(statement, cancellation))
+    Public Function HoldsAsync(ByVal statement As String, Optional ByVal cancellation As CancellationTokenSource = Nothing) As Task(Of Boolean)
+        Return Task.Run(Function() Holds(statement, cancellation))
     End Function
 
     Private Function Evaluate(ByVal text As String, ByVal bound As Dictionary(Of String, T), ByVal cancellation As CancellationTokenSource) As Boolean
@@ -58,7 +58,7 @@ Public Class ConstraintSystem(Of T)
                 Dim variable As String = ExpressionUtil.LeftOperand(text).Trim()
                 Dim body As String = ExpressionUtil.RightOperand(text)
                 Dim universal As Boolean = (op = LogicSymbols.UniversalQuantifier())
-                For Each element As T In ajy
+                For Each element As T In Domain
                     Dim inner As New Dictionary(Of String, T)(bound)
                     inner(variable) = element
                     If Evaluate(body, inner, cancellation) <> universal Then Return Not universal
@@ -72,9 +72,9 @@ Public Class ConstraintSystem(Of T)
         Dim name As String = ExpressionUtil.ExtractName(text)
         Dim arguments As String() = ExpressionUtil.GetArguments(text)
         If arguments Is Nothing Then arguments = New String() {}
-        If arguments.Length = 1 AndAlso ajz.ContainsKey(name) Then Return ajz(name)(Term(arguments(0), bound))
-        If arguments.Length = 2 AndAlso aka.ContainsKey(name) Then Return aka(name)(Term(arguments(0), bound), Term(arguments(1), bound))
-        If ajz.ContainsKey(name) OrElse aka.ContainsKey(name) Then
+        If arguments.Length = 1 AndAlso UnaryPredicates.ContainsKey(name) Then Return UnaryPredicates(name)(Term(arguments(0), bound))
+        If arguments.Length = 2 AndAlso BinaryRelations.ContainsKey(name) Then Return BinaryRelations(name)(Term(arguments(0), bound), Term(arguments(1), bound))
+        If UnaryPredicates.ContainsKey(name) OrElse BinaryRelations.ContainsKey(name) Then
             Throw New ApplicationException("The predicate " & name & " does not take " & arguments.Length.ToString() & " arguments.")
         End If
         Throw New ApplicationException("The structure has no predicate " & name & ".")
@@ -84,7 +84,7 @@ Public Class ConstraintSystem(Of T)
     Private Function Term(ByVal text As String, ByVal bound As Dictionary(Of String, T)) As T
         text = text.Trim()
         If bound.ContainsKey(text) Then Return bound(text)
-        If akc.ContainsKey(text) Then Return akc(text)
+        If Constants.ContainsKey(text) Then Return Constants(text)
         Throw New ApplicationException("The structure has no constant " & text & ".")
     End Function
 

@@ -97,22 +97,22 @@ Public Class PuzzleSolver
     Public Function BuildConstraintSystem() As ConstraintSystem(Of Integer)
         Dim constraints As New ConstraintSystem(Of Integer)
         For value = 1 To _size
-            constraints.ajy.Add(value)
+            constraints.Domain.Add(value)
         Next
 
         For Each cellName In _fixedValues.Keys
-            constraints.akc.Add(cellName, _fixedValues(cellName))
+            constraints.Constants.Add(cellName, _fixedValues(cellName))
         Next
 
         For Each cellName In _candidateSets.Keys
             Dim allowed As Boolean() = _candidateSets(cellName)
             ' allowed is declared inside the loop, so each predicate keeps its own cell's array.
-            constraints.ajz.Add(cellName, New ConstraintSystem(Of Integer).ValuePredicate(Function(value) CBool(allowed.GetValue(value))))
+            constraints.UnaryPredicates.Add(cellName, New ConstraintSystem(Of Integer).ValuePredicate(Function(value) CBool(allowed.GetValue(value))))
         Next
 
         For Each cellName In _pairSets.Keys
             Dim allowed As Boolean(,) = _pairSets(cellName)
-            constraints.aka.Add(cellName, New ConstraintSystem(Of Integer).PairPredicate(Function(first, second) CBool(allowed.GetValue(first, second))))
+            constraints.BinaryRelations.Add(cellName, New ConstraintSystem(Of Integer).PairPredicate(Function(first, second) CBool(allowed.GetValue(first, second))))
         Next
 
         Return constraints
@@ -124,16 +124,16 @@ Public Class PuzzleSolver
 
     Public Overrides Function GetCellNames() As List(Of String)
         ' Each call rebuilds the constraint system from the stored maps.
-        Return BuildConstraintSystem().ix()
+        Return BuildConstraintSystem().GetElementNames()
     End Function
 
     Public Overrides Function TrySolve(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Boolean
-        Return BuildConstraintSystem().iz(input, cancellationToken)
+        Return BuildConstraintSystem().Holds(input, cancellationToken)
 
     End Function
 
     Public Overrides Async Function TrySolveAsync(ByVal input As String, Optional ByVal cancellationToken As CancellationTokenSource = Nothing) As Task(Of Boolean)
-        Return Await BuildConstraintSystem().ja(input, cancellationToken)
+        Return Await BuildConstraintSystem().HoldsAsync(input, cancellationToken)
 
     End Function
 

@@ -40,33 +40,32 @@ Public Class WordSet
     End Function
 
     Public Function MatchesAny(ByVal statement As String, Optional ByVal tokenSource As CancellationTokenSource = Nothing) As Boolean
-        Return BuildSystem().iz(statement, tokenSource)
+        Return BuildSystem().Holds(statement, tokenSource)
     End Function
 
     Public Function MatchesAnyAsync(ByVal statement As String, Optional ByVal tokenSource As CancellationTokenSource = Nothing) As Task(Of Boolean)
-        Return BuildSystem().ja(statement, tokenSource)
+        Return BuildSystem().HoldsAsync(statement, tokenSource)
     End Function
 
     ''' <summary>The domain is the words' indices; constants are their names.</summary>
     Private Function BuildSystem() As ConstraintSystem(Of Integer)
         Dim system As New ConstraintSystem(Of Integer)
-        Dim p As List(Of WordPlacement) = _placements
-        For index As Integer = 0 To p.Count - 1
-            system.ajy.Add(index)
-            If p(index).Word.Value IsNot Nothing Then system.akc.Add(p(index).Word.Value, index)
+        For index As Integer = 0 To _placements.Count - 1
+            system.Domain.Add(index)
+            If _placements(index).Word.Value IsNot Nothing Then system.Constants.Add(_placements(index).Word.Value, index)
         Next
-        system.ajz.Add("Circle", Function(i) p(i).Word.Kind() = "Circle")
-        system.ajz.Add("Square", Function(i) p(i).Word.Kind() = "Square")
-        system.ajz.Add("Triangle", Function(i) p(i).Word.Kind() = "Triangle")
-        system.ajz.Add("Small", Function(i) p(i).Word.Length = 1)
-        system.ajz.Add("Medium", Function(i) p(i).Word.Length = 2)
-        system.ajz.Add("Large", Function(i) p(i).Word.Length = 3)
-        system.aka.Add("LeftOf", Function(i, j) p(i).Column < p(j).Column)
-        system.aka.Add("RightOf", Function(i, j) p(i).Column > p(j).Column)
-        system.aka.Add("Above", Function(i, j) p(i).Row < p(j).Row)
-        system.aka.Add("Below", Function(i, j) p(i).Row > p(j).Row)
-        system.aka.Add("Larger", Function(i, j) p(i).Word.Length > p(j).Word.Length)
-        system.aka.Add("Smaller", Function(i, j) p(i).Word.Length < p(j).Word.Length)
+        system.UnaryPredicates.Add("Circle", Function(i) _placements(i).Word.Kind() = "Circle")
+        system.UnaryPredicates.Add("Square", Function(i) _placements(i).Word.Kind() = "Square")
+        system.UnaryPredicates.Add("Triangle", Function(i) _placements(i).Word.Kind() = "Triangle")
+        system.UnaryPredicates.Add("Small", Function(i) _placements(i).Word.Length = 1)
+        system.UnaryPredicates.Add("Medium", Function(i) _placements(i).Word.Length = 2)
+        system.UnaryPredicates.Add("Large", Function(i) _placements(i).Word.Length = 3)
+        system.BinaryRelations.Add("LeftOf", Function(i, j) _placements(i).Column < _placements(j).Column)
+        system.BinaryRelations.Add("RightOf", Function(i, j) _placements(i).Column > _placements(j).Column)
+        system.BinaryRelations.Add("Above", Function(i, j) _placements(i).Row < _placements(j).Row)
+        system.BinaryRelations.Add("Below", Function(i, j) _placements(i).Row > _placements(j).Row)
+        system.BinaryRelations.Add("Larger", Function(i, j) _placements(i).Word.Length > _placements(j).Word.Length)
+        system.BinaryRelations.Add("Smaller", Function(i, j) _placements(i).Word.Length < _placements(j).Word.Length)
         Return system
     End Function
 
