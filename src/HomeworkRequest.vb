@@ -3,35 +3,35 @@
 ''' </summary>
 Public Class HomeworkRequest
 
-    Public ReadOnly ok As String
-    Public ReadOnly ol As String
+    Public ReadOnly Homework As String
+    Public ReadOnly Exam As String
     Public ReadOnly Title As String
     Public ReadOnly Content As String
-    Public ReadOnly bft As String
+    Public ReadOnly Solution As String
 
     Protected Sub New(ByVal homework As String, ByVal exam As String, ByVal title As String, ByVal content As String, ByVal solution As String)
-        ok = homework
-        ol = exam
+        Me.Homework = homework
+        Me.Exam = exam
         Me.Title = title
         Me.Content = content
-        bft = solution
+        Me.Solution = solution
     End Sub
 
     ''' <summary>An exam request when kind names an exam, else a homework request.</summary>
-    Public Shared Function oz(ByVal homework As String, ByVal exam As String, ByVal kind As String, ByVal title As String, ByVal content As Text.StringBuilder, ByVal solution As String) As HomeworkRequest
+    Public Shared Function Create(ByVal homework As String, ByVal exam As String, ByVal kind As String, ByVal title As String, ByVal content As Text.StringBuilder, ByVal solution As String) As HomeworkRequest
         If kind.Equals("exam", StringComparison.OrdinalIgnoreCase) Then Return New ExamRequest(homework, exam, title, content.ToString(), solution)
         Return New HomeworkRequest(homework, exam, title, content.ToString(), solution)
     End Function
 
     ''' <summary>Whether the answer comes from the main window.</summary>
-    Public Overridable ReadOnly Property bfw As Boolean
+    Public Overridable ReadOnly Property AnswersInMainWindow As Boolean
         Get
             Return False
         End Get
     End Property
 
     ''' <summary>Starts the proof (premises$goal) in a new palette and shows it.</summary>
-    Public Overridable Function ox() As Task
+    Public Overridable Function OpenAsync() As Task
         Dim palette As LibraryViewModel = ViewModelBase.GetInstance(Of LibraryViewModel)()
         palette.Library = New PaletteEditor()
         palette.Library.AddFromText(Content)
@@ -41,7 +41,7 @@ Public Class HomeworkRequest
     End Function
 
     ''' <summary>The proof: the palette items' labels, one a line.</summary>
-    Public Overridable Function ov() As String
+    Public Overridable Function GetAnswer() As String
         Dim library As PaletteEditor = ViewModelBase.GetInstance(Of LibraryViewModel)().Library
         Return String.Join(Environment.NewLine, PaletteEditor.GetItems(library.Root, True).Select(Function(item) DirectCast(item, PaletteNode).GetLabel()))
     End Function
@@ -56,13 +56,13 @@ Public Class ExamRequest
         MyBase.New(homework, exam, title, content, solution)
     End Sub
 
-    Public Overrides ReadOnly Property bfw As Boolean
+    Public Overrides ReadOnly Property AnswersInMainWindow As Boolean
         Get
             Return True
         End Get
     End Property
 
-    Public Overrides Function ox() As Task
+    Public Overrides Function OpenAsync() As Task
         Dim main As MainPanel = ViewModelBase.GetInstance(Of MainPanel)()
         main.BaseDocument.Text = Content
         main.Document = main.BaseDocument
@@ -70,7 +70,7 @@ Public Class ExamRequest
         Return Task.CompletedTask
     End Function
 
-    Public Overrides Function ov() As String
+    Public Overrides Function GetAnswer() As String
         Return ViewModelBase.GetInstance(Of MainPanel)().BaseDocument.Text
     End Function
 

@@ -644,7 +644,7 @@ Public Class ProblemBrowser
         ' All six fields are trimmed, and each must be non-empty after trimming.
         If t1 = String.Empty OrElse t2 = String.Empty OrElse t3 = String.Empty OrElse t4 = String.Empty OrElse t5 = String.Empty OrElse t6 = String.Empty Then Throw New SyntaxException(TextTable.ReadText126())
 
-        Return HomeworkRequest.oz(t1, t2, t3, t4, New System.Text.StringBuilder(t5), t6)
+        Return HomeworkRequest.Create(t1, t2, t3, t4, New System.Text.StringBuilder(t5), t6)
     End Function
 
 
@@ -658,9 +658,9 @@ Public Class ProblemBrowser
         ' Errors from stopping the service are ignored.
         Me.CancelLoading()
         Me._webClient.CancelAsync()
-        ItemRules.px()
+        ItemRules.CancelSubmit()
         Try
-            Me._remoteService.ob()
+            Me._remoteService.Cancel()
         Catch ex As Exception
 
         End Try
@@ -741,7 +741,7 @@ Public Class ProblemBrowser
                 Return
             End If
 
-            Await z.ox()
+            Await z.OpenAsync()
 
         Catch ex As Exception
             MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
@@ -763,8 +763,8 @@ Public Class ProblemBrowser
                 Return
             End If
 
-            ' Requests flagged by bfw are refused while the main panel is busy.
-            If z.bfw Then
+            ' Requests flagged by AnswersInMainWindow are refused while the main panel is busy.
+            If z.AnswersInMainWindow Then
                 If ViewModelBase.GetInstance(Of MainPanel)()?.IsBusy = True Then
                     MessageNotifier.Show(Me.Context, TextTable.DecodeAt3448Len138(), et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                     Return
@@ -773,9 +773,9 @@ Public Class ProblemBrowser
 
             ' From here on, message titles name the homework and exam instead of the generic
             ' title.
-            et = String.Concat(z.ok, TextTable.DecodeAt6Len2(), z.ol)
-            Dim n = z.ov()
-            Dim sts = Me.GetItemState(z.ok, z.ol)
+            et = String.Concat(z.Homework, TextTable.DecodeAt6Len2(), z.Exam)
+            Dim n = z.GetAnswer()
+            Dim sts = Me.GetItemState(z.Homework, z.Exam)
             Select Case sts
                 Case ItemRules.ItemState.Closed
                     Dim uf = TextTable.DecodeAt44412Len194()
@@ -817,8 +817,8 @@ Public Class ProblemBrowser
             End Try
 
             Dim result As String = String.Empty
-            result = Await ItemRules.pv(z, n, sts, ActivationClient.ActivationKey, ActivationClient.MachineId)
-            ' If pv throws, the outer catch blocks clear the flag instead.
+            result = Await ItemRules.SubmitAsync(z, n, sts, ActivationClient.ActivationKey, ActivationClient.MachineId)
+            ' If SubmitAsync throws, the outer catch blocks clear the flag instead.
             Me.IsSubmitting = False
 
             MessageNotifier.Show(Me.Context, result, et, MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
@@ -829,7 +829,7 @@ Public Class ProblemBrowser
                 If Await MessageNotifier.ShowAsync(Me.Context, String.Concat(TextTable.DecodeAt22818Len228(), Environment.NewLine, TextTable.DecodeAt17856Len68()), et, MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing) = MessageNotifier.MessageStatus.Yes Then
                     ' PostMessage is an Async Sub and is not awaited, so this method finishes
                     ' before the message is sent.
-                    Me.PostMessage(z.bft, n)
+                    Me.PostMessage(z.Solution, n)
                 End If
             End If
 
@@ -867,7 +867,7 @@ Public Class ProblemBrowser
         Me.IsSending = True
 
         Try
-            Dim answer As String = Await Me._remoteService.oa(New String() {cnt})
+            Dim answer As String = Await Me._remoteService.SendAsync(New String() {cnt})
 
             Me.IsSending = False
             ' The workspace view is requested before its instance is looked up. If no instance

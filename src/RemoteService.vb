@@ -3,7 +3,7 @@ Public Class RemoteService
 
     Private ReadOnly _client As New WebClient()
 
-    Public Async Function oa(ByVal lines As String()) As Task(Of String)
+    Public Async Function SendAsync(ByVal lines As String()) As Task(Of String)
         If _client.IsBusy Then Throw New InvalidOperationException("A message is already being sent.")
         Try
             Return Await _client.UploadStringTaskAsync(UpdateSettings.FeedUrl & "remote", String.Join(vbLf, lines))
@@ -12,7 +12,7 @@ Public Class RemoteService
         End Try
     End Function
 
-    Public Sub ob()
+    Public Sub Cancel()
         _client.CancelAsync()
     End Sub
 

@@ -59,14 +59,14 @@ Public Class HomeworkTests
 
     <Fact>
     Public Async Function SubmitsAsksTheRemoteServiceAndChecksForUpdates() As Task
-        Dim request As HomeworkRequest = HomeworkRequest.oz("hw2", "ex1", "exam", "Title", New Text.StringBuilder("P(a)"), "P(a) ∧ Q(a)")
+        Dim request As HomeworkRequest = HomeworkRequest.Create("hw2", "ex1", "exam", "Title", New Text.StringBuilder("P(a)"), "P(a) ∧ Q(a)")
         Assert.IsType(Of ExamRequest)(request)
-        Dim receipt As String = Await ItemRules.pv(request, "P(a)", ItemRules.ItemState.Open, "key", "machine")
+        Dim receipt As String = Await ItemRules.SubmitAsync(request, "P(a)", ItemRules.ItemState.Open, "key", "machine")
         Assert.Contains("hw2", receipt)
         Assert.Contains("accepted", receipt)
-        Assert.DoesNotContain("accepted", Await ItemRules.pv(request, "P(a)", ItemRules.ItemState.Closed, "key", "machine"))
-        Assert.Equal("No counterexample found for: ¬({P(a) ∧ Q(a)}↔{Q(a) ∧ P(a)})", Await New RemoteService().oa({"¬({P(a) ∧ Q(a)}↔{Q(a) ∧ P(a)})"}))
-        Assert.Equal("A counterexample exists for: ¬({P(a)}↔{P(b)})", Await New RemoteService().oa({"¬({P(a)}↔{P(b)})"}))
+        Assert.DoesNotContain("accepted", Await ItemRules.SubmitAsync(request, "P(a)", ItemRules.ItemState.Closed, "key", "machine"))
+        Assert.Equal("No counterexample found for: ¬({P(a) ∧ Q(a)}↔{Q(a) ∧ P(a)})", Await New RemoteService().SendAsync({"¬({P(a) ∧ Q(a)}↔{Q(a) ∧ P(a)})"}))
+        Assert.Equal("A counterexample exists for: ¬({P(a)}↔{P(b)})", Await New RemoteService().SendAsync({"¬({P(a)}↔{P(b)})"}))
         Assert.Equal(UpdateSettings.CheckResult.UpToDate, Await UpdateSettings.CheckForUpdateAsync())
         Assert.False(UpdateSettings.IsUpdateRequired)
     End Function
