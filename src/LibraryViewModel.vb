@@ -110,9 +110,9 @@ Public Class LibraryViewModel
     End Sub
     Public Sub CommitItems(e As PaletteNode())
         Try
-            Me.Library.Z(e)
+            Me.Library.CloseBranch(e)
             Me.PostMessage(New Object() {ViewState.Saved})
-            ' The notice is shown only after Z succeeded and Saved was posted.
+            ' The notice is shown only after CloseBranch succeeded and Saved was posted.
             If Me.Library.IsRootExtended Then MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText116()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Catch ex As Exception
             Me.ShowError(ex)
@@ -279,7 +279,7 @@ Public Class LibraryViewModel
 
         Dim ad As Exception = Nothing
         Try
-            Me.Library.ao(ac.Answer)
+            Me.Library.SplitBranch(ac.Answer)
         Catch ex As Exception
             ad = ex
         End Try
@@ -417,14 +417,14 @@ Public Class LibraryViewModel
                     Await Me.ValidateItemsAsync(CType(e(0), CheckItem), Nothing)
                 Case 2
                     If Not PaletteEditor.IsCheckItem(e(0)) Then
-                        Throw New ApplicationException(Me.Library._errorNameTakenMessage)
+                        Throw New ApplicationException(Me.Library._errorNotBothCheckItemsMessage)
                     End If
                     If Not PaletteEditor.IsCheckItem(e(1)) Then
-                        Throw New ApplicationException(Me.Library._errorNameTakenMessage)
+                        Throw New ApplicationException(Me.Library._errorNotBothCheckItemsMessage)
                     End If
                     Await Me.ValidateItemsAsync(CType(e(0), CheckItem), CType(e(1), CheckItem))
                 Case Else
-                    Throw New ApplicationException(Me.Library._errorNameRequiredMessage)
+                    Throw New ApplicationException(Me.Library._errorMoreThanTwoItemsMessage)
             End Select
         Catch ex As Exception
             Me.ShowError(ex)
@@ -550,8 +550,8 @@ ohe:
             Try
                 ' Only CheckItem and LabelItem nodes are removed. Any other node type changes
                 ' nothing but still posts Ready.
-                If TypeOf item Is CheckItem Then Me.Library.aq(CType(item, CheckItem))
-                If TypeOf item Is LabelItem Then Me.Library.aq(CType(item, LabelItem))
+                If TypeOf item Is CheckItem Then Me.Library.RemoveItem(item)
+                If TypeOf item Is LabelItem Then Me.Library.RemoveItem(item)
                 Me.PostMessage(New Object() {ViewState.Ready})
             Catch ex As Exception
                 MessageNotifier.Show(Me.Context, ex.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)

@@ -1,10 +1,10 @@
 Partial Public Class PaletteEditor
 
     Public Sub New()
-        _errorMessage1 = "Select exactly two formulas to close a branch."
+        _errorNotTwoItemsMessage = "Select exactly two formulas to close a branch."
         _errorNotLabelItemMessage = "Select a branch."
-        _errorMessage3 = "The two formulas are not the negation of each other."
-        _errorMessage4 = "The root of the proof cannot be removed."
+        _errorNotComplementaryMessage = "The two formulas are not the negation of each other."
+        _errorRemoveRootMessage = "The root of the proof cannot be removed."
         _errorNotCheckItemMessage = "Select a numbered formula."
         _errorNotInGroupMessage = "The formula does not lie on the current branch."
         _errorGroupExtendedMessage = "The current branch is closed."
@@ -16,8 +16,8 @@ Partial Public Class PaletteEditor
         _errorInvalidNameMessage = "That is not a valid name."
         _errorDuplicateNameMessage = "That name is already used on this branch."
         _errorInvalidExpressionMessage = "Invalid term: "
-        _errorNameRequiredMessage = "Select at most two formulas."
-        _errorNameTakenMessage = "Both selected items must be numbered formulas."
+        _errorMoreThanTwoItemsMessage = "Select at most two formulas."
+        _errorNotBothCheckItemsMessage = "Both selected items must be numbered formulas."
         _errorEmptyFormulaMessage = "Enter a formula."
         _errorUnsupportedSymbolMessage = "The inequality sign is not supported in a proof."
     End Sub
@@ -61,14 +61,14 @@ Partial Public Class PaletteEditor
     ''' Closes the current branch on two complementary formulas. The root is closed once every
     ''' branch is.
     ''' </summary>
-    Public Sub Z(ByVal ParamArray items As IPaletteItem())
-        If items.Length <> 2 Then Throw New ApplicationException(_errorMessage1)
+    Public Sub CloseBranch(ByVal ParamArray items As IPaletteItem())
+        If items.Length <> 2 Then Throw New ApplicationException(_errorNotTwoItemsMessage)
         For Each item As IPaletteItem In items
             If Not IsCheckItem(item) Then Throw New ApplicationException(_errorNotCheckItemMessage)
             If Not IsInGroup(item, Group) Then Throw New ApplicationException(_errorNotInGroupMessage)
         Next
         If Not ExpressionUtil.AreComplementary(DirectCast(items(0), CheckItem).Name, DirectCast(items(1), CheckItem).Name) Then
-            Throw New ApplicationException(_errorMessage3)
+            Throw New ApplicationException(_errorNotComplementaryMessage)
         End If
         CreateItem(String.Empty, New LispDialect(), items)
         Group.IsExtended = True
@@ -83,7 +83,7 @@ Partial Public Class PaletteEditor
     ''' Splits the current group into two branches, the first holding the text and the second its
     ''' negation, and makes the first the group.
     ''' </summary>
-    Public Sub ao(ByVal text As String)
+    Public Sub SplitBranch(ByVal text As String)
         Dim parent As LabelItem = Group
         Dim first As New LabelItem(parent.Text & TextTable.ReadText022()) With {.IsEnabled = True}
         Dim second As New LabelItem(parent.Text & TextTable.ReadText023()) With {.IsEnabled = True}
@@ -98,9 +98,9 @@ Partial Public Class PaletteEditor
     End Sub
 
     ''' <summary>Removes a formula or a branch and renumbers.</summary>
-    Public Sub aq(ByVal item As PaletteNode)
+    Public Sub RemoveItem(ByVal item As PaletteNode)
         Dim parent As LabelItem = TryCast(item.GetParent(), LabelItem)
-        If parent Is Nothing Then Throw New ApplicationException(_errorMessage4)
+        If parent Is Nothing Then Throw New ApplicationException(_errorRemoveRootMessage)
         parent.RemoveChild(item)
         If TypeOf item Is CheckItem AndAlso TypeOf DirectCast(item, CheckItem).Operator Is LispDialect Then
             parent.IsExtended = False

@@ -10,10 +10,10 @@ Partial Public Class PaletteEditor
     Private _root As LabelItem
     Private _group As LabelItem
     Private _requirements As RequirementSet
-    Private ReadOnly _errorMessage1 As String
+    Private ReadOnly _errorNotTwoItemsMessage As String
     Private ReadOnly _errorNotLabelItemMessage As String
-    Private ReadOnly _errorMessage3 As String
-    Private ReadOnly _errorMessage4 As String
+    Private ReadOnly _errorNotComplementaryMessage As String
+    Private ReadOnly _errorRemoveRootMessage As String
     Friend ReadOnly _errorNotCheckItemMessage As String
     Private ReadOnly _errorNotInGroupMessage As String
     Private ReadOnly _errorMessage7 As String
@@ -29,8 +29,8 @@ Partial Public Class PaletteEditor
     Private ReadOnly _errorDuplicateNameMessage As String
     Private ReadOnly _errorInvalidExpressionMessage As String
     Private ReadOnly _errorMessage19 As String
-    Friend ReadOnly _errorNameRequiredMessage As String
-    Friend ReadOnly _errorNameTakenMessage As String
+    Friend ReadOnly _errorMoreThanTwoItemsMessage As String
+    Friend ReadOnly _errorNotBothCheckItemsMessage As String
     Private ReadOnly _errorEmptyFormulaMessage As String
     Private ReadOnly _errorUnsupportedSymbolMessage As String
 
