@@ -165,7 +165,7 @@ Public Class LibraryViewModel
 
 #Region "Bit"
     Public Sub ReloadView()
-        ViewModelBase.RaiseShowViewRequested2(Of MainPanel)()
+        ViewModelBase.RaiseShowViewRequested(Of MainPanel)()
     End Sub
     ''' <summary>
     ''' Flips the stored setting; no state message is posted.

@@ -268,7 +268,7 @@ Public Class MainPanel
 
     Public Sub ShowLogPanel()
 
-        ViewModelBase.RaiseShowViewRequested2(Of LibraryViewModel)()
+        ViewModelBase.RaiseShowViewRequested(Of LibraryViewModel)()
 
     End Sub
 
@@ -276,15 +276,15 @@ Public Class MainPanel
         ' ExecuteCommand runs only when no LocalWorkspace instance exists yet, and always before
         ' the view is requested.
         If (ViewModelBase.GetInstance(Of LocalWorkspace)() Is Nothing) Then ExecuteCommand(SlotKind.Unset, Nothing)
-        ViewModelBase.RaiseShowViewRequested2(Of LocalWorkspace)()
+        ViewModelBase.RaiseShowViewRequested(Of LocalWorkspace)()
     End Sub
 
     Public Sub ShowSearchPanel()
-        ViewModelBase.RaiseShowViewRequested2(Of TupleEditorViewModel)()
+        ViewModelBase.RaiseShowViewRequested(Of TupleEditorViewModel)()
     End Sub
 
     Public Sub ShowHistoryPanel()
-        ViewModelBase.RaiseShowViewRequested2(Of InteractiveSession)()
+        ViewModelBase.RaiseShowViewRequested(Of InteractiveSession)()
     End Sub
 
     Public Function GetReportName(ByVal auxFilelistInput As ReportKind) As String

@@ -649,7 +649,7 @@ Public Class ProblemBrowser
 
 
     Public Sub ResetNavigation()
-        ViewModelBase.RaiseShowViewRequested2(Of MainPanel)()
+        ViewModelBase.RaiseShowViewRequested(Of MainPanel)()
     End Sub
 
     ''' <summary>Arrête les chargements et les envois en cours.</summary>
@@ -872,7 +872,7 @@ Public Class ProblemBrowser
             Me.IsSending = False
             ' The workspace view is requested before its instance is looked up. If no instance
             ' exists, the answer is dropped.
-            ViewModelBase.RaiseShowViewRequested2(Of LocalWorkspace)()
+            ViewModelBase.RaiseShowViewRequested(Of LocalWorkspace)()
             Dim tph As LocalWorkspace = ViewModelBase.GetInstance(Of LocalWorkspace)()
             Dim caption As String = TextTable.DecodeAt24580Len218()
             If tph IsNot Nothing Then tph.ShowNotes(answer, caption, Nothing, True, False)

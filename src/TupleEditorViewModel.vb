@@ -309,7 +309,7 @@ Public Class TupleEditorViewModel
         End Try
     End Sub
     Public Sub OpenConfig()
-        RaiseShowViewRequested2(Of InteractiveSession)()
+        RaiseShowViewRequested(Of InteractiveSession)()
     End Sub
     Public Enum ResetMode As Integer
         [Default]

@@ -55,7 +55,7 @@ Public MustInherit Class ViewModelBase
         RaiseEvent ShowViewRequested(Me, New EventArgs())
     End Sub
 
-    Public Shared Sub RaiseShowViewRequested2(Of T As ViewModelBase)()
+    Public Shared Sub RaiseShowViewRequested(Of T As ViewModelBase)()
         ' The sender is the Type object, not an instance. Calls made for the base type itself are
         ' ignored.
         If GetType(T) IsNot GetType(ViewModelBase) Then RaiseEvent ShowViewRequested(GetType(T), New EventArgs())

@@ -38,7 +38,7 @@ Public Class MainWindow
         AddCommand("Tuples", AddressOf model.ShowSearchPanel)
         AddCommand("Session", AddressOf model.ShowHistoryPanel)
         AddCommand("Palette", AddressOf model.ShowLogPanel)
-        AddCommand("Homework", AddressOf ViewModelBase.RaiseShowViewRequested2(Of ProblemBrowser))
+        AddCommand("Homework", AddressOf ViewModelBase.RaiseShowViewRequested(Of ProblemBrowser))
         AddCommand("Activation", AddressOf ActivateAsync)
         AddOption("Statistics", Function() UpdateSettings.TrackStatistics, Sub(v) UpdateSettings.TrackStatistics = v)
         AddOption("ASCII", Function() UpdateSettings.AllowPrerelease, Sub(v) UpdateSettings.AllowPrerelease = v)
