@@ -110,19 +110,19 @@ Public Class ApplicationContext
     End Sub
 
     ''' <summary>
-    ''' A small modal input window: Title is the prompt, Message the window title, Details the
-    ''' answer it opens with, Timeout the index in that answer to select.
+    ''' A small modal input window: the prompt, the answer it opens with (Details) and the index
+    ''' in that answer to select.
     ''' </summary>
     Private Sub OnDialogDisplayRequested(ByVal sender As Object, ByVal request As DialogRequest)
-        Using window As New Form With {.Text = request.Message, .Width = 560, .Height = 200, .FormBorderStyle = FormBorderStyle.FixedDialog, .StartPosition = FormStartPosition.CenterParent, .MinimizeBox = False, .MaximizeBox = False}
-            Dim prompt As New Label With {.Text = request.Title, .Left = 10, .Top = 10, .Width = 530, .Height = 60}
+        Using window As New Form With {.Text = request.Caption, .Width = 560, .Height = 200, .FormBorderStyle = FormBorderStyle.FixedDialog, .StartPosition = FormStartPosition.CenterParent, .MinimizeBox = False, .MaximizeBox = False}
+            Dim prompt As New Label With {.Text = request.Prompt, .Left = 10, .Top = 10, .Width = 530, .Height = 60}
             Dim answer As New TextBox With {.Text = request.Details, .Left = 10, .Top = 75, .Width = 530}
             Dim accept As New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Left = 360, .Top = 110}
             Dim decline As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Left = 450, .Top = 110}
             window.Controls.AddRange(New Control() {prompt, answer, accept, decline})
             window.AcceptButton = accept
             window.CancelButton = decline
-            If request.Timeout.HasValue Then answer.Select(Math.Min(request.Timeout.Value, answer.TextLength), 1)
+            If request.SelectionIndex.HasValue Then answer.Select(Math.Min(request.SelectionIndex.Value, answer.TextLength), 1)
             If window.ShowDialog(MainForm) = DialogResult.OK Then
                 request.Result.Answer = answer.Text
                 request.Result.Choice = DialogRequest.DialogChoice.Accept

@@ -67,7 +67,7 @@ Public Class PaletteTests
         ' A name taken on the branch is refused and asked again.
         Harness.Start("b", Nothing)
         Await Palette.DeleteItemsAsync({Item(4)})
-        Assert.Equal(TextTable.DecodeAt20878Len54(), Harness.Dialogs.Last().Message)
+        Assert.Equal(TextTable.DecodeAt20878Len54(), Harness.Dialogs.Last().Caption)
         Assert.Equal(2, Harness.Dialogs.Count)
     End Function
 
