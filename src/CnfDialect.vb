@@ -6,13 +6,13 @@ Public Class CnfDialect
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Return CStr(TextTable.ReadText020())
+            Return TextTable.ReadText020()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Return CStr(TextTable.ReadText019())
+            Return TextTable.ReadText019()
         End Get
     End Property
 

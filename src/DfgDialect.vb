@@ -6,13 +6,13 @@ Public Class DfgDialect
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Return CStr(TextTable.ReadText016())
+            Return TextTable.ReadText016()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Return CStr(TextTable.ReadText015())
+            Return TextTable.ReadText015()
         End Get
     End Property
 

@@ -51,7 +51,7 @@ Public MustInherit Class Dialect
                 Return New DeductionValidator
 
             Case Else
-                Throw New ParseException(CStr(TextTable.ReadText021()))
+                Throw New ParseException(TextTable.ReadText021())
 
         End Select
 

@@ -3,13 +3,13 @@ Public Class DirectDialect
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Return CStr(TextTable.ReadText014())
+            Return TextTable.ReadText014()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Return CStr(TextTable.ReadText013())
+            Return TextTable.ReadText013()
         End Get
     End Property
 
@@ -41,7 +41,7 @@ Public Class DirectDialect
                 ' The negated form must have a universal directly under the negation. Otherwise it
                 ' fails with the same message as a wrong main operator.
                 If ExpressionUtil.MainOperator(body) <> LogicSymbols.UniversalQuantifier() Then
-                    Throw New UnsatisfiedConstraintException(CStr(TextTable.ReadText011()))
+                    Throw New UnsatisfiedConstraintException(TextTable.ReadText011())
                 End If
 
                 variable = ExpressionUtil.LeftOperand(body)
@@ -51,7 +51,7 @@ Public Class DirectDialect
                 body = ExpressionUtil.WrapInGroup(body, 3)
 
             Case Else
-                Throw New UnsatisfiedConstraintException(CStr(TextTable.ReadText011()))
+                Throw New UnsatisfiedConstraintException(TextTable.ReadText011())
 
         End Select
 
@@ -62,7 +62,7 @@ Public Class DirectDialect
         If term <> String.Empty Then
 
             If Not ExpressionUtil.IsValidIdentifier(term) Then
-                Throw New ConstraintViolationException(CStr(TextTable.ReadText012()))
+                Throw New ConstraintViolationException(TextTable.ReadText012())
             End If
 
             requirements.RemoveRequirement(term)

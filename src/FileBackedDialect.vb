@@ -6,13 +6,13 @@ Public Class FileBackedDialect
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Return CStr(TextTable.ReadText010())
+            Return TextTable.ReadText010()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Return CStr(TextTable.ReadText009())
+            Return TextTable.ReadText009()
         End Get
     End Property
 
@@ -42,7 +42,7 @@ Public Class FileBackedDialect
                 body = ExpressionUtil.StripOuterGroups(body)
 
                 If ExpressionUtil.MainOperator(body) <> LogicSymbols.ExistentialQuantifier() Then
-                    Throw New UnsatisfiedConstraintException(CStr(TextTable.ReadText007()))
+                    Throw New UnsatisfiedConstraintException(TextTable.ReadText007())
                 End If
 
                 variable = ExpressionUtil.LeftOperand(body)
@@ -51,7 +51,7 @@ Public Class FileBackedDialect
                 body = ExpressionUtil.WrapInGroup(body, 3)
 
             Case Else
-                Throw New UnsatisfiedConstraintException(CStr(TextTable.ReadText007()))
+                Throw New UnsatisfiedConstraintException(TextTable.ReadText007())
 
         End Select
 
@@ -65,7 +65,7 @@ Public Class FileBackedDialect
             Catch ex As Exception
                 ' Any validation failure is rethrown as ConstraintViolationException with the
                 ' original message appended, so callers handle one type.
-                Throw New ConstraintViolationException(CStr(TextTable.ReadText008()) & ex.Message)
+                Throw New ConstraintViolationException(TextTable.ReadText008() & ex.Message)
             End Try
 
             requirements.RemoveRequirement(term)

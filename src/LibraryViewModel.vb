@@ -7,10 +7,10 @@ Public Class LibraryViewModel
 #End Region
 
 #Region "Propiedades"
-    Private _title As String = CStr(TextTable.ReadText117())
+    Private _title As String = TextTable.ReadText117()
     Private _displayMode As Status.DisplayMode = Status.DisplayMode.ClassicPlayer
     Private _subtitle As String = Nothing
-    Private _statusText As String = CStr(TextTable.ReadText118())
+    Private _statusText As String = TextTable.ReadText118()
 
     Public Property Title As String
         Get
@@ -18,7 +18,7 @@ Public Class LibraryViewModel
         End Get
         Set(value As String)
             _title = value
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText103()))
+            Me.RaisePropertyChanged(TextTable.ReadText103())
         End Set
     End Property
     Public Property DisplayMode As Status.DisplayMode
@@ -27,7 +27,7 @@ Public Class LibraryViewModel
         End Get
         Set(value As Status.DisplayMode)
             _displayMode = value
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText102()))
+            Me.RaisePropertyChanged(TextTable.ReadText102())
         End Set
     End Property
     Public Property Subtitle As String
@@ -36,7 +36,7 @@ Public Class LibraryViewModel
         End Get
         Set(value As String)
             _subtitle = value
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText119()))
+            Me.RaisePropertyChanged(TextTable.ReadText119())
         End Set
     End Property
     Public Property StatusText As String
@@ -45,7 +45,7 @@ Public Class LibraryViewModel
         End Get
         Set(value As String)
             _statusText = value
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText101()))
+            Me.RaisePropertyChanged(TextTable.ReadText101())
         End Set
     End Property
     ''' <summary>
@@ -84,7 +84,7 @@ Public Class LibraryViewModel
         ' Updated covers later changes, and this line sets the text when the client is already
         ' resolved at construction. If it isn't resolved, the initial field text stays until
         ' Updated fires.
-        If ActivationClient.IsResolved Then Me.StatusText = CStr(TextTable.ReadText114()) + ActivationClient.ActivationKey
+        If ActivationClient.IsResolved Then Me.StatusText = TextTable.ReadText114() + ActivationClient.ActivationKey
     End Sub
 #End Region
 
@@ -113,7 +113,7 @@ Public Class LibraryViewModel
             Me.Library.CloseBranch(e)
             Me.PostMessage(New Object() {ViewState.Saved})
             ' The notice is shown only after CloseBranch succeeded and Saved was posted.
-            If Me.Library.IsRootExtended Then MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText116()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+            If Me.Library.IsRootExtended Then MessageNotifier.Show(Me.Context, TextTable.ReadText116(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
@@ -151,13 +151,13 @@ Public Class LibraryViewModel
             ' Only error-code failures get a prefix and suffix around the message. Constraint
             ' and application errors show the message as it is, and any other exception gets a
             ' generic prefix.
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt25400Len28()) + e.Message + CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt25400Len28() + e.Message + TextTable.DecodeAt42Len2(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         ElseIf TypeOf e Is ConstraintViolationException Then
-            MessageNotifier.Show(Me.Context, e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, e.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         ElseIf TypeOf e Is ApplicationException Then
-            MessageNotifier.Show(Me.Context, e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, e.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         Else
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + e.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + e.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End If
         Me.PostMessage(New Object() {ViewState.Unknown})
     End Sub
@@ -181,9 +181,9 @@ Public Class LibraryViewModel
     End Sub
     Private Sub UpdateStatusText()
         If ActivationClient.IsResolved Then
-            Me.StatusText = CStr(TextTable.ReadText114()) + ActivationClient.ActivationKey
+            Me.StatusText = TextTable.ReadText114() + ActivationClient.ActivationKey
         Else
-            Me.StatusText = CStr(TextTable.ReadText115())
+            Me.StatusText = TextTable.ReadText115()
         End If
     End Sub
 #End Region
@@ -192,17 +192,17 @@ Public Class LibraryViewModel
     Public Async Function RunChecksAsync() As Task
         ' Because of OrElse, confirmation is asked only when the library is not initialized.
         ' Any answer other than Yes posts Unknown.
-        If Me.Library.IsInitialized OrElse (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt17208Len132()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
-            Dim comentario As String = LogicSymbols.UniversalQuantifier() & CStr(TextTable.DecodeAt6928Len30()) & LogicSymbols.StrictImplication() & CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.ExistentialQuantifier() & CStr(TextTable.DecodeAt1812Len30()) & LogicSymbols.Conjunction() & CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Negation() & CStr(TextTable.DecodeAt820Len106())
+        If Me.Library.IsInitialized OrElse (Await MessageNotifier.ShowAsync(Me.Context, TextTable.DecodeAt17208Len132(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
+            Dim comentario As String = LogicSymbols.UniversalQuantifier() & TextTable.DecodeAt6928Len30() & LogicSymbols.StrictImplication() & TextTable.DecodeAt6Len2() & LogicSymbols.ExistentialQuantifier() & TextTable.DecodeAt1812Len30() & LogicSymbols.Conjunction() & TextTable.DecodeAt6Len2() & LogicSymbols.Negation() & TextTable.DecodeAt820Len106()
             If Not UpdateSettings.NotifyOnUpdate Then
-                comentario = String.Format(CStr(TextTable.DecodeAt3986Len208()), LogicSymbols.UniversalQuantifier(), LogicSymbols.StrictImplication(), LogicSymbols.ExistentialQuantifier(), LogicSymbols.Conjunction(), LogicSymbols.Negation())
+                comentario = String.Format(TextTable.DecodeAt3986Len208(), LogicSymbols.UniversalQuantifier(), LogicSymbols.StrictImplication(), LogicSymbols.ExistentialQuantifier(), LogicSymbols.Conjunction(), LogicSymbols.Negation())
             End If
             ' This runs after the template choice, so the strict-to-plain symbol swap applies
             ' to either version of the text.
             If Not UpdateSettings.AutoCheckEnabled Then
                 comentario = comentario.Replace(LogicSymbols.StrictImplication(), LogicSymbols.Implication()).Replace(LogicSymbols.StrictEquivalence(), LogicSymbols.Equivalence())
             End If
-            Await Me.RunChecksAsync(CStr(TextTable.DecodeAt37206Len152()), comentario, Nothing)
+            Await Me.RunChecksAsync(TextTable.DecodeAt37206Len152(), comentario, Nothing)
         Else
             Me.PostMessage(New Object() {ViewState.Unknown})
         End If
@@ -214,7 +214,7 @@ Public Class LibraryViewModel
     ''' handed to the dialog, and only ErrorCodeException supplies it.
     ''' </summary>
     Private Async Function RunChecksAsync(e As String, Optional aa As String = "", Optional ab As Integer? = Nothing) As Task
-        Dim ac = Await DialogRequest.RequestAsync(Me.Context, e, CStr(TextTable.DecodeAt34246Len24()), aa, ab)
+        Dim ac = Await DialogRequest.RequestAsync(Me.Context, e, TextTable.DecodeAt34246Len24(), aa, ab)
         If ac.Choice <> DialogRequest.DialogChoice.Accept Then
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
@@ -230,8 +230,8 @@ Public Class LibraryViewModel
         ' On success, Ready is posted before the title, subtitle and display mode change.
         If ad Is Nothing Then
             Me.PostMessage(New Object() {ViewState.Ready})
-            Me.Title = CStr(TextTable.DecodeAt33582Len84())
-            Me.Subtitle = CStr(TextTable.DecodeAt31538Len230())
+            Me.Title = TextTable.DecodeAt33582Len84()
+            Me.Subtitle = TextTable.DecodeAt31538Len230()
             Me.DisplayMode = Status.DisplayMode.ClassicPlayer
             Return
         End If
@@ -242,13 +242,13 @@ Public Class LibraryViewModel
             Case GetType(NotSupportedException)
                 Await Me.RunChecksAsync(ad.Message, ac.Answer, Nothing)
             Case GetType(ErrorCodeException)
-                Await Me.RunChecksAsync(CStr(TextTable.DecodeAt42840Len28()) + ad.Message + CStr(TextTable.DecodeAt16576Len24()), ac.Answer, DirectCast(ad, ErrorCodeException).ErrorCode)
+                Await Me.RunChecksAsync(TextTable.DecodeAt42840Len28() + ad.Message + TextTable.DecodeAt16576Len24(), ac.Answer, DirectCast(ad, ErrorCodeException).ErrorCode)
             Case GetType(InvalidRequirementException)
-                Await Me.RunChecksAsync(CStr(TextTable.DecodeAt9234Len34()) + ad.Message + CStr(TextTable.DecodeAt16578Len22()), ac.Answer, Nothing)
+                Await Me.RunChecksAsync(TextTable.DecodeAt9234Len34() + ad.Message + TextTable.DecodeAt16578Len22(), ac.Answer, Nothing)
             Case GetType(RequirementEvaluationException)
-                Await Me.RunChecksAsync(CStr(TextTable.DecodeAt25160Len64()) + ad.Message + CStr(TextTable.DecodeAt16578Len22()), ac.Answer, Nothing)
+                Await Me.RunChecksAsync(TextTable.DecodeAt25160Len64() + ad.Message + TextTable.DecodeAt16578Len22(), ac.Answer, Nothing)
             Case Else
-                MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + ad.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + ad.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
         End Select
     End Function
@@ -257,7 +257,7 @@ Public Class LibraryViewModel
             ' Import is refused while the group is extended. The exception goes through
             ' ShowError like any other failure.
             If Me.Library.IsGroupExtended Then
-                Throw New ApplicationException(CStr(TextTable.DecodeAt36862Len136()))
+                Throw New ApplicationException(TextTable.DecodeAt36862Len136())
             End If
             Await Me.ImportItemsAsync(Me.Library.ValidateCheckItem(e).Name)
         Catch ex As Exception
@@ -270,8 +270,8 @@ Public Class LibraryViewModel
     ''' with the item's name filled in.
     ''' </summary>
     Private Async Function ImportItemsAsync(e As String, Optional aa As String = vbNullString, Optional ab As Integer? = Nothing) As Task
-        If aa Is Nothing Then aa = CStr(TextTable.DecodeAt23662Len90())
-        Dim ac = Await DialogRequest.RequestAsync(Me.Context, aa, CStr(TextTable.DecodeAt21800Len32()), e, ab)
+        If aa Is Nothing Then aa = TextTable.DecodeAt23662Len90()
+        Dim ac = Await DialogRequest.RequestAsync(Me.Context, aa, TextTable.DecodeAt21800Len32(), e, ab)
         If ac.Choice <> DialogRequest.DialogChoice.Accept Then
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
@@ -293,13 +293,13 @@ Public Class LibraryViewModel
             Case GetType(NotSupportedException)
                 Await Me.ImportItemsAsync(ac.Answer, ad.Message, Nothing)
             Case GetType(ErrorCodeException)
-                Await Me.ImportItemsAsync(ac.Answer, CStr(TextTable.DecodeAt25400Len28()) + ad.Message + CStr(TextTable.DecodeAt16576Len24()), DirectCast(ad, ErrorCodeException).ErrorCode)
+                Await Me.ImportItemsAsync(ac.Answer, TextTable.DecodeAt25400Len28() + ad.Message + TextTable.DecodeAt16576Len24(), DirectCast(ad, ErrorCodeException).ErrorCode)
             Case GetType(InvalidRequirementException)
-                Await Me.ImportItemsAsync(ac.Answer, CStr(TextTable.DecodeAt9234Len34()) + ad.Message + CStr(TextTable.DecodeAt16578Len22()), Nothing)
+                Await Me.ImportItemsAsync(ac.Answer, TextTable.DecodeAt9234Len34() + ad.Message + TextTable.DecodeAt16578Len22(), Nothing)
             Case GetType(RequirementEvaluationException)
-                Await Me.ImportItemsAsync(ac.Answer, CStr(TextTable.DecodeAt9234Len34()) + ad.Message + CStr(TextTable.DecodeAt16578Len22()), Nothing)
+                Await Me.ImportItemsAsync(ac.Answer, TextTable.DecodeAt9234Len34() + ad.Message + TextTable.DecodeAt16578Len22(), Nothing)
             Case Else
-                MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) + ad.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + ad.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
         End Select
     End Function
@@ -321,7 +321,7 @@ Public Class LibraryViewModel
             If aa Is Nothing Then
                 Me.Library.AddNamed(e, String.Empty)
             Else
-                ad = Await DialogRequest.RequestAsync(Me.Context, aa, CStr(TextTable.DecodeAt20878Len54()), ab, Nothing)
+                ad = Await DialogRequest.RequestAsync(Me.Context, aa, TextTable.DecodeAt20878Len54(), ab, Nothing)
                 If ad.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
@@ -339,15 +339,15 @@ Public Class LibraryViewModel
                 Case GetType(UnitException)
                     ' A UnitException retries with a fixed prompt and an empty prefill. The
                     ' prompt is not Nothing, so the next call shows the dialog.
-                    Await Me.DeleteItemsAsync(e, CStr(TextTable.DecodeAt19622Len130()), "", Nothing)
+                    Await Me.DeleteItemsAsync(e, TextTable.DecodeAt19622Len130(), "", Nothing)
                 Case GetType(InvalidRequirementException)
                     ' ad is still Nothing after the silent first attempt, so the retry prefill
                     ' falls back to an empty string.
-                    Await Me.DeleteItemsAsync(e, CStr(TextTable.DecodeAt9234Len34()) + ae.Message + CStr(TextTable.DecodeAt16578Len22()), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.DeleteItemsAsync(e, TextTable.DecodeAt9234Len34() + ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
                 Case GetType(RequirementEvaluationException)
-                    Await Me.DeleteItemsAsync(e, CStr(TextTable.DecodeAt16480Len120()), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.DeleteItemsAsync(e, TextTable.DecodeAt16480Len120(), If(ad?.Answer, String.Empty), Nothing)
                 Case GetType(ConstraintViolationException)
-                    Await Me.DeleteItemsAsync(e, ae.Message + CStr(TextTable.DecodeAt16578Len22()), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.DeleteItemsAsync(e, ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
                 Case Else
                     Me.ShowError(ae)
             End Select
@@ -371,7 +371,7 @@ Public Class LibraryViewModel
             If aa Is Nothing Then
                 Me.Library.AddReferenced(e, String.Empty)
             Else
-                ad = Await DialogRequest.RequestAsync(Me.Context, aa, CStr(TextTable.DecodeAt13756Len50()), ab, ac)
+                ad = Await DialogRequest.RequestAsync(Me.Context, aa, TextTable.DecodeAt13756Len50(), ab, ac)
                 If ad.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
@@ -387,15 +387,15 @@ Public Class LibraryViewModel
         Else
             Select Case ae.GetType
                 Case GetType(UnitException)
-                    Await Me.ProcessItemsAsync(e, CStr(TextTable.DecodeAt12654Len84()), "", Nothing)
+                    Await Me.ProcessItemsAsync(e, TextTable.DecodeAt12654Len84(), "", Nothing)
                 Case GetType(ErrorCodeException)
-                    Await Me.ProcessItemsAsync(e, ae.Message + CStr(TextTable.DecodeAt16576Len24()), If(ad?.Answer, String.Empty), DirectCast(ae, ErrorCodeException).ErrorCode)
+                    Await Me.ProcessItemsAsync(e, ae.Message + TextTable.DecodeAt16576Len24(), If(ad?.Answer, String.Empty), DirectCast(ae, ErrorCodeException).ErrorCode)
                 Case GetType(InvalidRequirementException)
-                    Await Me.ProcessItemsAsync(e, CStr(TextTable.DecodeAt9234Len34()) + ae.Message + CStr(TextTable.DecodeAt16578Len22()), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.ProcessItemsAsync(e, TextTable.DecodeAt9234Len34() + ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
                 Case GetType(RequirementEvaluationException)
-                    Await Me.ProcessItemsAsync(e, CStr(TextTable.DecodeAt10272Len58()) + ae.Message + CStr(TextTable.DecodeAt16578Len22()), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.ProcessItemsAsync(e, TextTable.DecodeAt10272Len58() + ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
                 Case GetType(ConstraintViolationException)
-                    Await Me.ProcessItemsAsync(e, ae.Message + CStr(TextTable.DecodeAt16578Len22()), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.ProcessItemsAsync(e, ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
                 Case Else
                     Me.ShowError(ae)
             End Select
@@ -441,7 +441,7 @@ Public Class LibraryViewModel
             If ab Is Nothing Then
                 Me.Library.AddBinary(e, aa, String.Empty)
             Else
-                ae = Await DialogRequest.RequestAsync(Me.Context, ab, CStr(TextTable.DecodeAt9062Len26()), ac, ad)
+                ae = Await DialogRequest.RequestAsync(Me.Context, ab, TextTable.DecodeAt9062Len26(), ac, ad)
                 If ae.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
@@ -464,15 +464,15 @@ Public Class LibraryViewModel
                     ' after outer groups are stripped. For example, if only e's main operator
                     ' is '=', aa.Name is offered. When both are '=', the prefill stays empty.
                     If e Is Nothing AndAlso aa Is Nothing Then
-                        strA = CStr(TextTable.DecodeAt8392Len170())
+                        strA = TextTable.DecodeAt8392Len170()
                     ElseIf e IsNot Nothing And aa Is Nothing Then
-                        strA = CStr(TextTable.DecodeAt5056Len150())
+                        strA = TextTable.DecodeAt5056Len150()
                         strB = e.Name
                     ElseIf e Is Nothing And aa IsNot Nothing Then
-                        strA = CStr(TextTable.DecodeAt5056Len150())
+                        strA = TextTable.DecodeAt5056Len150()
                         strB = aa.Name
                     Else
-                        strA = CStr(TextTable.DecodeAt1356Len152())
+                        strA = TextTable.DecodeAt1356Len152()
                         If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(e.Name)) = "="c Then
                             strB = aa.Name
                         End If
@@ -488,22 +488,22 @@ Public Class LibraryViewModel
                 Case GetType(NotSupportedException)
                     Await Me.ValidateItemsAsync(e, aa, af.Message, If(ae?.Answer, String.Empty), Nothing)
                 Case GetType(ErrorCodeException)
-                    Await Me.ValidateItemsAsync(e, aa, CStr(TextTable.DecodeAt25400Len28()) + af.Message + CStr(TextTable.DecodeAt16576Len24()), If(ae?.Answer, String.Empty), DirectCast(af, ErrorCodeException).ErrorCode)
+                    Await Me.ValidateItemsAsync(e, aa, TextTable.DecodeAt25400Len28() + af.Message + TextTable.DecodeAt16576Len24(), If(ae?.Answer, String.Empty), DirectCast(af, ErrorCodeException).ErrorCode)
                 Case GetType(InvalidRequirementException)
-                    Await Me.ValidateItemsAsync(e, aa, CStr(TextTable.DecodeAt9234Len34()) + af.Message + CStr(TextTable.DecodeAt16578Len22()), If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(e, aa, TextTable.DecodeAt9234Len34() + af.Message + TextTable.DecodeAt16578Len22(), If(ae?.Answer, String.Empty), Nothing)
                 Case GetType(RequirementEvaluationException)
-                    Await Me.ValidateItemsAsync(e, aa, CStr(TextTable.DecodeAt41310Len74()) + af.Message + CStr(TextTable.DecodeAt16578Len22()), If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(e, aa, TextTable.DecodeAt41310Len74() + af.Message + TextTable.DecodeAt16578Len22(), If(ae?.Answer, String.Empty), Nothing)
                 Case GetType(ConstraintViolationException)
-                    Await Me.ValidateItemsAsync(e, aa, af.Message + CStr(TextTable.DecodeAt16578Len22()), If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(e, aa, af.Message + TextTable.DecodeAt16578Len22(), If(ae?.Answer, String.Empty), Nothing)
                 Case Else
                     Me.ShowError(af)
             End Select
         End If
     End Function
     Public Async Function OpenPageAsync(Optional e As String = Nothing) As Task
-        If e Is Nothing Then e = CStr(TextTable.DecodeAt38162Len164())
+        If e Is Nothing Then e = TextTable.DecodeAt38162Len164()
 
-        Dim ad = Await DialogRequest.RequestAsync(Me.Context, e, CStr(TextTable.DecodeAt23854Len28()), "", Nothing)
+        Dim ad = Await DialogRequest.RequestAsync(Me.Context, e, TextTable.DecodeAt23854Len28(), "", Nothing)
         ' Cancel and success both jump to the end without posting any state.
         If ad.Choice <> DialogRequest.DialogChoice.Accept Then
             GoTo ohe
@@ -525,8 +525,8 @@ Public Class LibraryViewModel
 
         ' The prefix is added only when the prompt doesn't already contain the marker text.
         ' The retry reopens the dialog with an empty answer and without the error's message.
-        If Not e.Contains(CStr(TextTable.DecodeAt2256Len14())) Then
-            e = CStr(TextTable.DecodeAt27440Len30()) + e
+        If Not e.Contains(TextTable.DecodeAt2256Len14()) Then
+            e = TextTable.DecodeAt27440Len30() + e
         End If
 
         Await Me.OpenPageAsync(e)
@@ -540,12 +540,12 @@ ohe:
         ' Exactly one node is required. Otherwise an error is shown and Unknown is posted
         ' before any confirmation is asked.
         If e.Length <> 1 Then
-            MessageNotifier.Show(Me.Context, Me.Library._errorSingleLabelMessage, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+            MessageNotifier.Show(Me.Context, Me.Library._errorSingleLabelMessage, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
 
-        If (Await MessageNotifier.ShowAsync(Me.Context, CStr(TextTable.DecodeAt34776Len146()), CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
+        If (Await MessageNotifier.ShowAsync(Me.Context, TextTable.DecodeAt34776Len146(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
             Dim item As PaletteNode = e(0)
             Try
                 ' Only CheckItem and LabelItem nodes are removed. Any other node type changes
@@ -554,7 +554,7 @@ ohe:
                 If TypeOf item Is LabelItem Then Me.Library.RemoveItem(item)
                 Me.PostMessage(New Object() {ViewState.Ready})
             Catch ex As Exception
-                MessageNotifier.Show(Me.Context, ex.Message, CStr(TextTable.DecodeAt23854Len28()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
             End Try
         End If

@@ -10,14 +10,14 @@ Public Class LinkParser
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Dim value As String = CStr(TextTable.DecodeAt34560Len26())
+            Dim value As String = TextTable.DecodeAt34560Len26()
             Return value
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Dim value As String = CStr(TextTable.DecodeAt28422Len16())
+            Dim value As String = TextTable.DecodeAt28422Len16()
             Return value
         End Get
     End Property
@@ -71,10 +71,10 @@ Public Class LinkParser
                     Case Else
                         ' Any other inner operator is rejected with the same message as an
                         ' unsupported top-level operator.
-                        Throw New UnsatisfiedConstraintException(CStr(TextTable.DecodeAt34042Len108()))
+                        Throw New UnsatisfiedConstraintException(TextTable.DecodeAt34042Len108())
                 End Select
             Case Else
-                Throw New UnsatisfiedConstraintException(CStr(TextTable.DecodeAt34042Len108()))
+                Throw New UnsatisfiedConstraintException(TextTable.DecodeAt34042Len108())
         End Select
 
         parts = New List(Of String)()

@@ -6,13 +6,13 @@ Public Class LispDialect
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Return CStr(TextTable.ReadText006())
+            Return TextTable.ReadText006()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Return CStr(TextTable.ReadText005())
+            Return TextTable.ReadText005()
         End Get
     End Property
 

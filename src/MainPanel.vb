@@ -6,8 +6,8 @@ Public Class MainPanel
     Public Sub New(ByVal employer As ApplicationContext)
         MyBase.New(employer)
         ' When OSVersion is Nothing, the fallback text is printed in its place.
-        Console.WriteLine(CStr(TextTable.ReadText248()) & If(LogicPaletStd.OSInfo.OSVersion?.ToString(), CStr(TextTable.ReadText249())))
-        Console.WriteLine(CStr(TextTable.ReadText250()) & LogicPaletStd.OSInfo.LinuxDistribution.ToString())
+        Console.WriteLine(TextTable.ReadText248() & If(LogicPaletStd.OSInfo.OSVersion?.ToString(), TextTable.ReadText249()))
+        Console.WriteLine(TextTable.ReadText250() & LogicPaletStd.OSInfo.LinuxDistribution.ToString())
         ' The title keeps its initial text until Updated is first raised.
         AddHandler ActivationClient.Updated, AddressOf RefreshTitle
     End Sub
@@ -42,7 +42,7 @@ Public Class MainPanel
             If Not (value Is Me.RightDocument) AndAlso Not (Me.RightDocument Is Nothing) Then
                 Me.RightDocument.SelectionLength = 0
             End If
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText253()))
+            Me.RaisePropertyChanged(TextTable.ReadText253())
         End Set
     End Property
     ''' <summary>
@@ -60,11 +60,11 @@ Public Class MainPanel
             ' raises no notification.
             If value <> _statusMessage Then
                 _statusMessage = value
-                Me.RaisePropertyChanged(CStr(TextTable.ReadText103()))
+                Me.RaisePropertyChanged(TextTable.ReadText103())
             End If
         End Set
     End Property
-    Private _statusMessage As String = CStr(TextTable.ReadText117())
+    Private _statusMessage As String = TextTable.ReadText117()
 
     Public Property StatusState() As Status.DisplayMode
         Get
@@ -73,7 +73,7 @@ Public Class MainPanel
         Set(ByVal value As Status.DisplayMode)
             If Not value = _statusState Then
                 _statusState = value
-                Me.RaisePropertyChanged(CStr(TextTable.ReadText102()))
+                Me.RaisePropertyChanged(TextTable.ReadText102())
             End If
         End Set
     End Property
@@ -87,10 +87,10 @@ Public Class MainPanel
             ' Unlike the other properties here, Title notifies on every set, even when the value
             ' is unchanged.
             _title = value
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText101()))
+            Me.RaisePropertyChanged(TextTable.ReadText101())
         End Set
     End Property
-    Private _title As String = CStr(TextTable.ReadText118())
+    Private _title As String = TextTable.ReadText118()
 
     Public Property IsBusy() As Boolean
         Get
@@ -100,12 +100,12 @@ Public Class MainPanel
             ' The busy flag is announced before the status text changes. Clearing it always
             ' restores the idle message and state, overwriting any status set while busy.
             _isBusy = value
-            Me.RaisePropertyChanged(CStr(TextTable.ReadText251()))
+            Me.RaisePropertyChanged(TextTable.ReadText251())
             If value Then
-                StatusMessage = CStr(TextTable.ReadText252())
+                StatusMessage = TextTable.ReadText252()
                 StatusState = Status.DisplayMode.Busy
             Else
-                StatusMessage = CStr(TextTable.ReadText117())
+                StatusMessage = TextTable.ReadText117()
                 StatusState = Status.DisplayMode.[Nothing]
             End If
         End Set
@@ -120,22 +120,22 @@ Public Class MainPanel
         ' Both arrays hold 14 entries in the same order. Only the entries at indexes 7 and 8
         ' differ: the strict implication and equivalence symbols are used when auto-check is on.
         If UpdateSettings.AutoCheckEnabled Then
-            Return {LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier(), CStr(TextTable.ReadText077()), CStr(TextTable.DecodeAt648Len2()), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Conjunction() & CStr(TextTable.DecodeAt6Len2()), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Disjunction() & CStr(TextTable.DecodeAt6Len2()), LogicSymbols.Negation(), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.StrictImplication() & CStr(TextTable.DecodeAt6Len2()), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.StrictEquivalence() & CStr(TextTable.DecodeAt6Len2()), CStr(TextTable.ReadText050()), LogicSymbols.Inequality(), CStr(TextTable.ReadText076()), CStr(TextTable.DecodeAt58Len2()), CStr(TextTable.DecodeAt134Len2())}
+            Return {LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier(), TextTable.ReadText077(), TextTable.DecodeAt648Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Conjunction() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Disjunction() & TextTable.DecodeAt6Len2(), LogicSymbols.Negation(), TextTable.DecodeAt6Len2() & LogicSymbols.StrictImplication() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.StrictEquivalence() & TextTable.DecodeAt6Len2(), TextTable.ReadText050(), LogicSymbols.Inequality(), TextTable.ReadText076(), TextTable.DecodeAt58Len2(), TextTable.DecodeAt134Len2()}
         Else
-            Return {LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier(), CStr(TextTable.ReadText077()), CStr(TextTable.DecodeAt648Len2()), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Conjunction() & CStr(TextTable.DecodeAt6Len2()), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Disjunction() & CStr(TextTable.DecodeAt6Len2()), LogicSymbols.Negation(), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Implication() & CStr(TextTable.DecodeAt6Len2()), CStr(TextTable.DecodeAt6Len2()) & LogicSymbols.Equivalence() & CStr(TextTable.DecodeAt6Len2()), CStr(TextTable.ReadText050()), LogicSymbols.Inequality(), CStr(TextTable.ReadText076()), CStr(TextTable.DecodeAt58Len2()), CStr(TextTable.DecodeAt134Len2())}
+            Return {LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier(), TextTable.ReadText077(), TextTable.DecodeAt648Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Conjunction() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Disjunction() & TextTable.DecodeAt6Len2(), LogicSymbols.Negation(), TextTable.DecodeAt6Len2() & LogicSymbols.Implication() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Equivalence() & TextTable.DecodeAt6Len2(), TextTable.ReadText050(), LogicSymbols.Inequality(), TextTable.ReadText076(), TextTable.DecodeAt58Len2(), TextTable.DecodeAt134Len2()}
         End If
     End Function
 
     Public Shared Function GetEditLabels() As String()
-        Return {CStr(TextTable.ReadText236()), CStr(TextTable.ReadText237()), CStr(TextTable.ReadText238()), CStr(TextTable.ReadText239()), CStr(TextTable.ReadText240()), CStr(TextTable.ReadText241()), CStr(TextTable.ReadText242()), CStr(TextTable.ReadText243()), CStr(TextTable.ReadText244()), CStr(TextTable.ReadText245()), CStr(TextTable.ReadText246()), CStr(TextTable.ReadText247()), CStr(TextTable.DecodeAt3988Len2()), CStr(TextTable.DecodeAt3992Len2())}
+        Return {TextTable.ReadText236(), TextTable.ReadText237(), TextTable.ReadText238(), TextTable.ReadText239(), TextTable.ReadText240(), TextTable.ReadText241(), TextTable.ReadText242(), TextTable.ReadText243(), TextTable.ReadText244(), TextTable.ReadText245(), TextTable.ReadText246(), TextTable.ReadText247(), TextTable.DecodeAt3988Len2(), TextTable.DecodeAt3992Len2()}
     End Function
 
     Public Shared Function GetViewLabels() As String()
-        Return {CStr(TextTable.ReadText222()), CStr(TextTable.ReadText223()), CStr(TextTable.ReadText224()), CStr(TextTable.ReadText225()), CStr(TextTable.ReadText226()), CStr(TextTable.ReadText227()), CStr(TextTable.ReadText228()), CStr(TextTable.ReadText229()), CStr(TextTable.ReadText230()), CStr(TextTable.ReadText231()), CStr(TextTable.ReadText232()), CStr(TextTable.ReadText233()), CStr(TextTable.ReadText234()), CStr(TextTable.ReadText235())}
+        Return {TextTable.ReadText222(), TextTable.ReadText223(), TextTable.ReadText224(), TextTable.ReadText225(), TextTable.ReadText226(), TextTable.ReadText227(), TextTable.ReadText228(), TextTable.ReadText229(), TextTable.ReadText230(), TextTable.ReadText231(), TextTable.ReadText232(), TextTable.ReadText233(), TextTable.ReadText234(), TextTable.ReadText235()}
     End Function
 
     Public Shared Function GetHelpLabels() As String()
-        Return {CStr(TextTable.ReadText208()), CStr(TextTable.ReadText209()), CStr(TextTable.ReadText210()), CStr(TextTable.ReadText211()), CStr(TextTable.ReadText212()), CStr(TextTable.ReadText213()), CStr(TextTable.ReadText214()), CStr(TextTable.ReadText215()), CStr(TextTable.ReadText216()), CStr(TextTable.ReadText217()), CStr(TextTable.ReadText218()), CStr(TextTable.ReadText219()), CStr(TextTable.ReadText220()), CStr(TextTable.ReadText221())}
+        Return {TextTable.ReadText208(), TextTable.ReadText209(), TextTable.ReadText210(), TextTable.ReadText211(), TextTable.ReadText212(), TextTable.ReadText213(), TextTable.ReadText214(), TextTable.ReadText215(), TextTable.ReadText216(), TextTable.ReadText217(), TextTable.ReadText218(), TextTable.ReadText219(), TextTable.ReadText220(), TextTable.ReadText221()}
     End Function
 
     Public Shared Function GetStoredPaths() As String()
@@ -150,7 +150,7 @@ Public Class MainPanel
             ' The "˽" key inserts the DecodeAt6Len2 text rather than the glyph itself. Keys other
             ' than the three special ones are inserted verbatim, and the box takes the focus after every key.
             If arg = "˽"c.ToString() Then
-                Document.SmartWrite(CStr(TextTable.DecodeAt6Len2()))
+                Document.SmartWrite(TextTable.DecodeAt6Len2())
             ElseIf arg = "↵"c.ToString() Then
                 Document.InsertLineBreak()
             ElseIf arg = "←"c.ToString() Then
@@ -162,7 +162,7 @@ Public Class MainPanel
             Document.Focus()
 
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         End Try
 
     End Sub
@@ -174,8 +174,8 @@ Public Class MainPanel
 
         ' Input made only of whitespace and occurrences of the DecodeAt246Len2 text counts as
         ' empty.
-        If entries.Replace(CStr(TextTable.DecodeAt246Len2()), String.Empty).Trim() = String.Empty Then
-            MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText205()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+        If entries.Replace(TextTable.DecodeAt246Len2(), String.Empty).Trim() = String.Empty Then
+            MessageNotifier.Show(Me.Context, TextTable.ReadText205(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         End If
 
@@ -184,17 +184,17 @@ Public Class MainPanel
             ExpressionUtil.CheckStatements(entries, Document.UseDocumentIndex, True)
 
             ' The success dialog offers OkCancel, but its result is not used.
-            MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText207()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Document)
+            MessageNotifier.Show(Me.Context, TextTable.ReadText207(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Document)
 
         Catch ke As ErrorCodeException
             ' ErrorCode is an offset from the start index read into errorindex. For example,
             ' errorindex 10 and ErrorCode 4 give position 14, passed with 1.
             Document.SelectAndScroll(errorindex + ke.ErrorCode, 1)
 
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt42840Len28() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
 
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         End Try
 
     End Sub
@@ -204,8 +204,8 @@ Public Class MainPanel
         Dim entries As String = Document.TextToCheck
         Dim errorindex As Integer = Document.TextToCheckStart
 
-        If entries.Replace(CStr(TextTable.DecodeAt246Len2()), String.Empty).Trim() = String.Empty Then
-            MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText205()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+        If entries.Replace(TextTable.DecodeAt246Len2(), String.Empty).Trim() = String.Empty Then
+            MessageNotifier.Show(Me.Context, TextTable.ReadText205(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         End If
 
@@ -214,12 +214,12 @@ Public Class MainPanel
         Catch ke As ErrorCodeException
             Document.SelectAndScroll(errorindex + ke.ErrorCode, 1)
 
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt42840Len28() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
 
             ' Any failure of the statement check ends RunBatch before the requirement loop runs.
             Exit Sub
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         End Try
 
@@ -245,17 +245,17 @@ Public Class MainPanel
 
             ' display feed back
 
-            MessageNotifier.Show(Me.Context, messages.ToString(), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Document)
+            MessageNotifier.Show(Me.Context, messages.ToString(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OkCancel, Document)
 
         Catch ci As InvalidRequirementException
 
-            MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText206()) & counter.ToString & CStr(TextTable.DecodeAt1202Len4()) & ci.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.ReadText206() & counter.ToString & TextTable.DecodeAt1202Len4() & ci.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         Catch cj As RequirementEvaluationException
 
-            MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText206()) & counter.ToString & CStr(TextTable.DecodeAt1202Len4()) & cj.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.ReadText206() & counter.ToString & TextTable.DecodeAt1202Len4() & cj.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         Catch ex As Exception
 
-            MessageNotifier.Show(Me.Context, CStr(TextTable.ReadText206()) & counter.ToString & CStr(TextTable.DecodeAt1202Len4()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.ReadText206() & counter.ToString & TextTable.DecodeAt1202Len4() & ex.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
         End Try
 
     End Sub
@@ -291,23 +291,23 @@ Public Class MainPanel
 
         Select Case auxFilelistInput
             Case ReportKind.Summary
-                Return CStr(TextTable.ReadText197())
+                Return TextTable.ReadText197()
             Case ReportKind.Detailed
-                Return CStr(TextTable.ReadText198())
+                Return TextTable.ReadText198()
             Case ReportKind.Brief
-                Return CStr(TextTable.ReadText199())
+                Return TextTable.ReadText199()
             Case ReportKind.Full
-                Return CStr(TextTable.ReadText200())
+                Return TextTable.ReadText200()
             Case ReportKind.Compact
-                Return CStr(TextTable.ReadText201())
+                Return TextTable.ReadText201()
             Case ReportKind.Verbose
-                Return CStr(TextTable.ReadText202())
+                Return TextTable.ReadText202()
             Case ReportKind.Minimal
-                Return CStr(TextTable.ReadText203())
+                Return TextTable.ReadText203()
             ' An enum variable can hold any Integer, so values outside the seven members land
             ' here.
             Case Else
-                Return CStr(TextTable.ReadText204())
+                Return TextTable.ReadText204()
         End Select
     End Function
 
@@ -331,9 +331,9 @@ Public Class MainPanel
 
     Private Sub RefreshTitle()
         If (ActivationClient.IsResolved = True) Then
-            Me.Title = CStr(TextTable.ReadText114()) & ActivationClient.ActivationKey
+            Me.Title = TextTable.ReadText114() & ActivationClient.ActivationKey
         Else
-            Me.Title = CStr(TextTable.ReadText115())
+            Me.Title = TextTable.ReadText115()
         End If
     End Sub
 
@@ -347,8 +347,8 @@ Public Class MainPanel
 
         ' Here input containing the DecodeAt246Len2 text is rejected outright, whereas RunSingle
         ' and RunBatch only remove it before testing for emptiness.
-        If entries.Trim().Trim(";"c).Trim() = String.Empty OrElse entries.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt14778Len78()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+        If entries.Trim().Trim(";"c).Trim() = String.Empty OrElse entries.Trim().Trim(";"c).Contains(TextTable.DecodeAt246Len2()) Then
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt14778Len78(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         End If
 
@@ -357,10 +357,10 @@ Public Class MainPanel
         Catch ke As ErrorCodeException
             Document.SelectAndScroll(errorindex + ke.ErrorCode, 1)
 
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt42840Len28() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Document)
             Exit Sub
         End Try
 
@@ -387,16 +387,16 @@ Public Class MainPanel
                 message1 = ExpressionUtil.StripOuterGroups(message1)
                 message2 = ExpressionUtil.StripOuterGroups(message2)
 
-                messageFeedback = CStr(TextTable.DecodeAt13238Len126()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt9988Len118()) & System.Environment.NewLine
+                messageFeedback = TextTable.DecodeAt13238Len126() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt9988Len118() & System.Environment.NewLine
 
             Case LogicSymbols.Disjunction()
 
                 message1 = ExpressionUtil.StripOuterGroups(message1)
                 message2 = ExpressionUtil.StripOuterGroups(message2)
 
-                messageFeedback = CStr(TextTable.DecodeAt6968Len126()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt9988Len118()) & System.Environment.NewLine
+                messageFeedback = TextTable.DecodeAt6968Len126() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt9988Len118() & System.Environment.NewLine
 
 
             Case LogicSymbols.Implication(), LogicSymbols.StrictImplication()
@@ -404,8 +404,8 @@ Public Class MainPanel
                 message1 = ExpressionUtil.StripOuterGroups(message1)
                 message2 = ExpressionUtil.StripOuterGroups(message2)
 
-                messageFeedback = CStr(TextTable.DecodeAt4828Len78()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt3064Len142()) & System.Environment.NewLine
+                messageFeedback = TextTable.DecodeAt4828Len78() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt3064Len142() & System.Environment.NewLine
 
 
             Case LogicSymbols.Equivalence(), LogicSymbols.StrictEquivalence()
@@ -413,8 +413,8 @@ Public Class MainPanel
                 message1 = ExpressionUtil.StripOuterGroups(message1)
                 message2 = ExpressionUtil.StripOuterGroups(message2)
 
-                messageFeedback = CStr(TextTable.DecodeAt43726Len114()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt9988Len118()) & System.Environment.NewLine
+                messageFeedback = TextTable.DecodeAt43726Len114() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt9988Len118() & System.Environment.NewLine
 
             Case LogicSymbols.Negation()
 
@@ -422,8 +422,8 @@ Public Class MainPanel
 
                 message1 = Nothing
 
-                messageFeedback = CStr(TextTable.DecodeAt40836Len70()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt38826Len134()) & System.Environment.NewLine
+                messageFeedback = TextTable.DecodeAt40836Len70() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt38826Len134() & System.Environment.NewLine
 
             Case LogicSymbols.UniversalQuantifier()
 
@@ -431,8 +431,8 @@ Public Class MainPanel
 
                 message1 = Nothing
 
-                messageFeedback = CStr(TextTable.DecodeAt35818Len102()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt29266Len176())
+                messageFeedback = TextTable.DecodeAt35818Len102() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt29266Len176()
 
             Case LogicSymbols.ExistentialQuantifier()
 
@@ -440,32 +440,32 @@ Public Class MainPanel
 
                 message1 = Nothing
 
-                messageFeedback = CStr(TextTable.DecodeAt29158Len108()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt29266Len176())
+                messageFeedback = TextTable.DecodeAt29158Len108() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt29266Len176()
 
             Case "="c
 
                 message2 = Nothing
 
-                messageFeedback = CStr(TextTable.DecodeAt26916Len98())
+                messageFeedback = TextTable.DecodeAt26916Len98()
 
             Case LogicSymbols.Inequality()
 
                 message2 = Nothing
 
-                messageFeedback = CStr(TextTable.DecodeAt24402Len102())
+                messageFeedback = TextTable.DecodeAt24402Len102()
 
             Case ChrW(0)
 
                 message2 = Nothing
 
-                messageFeedback = CStr(TextTable.DecodeAt27032Len84()) & System.Environment.NewLine
-                messageFeedback &= CStr(TextTable.DecodeAt3866Len72())
+                messageFeedback = TextTable.DecodeAt27032Len84() & System.Environment.NewLine
+                messageFeedback &= TextTable.DecodeAt3866Len72()
 
             Case Else
         End Select
 
-        Dim feedbackInco As MessageNotifier.MessageStatus = Await MessageNotifier.ShowAsync(Me.Context, messageFeedback, CStr(TextTable.DecodeAt294Len26()), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.OkCancel, Document)
+        Dim feedbackInco As MessageNotifier.MessageStatus = Await MessageNotifier.ShowAsync(Me.Context, messageFeedback, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.OkCancel, Document)
 
         Select Case feedbackInco
 
@@ -478,10 +478,10 @@ Public Class MainPanel
                 ' message1 is set (after =, inequality or ChrW(0)), resultcom stays Nothing and
                 ' nothing is posted.
                 If Not message1 Is Nothing AndAlso Not message2 Is Nothing Then
-                    resultcom = message1.Trim() & CStr(TextTable.DecodeAt244Len4()) & System.Environment.NewLine & message2.Trim() & CStr(TextTable.DecodeAt244Len4()) & System.Environment.NewLine
+                    resultcom = message1.Trim() & TextTable.DecodeAt244Len4() & System.Environment.NewLine & message2.Trim() & TextTable.DecodeAt244Len4() & System.Environment.NewLine
 
                 ElseIf Not message2 Is Nothing Then
-                    resultcom = message2.Trim() & CStr(TextTable.DecodeAt6Len2()) & System.Environment.NewLine
+                    resultcom = message2.Trim() & TextTable.DecodeAt6Len2() & System.Environment.NewLine
 
                 End If
 
@@ -496,8 +496,8 @@ Public Class MainPanel
     Public Async Sub CompareDocumentsAsync()
 
         ' Only the right document is tested for emptiness here, before either document is checked.
-        If RightDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.Text.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt18768Len76()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+        If RightDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.Text.Trim().Trim(";"c).Contains(TextTable.DecodeAt246Len2()) Then
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt18768Len76(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         End If
 
@@ -507,10 +507,10 @@ Public Class MainPanel
             ' Here ErrorCode is passed as a position on its own, with no start index added, unlike
             ' the handlers in RunSingle, RunBatch and ApplyInputAsync.
             LeftDocument.SelectAndScroll(ke.ErrorCode, 1)
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt16274Len60() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         End Try
 
@@ -518,10 +518,10 @@ Public Class MainPanel
             ExpressionUtil.CheckStatements(RightDocument.Text, False, False)
         Catch ke As ErrorCodeException
             RightDocument.SelectAndScroll(ke.ErrorCode, 1)
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt15308Len60() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         End Try
 
@@ -535,40 +535,40 @@ Public Class MainPanel
         Try
             IsBusy = True
             If Await proving Then
-                feedback = CStr(TextTable.DecodeAt13542Len76())
+                feedback = TextTable.DecodeAt13542Len76()
             Else
-                feedback = CStr(TextTable.DecodeAt21854Len86())
+                feedback = TextTable.DecodeAt21854Len86()
             End If
             ' OkCancel is offered only when proving finished with a result. Any exception leaves
             ' the single Ok button.
             buttons = MessageNotifier.MessageButtons.OkCancel
         Catch ke As ErrorCodeException
-            feedback = CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt1034Len4())
+            feedback = TextTable.DecodeAt42840Len28() & ke.Message & TextTable.DecodeAt1034Len4()
         Catch ci As InvalidRequirementException
-            feedback = CStr(TextTable.DecodeAt9234Len34()) & ci.Message
+            feedback = TextTable.DecodeAt9234Len34() & ci.Message
         Catch cj As RequirementEvaluationException
-            feedback = CStr(TextTable.DecodeAt1508Len14()) & cj.Message & CStr(TextTable.DecodeAt8656Len98())
+            feedback = TextTable.DecodeAt1508Len14() & cj.Message & TextTable.DecodeAt8656Len98()
         Catch ex As Exception
-            feedback = CStr(TextTable.DecodeAt35996Len22()) & ex.Message
+            feedback = TextTable.DecodeAt35996Len22() & ex.Message
         End Try
 
         ' This runs after every catch, so the busy status is cleared before the dialog appears,
         ' whatever the proof outcome.
         IsBusy = False
-        Await MessageNotifier.ShowAsync(Me.Context, feedback, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, buttons, Document)
+        Await MessageNotifier.ShowAsync(Me.Context, feedback, TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, buttons, Document)
 
     End Sub
 
     Public Async Sub CheckDocumentsAsync()
 
         ' The left document is tested first, and if it fails the right one is never examined.
-        If LeftDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse LeftDocument.Text.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt6386Len76()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+        If LeftDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse LeftDocument.Text.Trim().Trim(";"c).Contains(TextTable.DecodeAt246Len2()) Then
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt6386Len76(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         End If
 
-        If RightDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.Text.Trim().Trim(";"c).Contains(CStr(TextTable.DecodeAt246Len2())) Then
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt18768Len76()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+        If RightDocument.Text.Trim().Trim(";"c).Trim() = String.Empty OrElse RightDocument.Text.Trim().Trim(";"c).Contains(TextTable.DecodeAt246Len2()) Then
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt18768Len76(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         End If
 
@@ -576,10 +576,10 @@ Public Class MainPanel
             ExpressionUtil.CheckStatements(LeftDocument.Text, False, False)
         Catch ke As ErrorCodeException
             LeftDocument.SelectAndScroll(ke.ErrorCode, 1)
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt16274Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt16274Len60() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, LeftDocument)
             Exit Sub
         End Try
 
@@ -587,10 +587,10 @@ Public Class MainPanel
             ExpressionUtil.CheckStatements(RightDocument.Text, False, False)
         Catch ke As ErrorCodeException
             RightDocument.SelectAndScroll(ke.ErrorCode, 1)
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt15308Len60()) & ke.Message & CStr(TextTable.DecodeAt42Len2()), CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt15308Len60() & ke.Message & TextTable.DecodeAt42Len2(), TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         Catch ex As Exception
-            MessageNotifier.Show(Me.Context, CStr(TextTable.DecodeAt35996Len22()) & ex.Message, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
+            MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() & ex.Message, TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, RightDocument)
             Exit Sub
         End Try
 
@@ -601,32 +601,32 @@ Public Class MainPanel
         Try
             IsBusy = True
             If Await proving Then
-                feedback = CStr(TextTable.DecodeAt5206Len78())
+                feedback = TextTable.DecodeAt5206Len78()
             Else
-                feedback = CStr(TextTable.DecodeAt3348Len88())
+                feedback = TextTable.DecodeAt3348Len88()
             End If
             buttons = MessageNotifier.MessageButtons.OkCancel
         Catch ke As ErrorCodeException
-            feedback = CStr(TextTable.DecodeAt42840Len28()) & ke.Message & CStr(TextTable.DecodeAt1034Len4())
+            feedback = TextTable.DecodeAt42840Len28() & ke.Message & TextTable.DecodeAt1034Len4()
         Catch ci As InvalidRequirementException
-            feedback = CStr(TextTable.DecodeAt9234Len34()) & ci.Message
+            feedback = TextTable.DecodeAt9234Len34() & ci.Message
         Catch cj As RequirementEvaluationException
-            feedback = CStr(TextTable.DecodeAt1508Len14()) & cj.Message & CStr(TextTable.DecodeAt8656Len98())
+            feedback = TextTable.DecodeAt1508Len14() & cj.Message & TextTable.DecodeAt8656Len98()
         Catch ex As Exception
-            feedback = CStr(TextTable.DecodeAt35996Len22()) & ex.Message
+            feedback = TextTable.DecodeAt35996Len22() & ex.Message
         End Try
 
         IsBusy = False
-        Await MessageNotifier.ShowAsync(Me.Context, feedback, CStr(TextTable.DecodeAt16992Len24()), MessageNotifier.MessageSeverity.Info, buttons, Document)
+        Await MessageNotifier.ShowAsync(Me.Context, feedback, TextTable.DecodeAt16992Len24(), MessageNotifier.MessageSeverity.Info, buttons, Document)
 
     End Sub
 
     Public Async Function LoadFileListAsync() As Task
 
-        Dim prompt As String = CStr(TextTable.DecodeAt496Len156())
+        Dim prompt As String = TextTable.DecodeAt496Len156()
         ' The current signature is shown with each DecodeAt246Len2 text replaced by
         ' DecodeAt844Len4. The accepted answer is stored exactly as entered.
-        Dim answer As DialogRequest.DialogResult = Await DialogRequest.RequestAsync(Me.Context, prompt, CStr(TextTable.DecodeAt294Len26()), SignatureSettings.Signature.Replace(CStr(TextTable.DecodeAt246Len2()), CStr(TextTable.DecodeAt844Len4())))
+        Dim answer As DialogRequest.DialogResult = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt294Len26(), SignatureSettings.Signature.Replace(TextTable.DecodeAt246Len2(), TextTable.DecodeAt844Len4()))
 
         ' Any choice other than Accept leaves the stored signature unchanged.
         If answer.Choice <> DialogRequest.DialogChoice.Accept Then Return

@@ -47,7 +47,7 @@ Partial Public Class ParallelSolver(Of T As {Solver, New})
         ' Must come first, because the flags keep their values from the previous run.
         ResetVars()
 
-        Dim raceSpec As String = spec & CStr(TextTable.DecodeAt246Len2()) & axioms
+        Dim raceSpec As String = spec & TextTable.DecodeAt246Len2() & axioms
 
         impl1Thread = New Thread(AddressOf ProveWithFirst)
         impl2Thread = New Thread(AddressOf ProveWithSecond)
@@ -71,7 +71,7 @@ Partial Public Class ParallelSolver(Of T As {Solver, New})
         Else
             ' Reached when nothing failed, nothing was cancelled and not both finished. This is
             ' reported as cancellation, naming the solver.
-            Throw New OperationCanceledException(DisplayName & CStr(TextTable.ReadText004()))
+            Throw New OperationCanceledException(DisplayName & TextTable.ReadText004())
         End If
     End Function
 
@@ -100,12 +100,12 @@ Partial Public Class ParallelSolver(Of T As {Solver, New})
     Private Sub PrintState()
 
         MessageNotifier.Show(Nothing,
-                         CStr(TextTable.DecodeAt22174Len18()) & impl1Done.ToString &
-                         CStr(TextTable.DecodeAt13136Len22()) & impl2Done.ToString &
-                         CStr(TextTable.DecodeAt21392Len24()) & impl1IsCanceled.ToString &
-                         CStr(TextTable.ReadText001()) & impl2IsCanceled.ToString &
-                         CStr(TextTable.ReadText002()) & impl1Entails.ToString &
-                         CStr(TextTable.ReadText003()) & impl2Entails.ToString, "",
+                         TextTable.DecodeAt22174Len18() & impl1Done.ToString &
+                         TextTable.DecodeAt13136Len22() & impl2Done.ToString &
+                         TextTable.DecodeAt21392Len24() & impl1IsCanceled.ToString &
+                         TextTable.ReadText001() & impl2IsCanceled.ToString &
+                         TextTable.ReadText002() & impl1Entails.ToString &
+                         TextTable.ReadText003() & impl2Entails.ToString, "",
                          MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.OK, Nothing)
 
     End Sub

@@ -50,12 +50,12 @@ Public Class PuzzleDefinition
         Try
             _size = Integer.Parse(i_Size)
         Catch ex As Exception
-            Throw New PackageException(DirectCast(TextTable.DecodeText28(), String))
+            Throw New PackageException(TextTable.DecodeText28())
         End Try
-        If _size <= 0 Then Throw New PackageException(DirectCast(TextTable.DecodeText29(), String))
+        If _size <= 0 Then Throw New PackageException(TextTable.DecodeText29())
         ' An upper bound of 9 keeps every value a single character, which ParseCandidates relies
         ' on.
-        If _size >= 10 Then Throw New PackageException(DirectCast(TextTable.DecodeText30(), String))
+        If _size >= 10 Then Throw New PackageException(TextTable.DecodeText30())
 
         For Each cellName In i_Givens.Keys
             ValidateCellName(cellName)
@@ -85,16 +85,16 @@ Public Class PuzzleDefinition
     ''' comment nodes, are skipped. Elements whose name attribute is blank are dropped.
     ''' </summary>
     Sub New(ByVal document As Xml.XmlDocument)
-        If Not document.DocumentElement.Name = DirectCast(TextTable.DecodeAt1578Len18(), String) Then Throw New PackageException(DirectCast(TextTable.DecodeText26(), String))
+        If Not document.DocumentElement.Name = TextTable.DecodeAt1578Len18() Then Throw New PackageException(TextTable.DecodeText26())
         _size = 0
 
         Try
-            _size = Integer.Parse(document.DocumentElement.Attributes.GetNamedItem(DirectCast(TextTable.TextAt25282Len8(), String)).Value)
+            _size = Integer.Parse(document.DocumentElement.Attributes.GetNamedItem(TextTable.TextAt25282Len8()).Value)
         Catch ex As Exception
-            Throw New PackageException(DirectCast(TextTable.DecodeText26(), String))
+            Throw New PackageException(TextTable.DecodeText26())
         End Try
         ' Same 1..9 range as the string constructor.
-        If _size < 1 Or _size > 9 Then Throw New PackageException(DirectCast(TextTable.DecodeText27(), String))
+        If _size < 1 Or _size > 9 Then Throw New PackageException(TextTable.DecodeText27())
 
         _pairConstraints = New Dictionary(Of String, String)
         _candidates = New Dictionary(Of String, String)
@@ -105,23 +105,23 @@ Public Class PuzzleDefinition
             ' reported as a format error.
             Try
                 Select Case xmlNoeud.Name
-                    Case DirectCast(TextTable.DecodeText09(), String)
-                        Dim cellName = xmlNoeud.Attributes.GetNamedItem(DirectCast(TextTable.TextAt19252Len8(), String)).Value.Trim
-                        Dim value = xmlNoeud.Attributes.GetNamedItem(DirectCast(TextTable.DecodeText10(), String)).Value
+                    Case TextTable.DecodeText09()
+                        Dim cellName = xmlNoeud.Attributes.GetNamedItem(TextTable.TextAt19252Len8()).Value.Trim
+                        Dim value = xmlNoeud.Attributes.GetNamedItem(TextTable.DecodeText10()).Value
                         If Not cellName = String.Empty Then _candidates.Add(cellName, value)
-                    Case DirectCast(TextTable.DecodeText11(), String)
-                        Dim cellName = xmlNoeud.Attributes.GetNamedItem(DirectCast(TextTable.TextAt19252Len8(), String)).Value.Trim
-                        Dim value = xmlNoeud.Attributes.GetNamedItem(DirectCast(TextTable.DecodeText12(), String)).Value
+                    Case TextTable.DecodeText11()
+                        Dim cellName = xmlNoeud.Attributes.GetNamedItem(TextTable.TextAt19252Len8()).Value.Trim
+                        Dim value = xmlNoeud.Attributes.GetNamedItem(TextTable.DecodeText12()).Value
                         If Not cellName = String.Empty Then _pairConstraints.Add(cellName, value)
-                    Case DirectCast(TextTable.DecodeText13(), String)
-                        Dim cellName = xmlNoeud.Attributes.GetNamedItem(DirectCast(TextTable.TextAt19252Len8(), String)).Value.Trim
-                        Dim value = xmlNoeud.Attributes.GetNamedItem(DirectCast(TextTable.DecodeText14(), String)).Value.Trim
+                    Case TextTable.DecodeText13()
+                        Dim cellName = xmlNoeud.Attributes.GetNamedItem(TextTable.TextAt19252Len8()).Value.Trim
+                        Dim value = xmlNoeud.Attributes.GetNamedItem(TextTable.DecodeText14()).Value.Trim
                         ' Given values are trimmed here. Candidate and pair text is not, since
                         ' their parsers strip whitespace anyway.
                         If Not cellName = String.Empty Then _givens.Add(cellName, value)
                 End Select
             Catch ex As Exception
-                Throw New PackageException(DirectCast(TextTable.DecodeText27(), String))
+                Throw New PackageException(TextTable.DecodeText27())
             End Try
         Next
 
@@ -131,7 +131,7 @@ Public Class PuzzleDefinition
         Try
             Dim check = New PuzzleDefinition(CStr(_size), Givens, Candidates, PairConstraints)
         Catch ex As Exception
-            Throw New PackageException(DirectCast(TextTable.DecodeText27(), String))
+            Throw New PackageException(TextTable.DecodeText27())
         End Try
 
     End Sub
@@ -152,10 +152,10 @@ Public Class PuzzleDefinition
     ''' The name must be a valid identifier and not yet used in any of the three maps.
     ''' </summary>
     Friend Sub ValidateCellName(ByVal cellName As String)
-        If Not ExpressionUtil.IsValidIdentifier(cellName) Then Throw New PackageException(DirectCast(TextTable.DecodeText24(), String))
-        If _givens.ContainsKey(cellName) Then Throw New PackageException(DirectCast(TextTable.DecodeText25(), String))
-        If _candidates.ContainsKey(cellName) Then Throw New PackageException(DirectCast(TextTable.DecodeText25(), String))
-        If _pairConstraints.ContainsKey(cellName) Then Throw New PackageException(DirectCast(TextTable.DecodeText25(), String))
+        If Not ExpressionUtil.IsValidIdentifier(cellName) Then Throw New PackageException(TextTable.DecodeText24())
+        If _givens.ContainsKey(cellName) Then Throw New PackageException(TextTable.DecodeText25())
+        If _candidates.ContainsKey(cellName) Then Throw New PackageException(TextTable.DecodeText25())
+        If _pairConstraints.ContainsKey(cellName) Then Throw New PackageException(TextTable.DecodeText25())
     End Sub
 
     ''' <summary>
@@ -163,17 +163,17 @@ Public Class PuzzleDefinition
     ''' raise a different error.
     ''' </summary>
     Friend Function ParseValue(ByVal text As String) As Integer
-        If text.Trim = String.Empty Then Throw New PackageException(DirectCast(TextTable.DecodeText19(), String))
-        If text.Contains(DirectCast(TextTable.DecodeText20(), String)) Then Throw New PackageException(DirectCast(TextTable.DecodeText21(), String))
+        If text.Trim = String.Empty Then Throw New PackageException(TextTable.DecodeText19())
+        If text.Contains(TextTable.DecodeText20()) Then Throw New PackageException(TextTable.DecodeText21())
         Dim value As Object = 1
         Try
             value = Integer.Parse(text)
         Catch ex As Exception
-            Throw New PackageException(DirectCast(TextTable.DecodeText19(), String))
+            Throw New PackageException(TextTable.DecodeText19())
         End Try
-        If value = 0 Then Throw New PackageException(DirectCast(TextTable.DecodeText21(), String))
-        If value < 0 Then Throw New PackageException(DirectCast(TextTable.DecodeText22(), String))
-        If value > _size Then Throw New PackageException(DirectCast(TextTable.DecodeText23(), String))
+        If value = 0 Then Throw New PackageException(TextTable.DecodeText21())
+        If value < 0 Then Throw New PackageException(TextTable.DecodeText22())
+        If value > _size Then Throw New PackageException(TextTable.DecodeText23())
 
         Return value
     End Function
@@ -207,27 +207,27 @@ Public Class PuzzleDefinition
         Dim groups = text.Split(New Char() {"("c})
         ' Text before the first "(" is rejected. The empty leading piece is then blanked so the
         ' loop skips it.
-        If Not groups(0) = String.Empty Then Throw New PackageException(DirectCast(TextTable.DecodeText15(), String))
+        If Not groups(0) = String.Empty Then Throw New PackageException(TextTable.DecodeText15())
         groups(0) = Nothing
 
         For Each group In groups
             If Not group Is Nothing Then
-                If Not group.EndsWith(")") Then Throw New PackageException(DirectCast(TextTable.DecodeText16(), String))
+                If Not group.EndsWith(")") Then Throw New PackageException(TextTable.DecodeText16())
                 ' Each group must hold exactly one ")", and only at its end.
-                If group.IndexOf(")"c) < group.LastIndexOf(")"c) Then Throw New PackageException(DirectCast(TextTable.DecodeText15(), String))
+                If group.IndexOf(")"c) < group.LastIndexOf(")"c) Then Throw New PackageException(TextTable.DecodeText15())
                 group = group.Replace(")", String.Empty)
                 ' Exactly one comma per group; a missing comma and an extra comma raise different
                 ' errors.
-                If Not group.Contains(",") Then Throw New PackageException(DirectCast(TextTable.DecodeText17(), String))
+                If Not group.Contains(",") Then Throw New PackageException(TextTable.DecodeText17())
 
                 Dim bounds = group.Split(","c)
-                If bounds.Length > 2 Then Throw New PackageException(DirectCast(TextTable.DecodeText18(), String))
+                If bounds.Length > 2 Then Throw New PackageException(TextTable.DecodeText18())
 
                 Dim left = bounds(0)
                 Dim right = bounds(1)
 
                 ' Both sides must be non-empty, since an empty side would silently add no pairs.
-                If left = String.Empty Or right = String.Empty Then Throw New PackageException(DirectCast(TextTable.DecodeText19(), String))
+                If left = String.Empty Or right = String.Empty Then Throw New PackageException(TextTable.DecodeText19())
 
                 For Each first In ParseCandidates(left)
                     For Each secondValue In ParseCandidates(right)
@@ -243,8 +243,8 @@ Public Class PuzzleDefinition
 
     Public Function ToXml() As Xml.XmlDocument
         Dim document As New Xml.XmlDocument
-        document.AppendChild(document.CreateElement(DirectCast(TextTable.DecodeAt1578Len18(), String)))
-        Dim sizeAttribute = document.CreateAttribute(DirectCast(TextTable.TextAt25282Len8(), String))
+        document.AppendChild(document.CreateElement(TextTable.DecodeAt1578Len18()))
+        Dim sizeAttribute = document.CreateAttribute(TextTable.TextAt25282Len8())
 
         sizeAttribute.Value = _size.ToString
         document.DocumentElement.Attributes.Append(sizeAttribute)
@@ -252,38 +252,38 @@ Public Class PuzzleDefinition
         ' Written in the order candidates, pairs, givens; the reader accepts elements in any
         ' order.
         For Each cellName In _candidates.Keys
-            Dim element As Xml.XmlElement = document.CreateElement(DirectCast(TextTable.DecodeText09(), String))
+            Dim element As Xml.XmlElement = document.CreateElement(TextTable.DecodeText09())
             document.DocumentElement.AppendChild(element)
-            Dim nameAttribute = document.CreateAttribute(DirectCast(TextTable.TextAt19252Len8(), String))
+            Dim nameAttribute = document.CreateAttribute(TextTable.TextAt19252Len8())
             nameAttribute.Value = cellName
             element.Attributes.Append(nameAttribute)
 
-            Dim valueAttribute = document.CreateAttribute(DirectCast(TextTable.DecodeText10(), String))
+            Dim valueAttribute = document.CreateAttribute(TextTable.DecodeText10())
             valueAttribute.Value = _candidates(cellName)
             element.Attributes.Append(valueAttribute)
         Next
 
         For Each cellName In _pairConstraints.Keys
-            Dim element As Xml.XmlElement = document.CreateElement(DirectCast(TextTable.DecodeText11(), String))
+            Dim element As Xml.XmlElement = document.CreateElement(TextTable.DecodeText11())
             document.DocumentElement.AppendChild(element)
-            Dim nameAttribute = document.CreateAttribute(DirectCast(TextTable.TextAt19252Len8(), String))
+            Dim nameAttribute = document.CreateAttribute(TextTable.TextAt19252Len8())
             nameAttribute.Value = cellName
             element.Attributes.Append(nameAttribute)
 
-            Dim valueAttribute = document.CreateAttribute(DirectCast(TextTable.DecodeText12(), String))
+            Dim valueAttribute = document.CreateAttribute(TextTable.DecodeText12())
             valueAttribute.Value = _pairConstraints(cellName)
             element.Attributes.Append(valueAttribute)
         Next
 
         For Each cellName In _givens.Keys
 
-            Dim element As Xml.XmlElement = document.CreateElement(DirectCast(TextTable.DecodeText13(), String))
+            Dim element As Xml.XmlElement = document.CreateElement(TextTable.DecodeText13())
             document.DocumentElement.AppendChild(element)
-            Dim nameAttribute = document.CreateAttribute(DirectCast(TextTable.TextAt19252Len8(), String))
+            Dim nameAttribute = document.CreateAttribute(TextTable.TextAt19252Len8())
             nameAttribute.Value = cellName
             element.Attributes.Append(nameAttribute)
 
-            Dim valueAttribute = document.CreateAttribute(DirectCast(TextTable.DecodeText14(), String))
+            Dim valueAttribute = document.CreateAttribute(TextTable.DecodeText14())
             valueAttribute.Value = _givens(cellName)
             element.Attributes.Append(valueAttribute)
         Next
@@ -306,7 +306,7 @@ Public Class PuzzleDefinition
     Public Overrides Function GetCellNames() As List(Of String)
         Dim ok = True
         For index = 1 To Me.GetSize()
-            Dim cellName = DirectCast(TextTable.DecodeText07(), String) & index.ToString
+            Dim cellName = TextTable.DecodeText07() & index.ToString
 
             ok = ok AndAlso _givens.ContainsKey(cellName) AndAlso _givens(cellName).Trim.Equals(index.ToString)
             If Not ok Then Exit For
@@ -316,7 +316,7 @@ Public Class PuzzleDefinition
 
             Dim names = New List(Of String)
             For index = 1 To Me.GetSize()
-                names.Add(DirectCast(TextTable.DecodeText07(), String) & index.ToString)
+                names.Add(TextTable.DecodeText07() & index.ToString)
             Next
 
             Return names
@@ -335,7 +335,7 @@ Public Class PuzzleDefinition
     ''' </summary>
     Public Sub AssignCellNames()
         For index = 1 To Me.GetSize()
-            Dim cellName As String = DirectCast(TextTable.DecodeText07(), String) & index.ToString
+            Dim cellName As String = TextTable.DecodeText07() & index.ToString
 
             Do
                 If Not _givens.ContainsKey(cellName) Then
@@ -347,7 +347,7 @@ Public Class PuzzleDefinition
                     If _givens(cellName).Trim.Equals(index.ToString) Then Exit Do
                 End If
 
-                cellName = DirectCast(TextTable.DecodeText08(), String) & cellName
+                cellName = TextTable.DecodeText08() & cellName
             Loop
 
         Next

@@ -11,7 +11,7 @@ Public Class SpassSolver
 
     Public Overrides ReadOnly Property DisplayName As String
         Get
-            Return CStr(TextTable.DecodeAt712Len10())
+            Return TextTable.DecodeAt712Len10()
         End Get
     End Property
 
@@ -22,8 +22,8 @@ Public Class SpassSolver
     Public Sub New()
 
         SpassProcess = New Process
-        SpassProcess.StartInfo.FileName = AppDomain.CurrentDomain.BaseDirectory.Replace(CStr(TextTable.DecodeAt28668Len20()), CStr(TextTable.DecodeAt28084Len18())) & CStr(TextTable.DecodeAt19002Len18())
-        SpassProcess.StartInfo.Arguments = CStr(TextTable.DecodeAt18458Len78())
+        SpassProcess.StartInfo.FileName = AppDomain.CurrentDomain.BaseDirectory.Replace(TextTable.DecodeAt28668Len20(), TextTable.DecodeAt28084Len18()) & TextTable.DecodeAt19002Len18()
+        SpassProcess.StartInfo.Arguments = TextTable.DecodeAt18458Len78()
         SpassProcess.StartInfo.UseShellExecute = False
         SpassProcess.StartInfo.RedirectStandardInput = True
         SpassProcess.StartInfo.RedirectStandardError = True
@@ -53,24 +53,24 @@ Public Class SpassSolver
 
         For Each premise As String In premises
             If premise.Trim <> String.Empty Then
-                premiseList = premiseList & CStr(TextTable.DecodeAt16464Len16()) & ExpressionUtil.ToCanonical(premise) & CStr(TextTable.DecodeAt15872Len8())
+                premiseList = premiseList & TextTable.DecodeAt16464Len16() & ExpressionUtil.ToCanonical(premise) & TextTable.DecodeAt15872Len8()
             End If
         Next
 
-        conjecture = CStr(TextTable.DecodeAt16464Len16()) & ExpressionUtil.ToCanonical(formula) & CStr(TextTable.DecodeAt15872Len8())
+        conjecture = TextTable.DecodeAt16464Len16() & ExpressionUtil.ToCanonical(formula) & TextTable.DecodeAt15872Len8()
 
         input = String.Empty
         input = My.Resources.SpassInputTemplate
-        input = input.Replace(CStr(TextTable.DecodeAt15790Len28()), summary)
-        input = input.Replace(CStr(TextTable.DecodeAt42750Len16()), premiseList)
-        input = input.Replace(CStr(TextTable.DecodeAt15180Len24()), conjecture)
+        input = input.Replace(TextTable.DecodeAt15790Len28(), summary)
+        input = input.Replace(TextTable.DecodeAt42750Len16(), premiseList)
+        input = input.Replace(TextTable.DecodeAt15180Len24(), conjecture)
 
         ' HasExited throws InvalidOperationException before any start on this object. That
         ' exception is swallowed so the first call proceeds, while a still-running process raises
         ' ValidationException.
         Try
             If Not SpassProcess.HasExited Then
-                Throw New ValidationException(CStr(TextTable.DecodeAt14352Len46()))
+                Throw New ValidationException(TextTable.DecodeAt14352Len46())
             End If
         Catch ex As InvalidOperationException
         End Try
@@ -94,13 +94,13 @@ Public Class SpassSolver
         ' One marker means proved (True) and another means not proved (False). Empty output and
         ' empty stderr are treated as cancellation, and any other result throws with the stderr
         ' text.
-        If output.Contains(CStr(TextTable.DecodeAt13180Len56())) Then
+        If output.Contains(TextTable.DecodeAt13180Len56()) Then
             Return True
-        ElseIf output.Contains(CStr(TextTable.DecodeAt11114Len66())) Then
+        ElseIf output.Contains(TextTable.DecodeAt11114Len66()) Then
             Return False
         Else
             If output = String.Empty And errors = String.Empty Then
-                Throw New OperationCanceledException(CStr(TextTable.DecodeAt9936Len46()))
+                Throw New OperationCanceledException(TextTable.DecodeAt9936Len46())
             End If
 
             Throw New ValidationException(errors)

@@ -6,13 +6,13 @@ Public Class TptpDialect
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Return CStr(TextTable.ReadText018())
+            Return TextTable.ReadText018()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Return CStr(TextTable.ReadText017())
+            Return TextTable.ReadText017()
         End Get
     End Property
 

@@ -43,26 +43,26 @@ Public Class WikiTranslator
     End Sub
 
     Private Shared Function EncodeRule(value As String) As String
-        Dim prefix As String = CStr(TextTable.DecodeAt41844Len22())
+        Dim prefix As String = TextTable.DecodeAt41844Len22()
         ' The rule text is URL-encoded before formatting, so spaces and reserved characters in a
         ' page name survive as one value.
         value = WebUtility.UrlEncode(value)
-        Return String.Format(CStr(TextTable.DecodeAt40488Len64()), prefix, value)
+        Return String.Format(TextTable.DecodeAt40488Len64(), prefix, value)
     End Function
 
     Private Shared Function EncodeLemma(value As String) As String
-        Return String.Format(CStr(TextTable.DecodeAt29442Len68()), value)
+        Return String.Format(TextTable.DecodeAt29442Len68(), value)
     End Function
 
     Private Shared Function EncodeResult(value As String) As String
-        Return String.Format(CStr(TextTable.DecodeAt6086Len68()), value)
+        Return String.Format(TextTable.DecodeAt6086Len68(), value)
     End Function
 
     ''' <summary>
     ''' Append a line separator to the output
     ''' </summary>
     Private Sub AppendLine()
-        Me.result &= CStr(TextTable.DecodeAt2422Len12())
+        Me.result &= TextTable.DecodeAt2422Len12()
     End Sub
 
     ''' <summary>
@@ -98,31 +98,31 @@ Public Class WikiTranslator
     Private Sub AppendLog(l As Char)
         Select Case l
             Case LogicSymbols.Conjunction()
-                Me.Append(CStr(TextTable.DecodeAt4608Len58()) & LogicSymbols.Conjunction() & CStr(TextTable.DecodeAt3018Len42()))
+                Me.Append(TextTable.DecodeAt4608Len58() & LogicSymbols.Conjunction() & TextTable.DecodeAt3018Len42())
                 Return
             Case LogicSymbols.Disjunction()
-                Me.Append(CStr(TextTable.DecodeAt1754Len58()) & LogicSymbols.Disjunction() & CStr(TextTable.DecodeAt3018Len42()))
+                Me.Append(TextTable.DecodeAt1754Len58() & LogicSymbols.Disjunction() & TextTable.DecodeAt3018Len42())
                 Return
             Case LogicSymbols.Implication()
-                Me.Append(CStr(TextTable.DecodeAt60Len60()) & LogicSymbols.Implication() & CStr(TextTable.DecodeAt42882Len114()))
+                Me.Append(TextTable.DecodeAt60Len60() & LogicSymbols.Implication() & TextTable.DecodeAt42882Len114())
                 Return
             Case LogicSymbols.StrictImplication()
-                Me.Append(CStr(TextTable.DecodeAt60Len60()) & LogicSymbols.StrictImplication() & CStr(TextTable.DecodeAt42882Len114()))
+                Me.Append(TextTable.DecodeAt60Len60() & LogicSymbols.StrictImplication() & TextTable.DecodeAt42882Len114())
                 Return
             Case LogicSymbols.Equivalence()
-                Me.Append(CStr(TextTable.DecodeAt40578Len60()) & LogicSymbols.Equivalence() & CStr(TextTable.DecodeAt3018Len42()))
+                Me.Append(TextTable.DecodeAt40578Len60() & LogicSymbols.Equivalence() & TextTable.DecodeAt3018Len42())
                 Return
             Case LogicSymbols.StrictEquivalence()
-                Me.Append(CStr(TextTable.DecodeAt40578Len60()) & LogicSymbols.StrictEquivalence() & CStr(TextTable.DecodeAt3018Len42()))
+                Me.Append(TextTable.DecodeAt40578Len60() & LogicSymbols.StrictEquivalence() & TextTable.DecodeAt3018Len42())
                 Return
             Case LogicSymbols.Negation()
-                Me.Append(CStr(TextTable.DecodeAt38512Len80()))
+                Me.Append(TextTable.DecodeAt38512Len80())
                 Return
             Case LogicSymbols.UniversalQuantifier()
-                Me.Append(CStr(TextTable.DecodeAt36472Len130()))
+                Me.Append(TextTable.DecodeAt36472Len130())
                 Return
             Case LogicSymbols.ExistentialQuantifier()
-                Me.Append(CStr(TextTable.DecodeAt33906Len136()))
+                Me.Append(TextTable.DecodeAt33906Len136())
                 Return
         End Select
     End Sub
@@ -133,32 +133,32 @@ Public Class WikiTranslator
     ''' </summary>
     Private Sub AssertOp(op As Char, isE As Boolean)
         Select Case op
-            Case LogicSymbols.Conjunction() : Me.Append(CStr(TextTable.DecodeAt30624Len142()))
-            Case LogicSymbols.Disjunction() : Me.Append(CStr(TextTable.DecodeAt27142Len154()))
-            Case LogicSymbols.Implication(), LogicSymbols.StrictImplication() : Me.Append(CStr(TextTable.DecodeAt43362Len196()))
-            Case LogicSymbols.Equivalence(), LogicSymbols.StrictEquivalence() : Me.Append(CStr(TextTable.DecodeAt19394Len170()))
+            Case LogicSymbols.Conjunction() : Me.Append(TextTable.DecodeAt30624Len142())
+            Case LogicSymbols.Disjunction() : Me.Append(TextTable.DecodeAt27142Len154())
+            Case LogicSymbols.Implication(), LogicSymbols.StrictImplication() : Me.Append(TextTable.DecodeAt43362Len196())
+            Case LogicSymbols.Equivalence(), LogicSymbols.StrictEquivalence() : Me.Append(TextTable.DecodeAt19394Len170())
             Case LogicSymbols.Negation() : Me.Append("")
             Case LogicSymbols.UniversalQuantifier()
-                Me.Append(CStr(TextTable.DecodeAt15530Len106()))
+                Me.Append(TextTable.DecodeAt15530Len106())
                 Me.AppendLine()
 
                 If isE Then
-                    Me.Append(CStr(TextTable.DecodeAt39606Len202()))
+                    Me.Append(TextTable.DecodeAt39606Len202())
                 Else
-                    Me.Append(CStr(TextTable.DecodeAt7716Len220()))
+                    Me.Append(TextTable.DecodeAt7716Len220())
                 End If
             Case LogicSymbols.ExistentialQuantifier()
-                Me.Append(CStr(TextTable.DecodeAt15530Len106()))
+                Me.Append(TextTable.DecodeAt15530Len106())
                 Me.AppendLine()
 
                 If isE Then
-                    Me.Append(CStr(TextTable.DecodeAt3586Len222()))
+                    Me.Append(TextTable.DecodeAt3586Len222())
                 Else
-                    Me.Append(CStr(TextTable.DecodeAt41942Len208()))
+                    Me.Append(TextTable.DecodeAt41942Len208())
                 End If
             ' Equality, inequality and ChrW(0) share one closing text.
             Case "="c, LogicSymbols.Inequality(), ChrW(0)
-                Me.Append(CStr(TextTable.DecodeAt36616Len112()))
+                Me.Append(TextTable.DecodeAt36616Len112())
         End Select
     End Sub
 
@@ -186,7 +186,7 @@ Public Class WikiTranslator
         Try
             ' A second caller is rejected while a conversion runs. Its UnitStateException is
             ' rethrown below without clearing the flag, so the running conversion keeps ownership.
-            If IsBusy Then Throw New UnitStateException(CStr(TextTable.DecodeAt13638Len82()))
+            If IsBusy Then Throw New UnitStateException(TextTable.DecodeAt13638Len82())
             IsBusy = True
 
             ' Clear result
@@ -194,11 +194,11 @@ Public Class WikiTranslator
             Me.AppendLemma(input)
 
             ' write separator
-            Me.Append(CStr(TextTable.DecodeAt26Len6()))
+            Me.Append(TextTable.DecodeAt26Len6())
             ' This answer for the whole statement is kept and later decides the closing text
             ' through AssertOp.
             Dim ordered As Boolean = Await Me.CheckExists(input)
-            Me.Append(CStr(TextTable.DecodeAt10802Len32()))
+            Me.Append(TextTable.DecodeAt10802Len32())
 
             ' Split the expression
             Dim lemma As String = ExpressionUtil.StripOuterGroups(input)
@@ -216,19 +216,19 @@ Public Class WikiTranslator
                     Me.AppendLog(marker)
                     Me.AppendLine()
 
-                    Me.Append(CStr(TextTable.DecodeAt10346Len38()))
+                    Me.Append(TextTable.DecodeAt10346Len38())
                     Me.AppendLemma(firstName)
-                    Me.Append(CStr(TextTable.DecodeAt26Len6()))
+                    Me.Append(TextTable.DecodeAt26Len6())
                     Await Me.CheckExists(firstName)
-                    Me.Append(CStr(TextTable.DecodeAt1034Len4()))
+                    Me.Append(TextTable.DecodeAt1034Len4())
                     Me.AppendRule(firstName)
                     Me.AppendLine()
 
-                    Me.Append(CStr(TextTable.DecodeAt9544Len40()))
+                    Me.Append(TextTable.DecodeAt9544Len40())
                     Me.AppendLemma(secondName)
-                    Me.Append(CStr(TextTable.DecodeAt26Len6()))
+                    Me.Append(TextTable.DecodeAt26Len6())
                     Await Me.CheckExists(secondName)
-                    Me.Append(CStr(TextTable.DecodeAt1034Len4()))
+                    Me.Append(TextTable.DecodeAt1034Len4())
                     Me.AppendRule(secondName)
                     Me.AppendLine()
 
@@ -238,9 +238,9 @@ Public Class WikiTranslator
                     secondName = ExpressionUtil.StripOuterGroups(secondName)
                     Me.AppendLog(marker)
                     Me.AppendLemma(secondName)
-                    Me.Append(CStr(TextTable.DecodeAt8930Len18()))
+                    Me.Append(TextTable.DecodeAt8930Len18())
                     Await Me.CheckExists(secondName)
-                    Me.Append(CStr(TextTable.DecodeAt1034Len4()))
+                    Me.Append(TextTable.DecodeAt1034Len4())
                     Me.AppendRule(secondName)
                 Case LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier()
                     secondName = ExpressionUtil.StripOuterGroups(secondName)
@@ -250,22 +250,22 @@ Public Class WikiTranslator
                     Dim parentTitle As String = firstName
 
                     Me.Append(parentTitle)
-                    Me.Append(CStr(TextTable.DecodeAt42Len2()))
+                    Me.Append(TextTable.DecodeAt42Len2())
                     Me.AppendLine()
-                    Me.Append(CStr(TextTable.DecodeAt8116Len70()))
+                    Me.Append(TextTable.DecodeAt8116Len70())
                     Me.AppendLemma(secondName)
-                    Me.Append(CStr(TextTable.DecodeAt6706Len118()))
+                    Me.Append(TextTable.DecodeAt6706Len118())
                     Me.AppendLine()
 
                     ' One lookup runs per item, in sequence. Each item replaces the bound name in
                     ' the body, and that page's existence is reported.
                     For Each item As String In Me._pageSource.GetCellNames()
-                        Me.Append(CStr(TextTable.DecodeAt2892Len8()) & parentTitle & CStr(TextTable.DecodeAt25290Len6()) & item & CStr(TextTable.DecodeAt4414Len14()))
+                        Me.Append(TextTable.DecodeAt2892Len8() & parentTitle & TextTable.DecodeAt25290Len6() & item & TextTable.DecodeAt4414Len14())
                         Dim itemTitle As String = ExpressionUtil.Substitute(secondName, parentTitle, item)
                         Me.AppendLemma(itemTitle)
-                        Me.Append(CStr(TextTable.DecodeAt8930Len18()))
+                        Me.Append(TextTable.DecodeAt8930Len18())
                         Await Me.CheckExists(itemTitle)
-                        Me.Append(CStr(TextTable.DecodeAt1034Len4()))
+                        Me.Append(TextTable.DecodeAt1034Len4())
                         Me.AppendRule(itemTitle)
                         Me.AppendLine()
                     Next

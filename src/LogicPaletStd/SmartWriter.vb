@@ -53,9 +53,9 @@ Public Class SmartWriter
             targetCriticalRegionLength = str.Length
 
             If str.Length = 0 Then
-                Throw New InvalidOperationException(CStr(TextTable.DecodeAt20682Len148()))
-            ElseIf str.Contains(CStr(TextTable.DecodeAt7190Len4())) Then
-                Throw New InvalidOperationException(CStr(TextTable.DecodeAt17464Len150()))
+                Throw New InvalidOperationException(TextTable.DecodeAt20682Len148())
+            ElseIf str.Contains(TextTable.DecodeAt7190Len4()) Then
+                Throw New InvalidOperationException(TextTable.DecodeAt17464Len150())
             End If
 
 
@@ -71,7 +71,7 @@ Public Class SmartWriter
 
                 If UpdateSettings.NotifyOnUpdate Then
 
-                    Insert(CStr(TextTable.DecodeAt1202Len4()))
+                    Insert(TextTable.DecodeAt1202Len4())
 
                     ' The added count must match the length of the inserted text, or the box
                     ' receives a wrong span.
@@ -79,13 +79,13 @@ Public Class SmartWriter
 
                 Else
 
-                    Insert(CStr(TextTable.DecodeAt648Len2()))
+                    Insert(TextTable.DecodeAt648Len2())
 
                     targetCriticalRegionLength += 1
 
                 End If
 
-            ElseIf str.Contains(CStr(TextTable.DecodeAt3440Len2())) Then
+            ElseIf str.Contains(TextTable.DecodeAt3440Len2()) Then
 
                 ' A '*' after the caret is a placeholder: it is deleted and counted as consumed.
                 ' Otherwise the inserted text is placed and the caret steps back one.
@@ -94,7 +94,7 @@ Public Class SmartWriter
                     sourceCriticalRegionLength += 1
                 Else
 
-                    Insert(CStr(TextTable.DecodeAt6Len2()))
+                    Insert(TextTable.DecodeAt6Len2())
                     MoveCaret(-1)
                     targetCriticalRegionLength += 1
                 End If
