@@ -76,8 +76,8 @@ Public Class LibraryViewModel
 #End Region
 
 #Region "Constructores"
-    Public Sub New(ByVal e As ApplicationContext)
-        MyBase.New(e)
+    Public Sub New(ByVal context As ApplicationContext)
+        MyBase.New(context)
         ' UpdateStatusText takes no arguments; VB relaxed delegate conversion lets it handle
         ' the event anyway.
         AddHandler ActivationClient.Updated, AddressOf Me.UpdateStatusText
@@ -92,25 +92,25 @@ Public Class LibraryViewModel
     Public Overrides Sub Activate()
         Me.Context.Activate()
     End Sub
-    Public Sub AddItems(e As PaletteNode())
+    Public Sub AddItems(nodes As PaletteNode())
         Try
-            Me.Library.SetGroup(e)
+            Me.Library.SetGroup(nodes)
             Me.PostMessage(New Object() {ViewState.Added})
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
     End Sub
-    Public Sub RemoveItems(e As PaletteNode())
+    Public Sub RemoveItems(nodes As PaletteNode())
         Try
-            Me.Library.AddGenerated(e)
+            Me.Library.AddGenerated(nodes)
             Me.PostMessage(New Object() {ViewState.Saved})
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
     End Sub
-    Public Sub CommitItems(e As PaletteNode())
+    Public Sub CommitItems(nodes As PaletteNode())
         Try
-            Me.Library.CloseBranch(e)
+            Me.Library.CloseBranch(nodes)
             Me.PostMessage(New Object() {ViewState.Saved})
             ' The notice is shown only after CloseBranch succeeded and Saved was posted.
             If Me.Library.IsRootExtended Then MessageNotifier.Show(Me.Context, TextTable.ReadText116(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
@@ -121,14 +121,14 @@ Public Class LibraryViewModel
     ''' <summary>
     ''' Nodes that aren't CheckItem are skipped. Ready is posted even when nothing changed.
     ''' </summary>
-    Public Sub SelectItems(e As PaletteNode())
-        For Each item In e
+    Public Sub SelectItems(nodes As PaletteNode())
+        For Each item In nodes
             If TypeOf item Is CheckItem Then CType(item, CheckItem).IsMarked = True
         Next
         Me.PostMessage(New Object() {ViewState.Ready})
     End Sub
-    Public Sub DeselectItems(e As PaletteNode())
-        For Each item In e
+    Public Sub DeselectItems(nodes As PaletteNode())
+        For Each item In nodes
             If TypeOf item Is CheckItem Then CType(item, CheckItem).IsMarked = False
         Next
         Me.PostMessage(New Object() {ViewState.Ready})
@@ -210,25 +210,25 @@ Public Class LibraryViewModel
     ''' <summary>
     ''' Retry loop: each failure awaits a new call that reuses the user's last answer as the
     ''' prefill, so the user edits the text instead of retyping it. Cancelling at any depth
-    ''' posts Unknown and unwinds. Here e is the prompt and aa the prefill. The Integer? is
-    ''' handed to the dialog, and only ErrorCodeException supplies it.
+    ''' posts Unknown and unwinds. The error code is handed to the dialog, and only
+    ''' ErrorCodeException supplies it.
     ''' </summary>
-    Private Async Function RunChecksAsync(e As String, Optional aa As String = "", Optional ab As Integer? = Nothing) As Task
-        Dim ac = Await DialogRequest.RequestAsync(Me.Context, e, TextTable.DecodeAt34246Len24(), aa, ab)
-        If ac.Choice <> DialogRequest.DialogChoice.Accept Then
+    Private Async Function RunChecksAsync(prompt As String, Optional prefill As String = "", Optional errorCode As Integer? = Nothing) As Task
+        Dim reply = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt34246Len24(), prefill, errorCode)
+        If reply.Choice <> DialogRequest.DialogChoice.Accept Then
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
 
-        Dim ad As Exception = Nothing
+        Dim failure As Exception = Nothing
         Try
-            Me.Library.AddFromText(ac.Answer)
+            Me.Library.AddFromText(reply.Answer)
         Catch ex As Exception
-            ad = ex
+            failure = ex
         End Try
 
         ' On success, Ready is posted before the title, subtitle and display mode change.
-        If ad Is Nothing Then
+        If failure Is Nothing Then
             Me.PostMessage(New Object() {ViewState.Ready})
             Me.Title = TextTable.DecodeAt33582Len84()
             Me.Subtitle = TextTable.DecodeAt31538Len230()
@@ -238,74 +238,74 @@ Public Class LibraryViewModel
 
         ' Select Case on GetType compares exact types, so a subclass of a listed exception
         ' falls through to Case Else and ends the retry loop with a generic message.
-        Select Case ad.GetType
+        Select Case failure.GetType
             Case GetType(NotSupportedException)
-                Await Me.RunChecksAsync(ad.Message, ac.Answer, Nothing)
+                Await Me.RunChecksAsync(failure.Message, reply.Answer, Nothing)
             Case GetType(ErrorCodeException)
-                Await Me.RunChecksAsync(TextTable.DecodeAt42840Len28() + ad.Message + TextTable.DecodeAt16576Len24(), ac.Answer, DirectCast(ad, ErrorCodeException).ErrorCode)
+                Await Me.RunChecksAsync(TextTable.DecodeAt42840Len28() + failure.Message + TextTable.DecodeAt16576Len24(), reply.Answer, DirectCast(failure, ErrorCodeException).ErrorCode)
             Case GetType(InvalidRequirementException)
-                Await Me.RunChecksAsync(TextTable.DecodeAt9234Len34() + ad.Message + TextTable.DecodeAt16578Len22(), ac.Answer, Nothing)
+                Await Me.RunChecksAsync(TextTable.DecodeAt9234Len34() + failure.Message + TextTable.DecodeAt16578Len22(), reply.Answer, Nothing)
             Case GetType(RequirementEvaluationException)
-                Await Me.RunChecksAsync(TextTable.DecodeAt25160Len64() + ad.Message + TextTable.DecodeAt16578Len22(), ac.Answer, Nothing)
+                Await Me.RunChecksAsync(TextTable.DecodeAt25160Len64() + failure.Message + TextTable.DecodeAt16578Len22(), reply.Answer, Nothing)
             Case Else
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + ad.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + failure.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
         End Select
     End Function
-    Public Async Function ImportItemsAsync(e As PaletteNode()) As Task
+    Public Async Function ImportItemsAsync(nodes As PaletteNode()) As Task
         Try
             ' Import is refused while the group is extended. The exception goes through
             ' ShowError like any other failure.
             If Me.Library.IsGroupExtended Then
                 Throw New ApplicationException(TextTable.DecodeAt36862Len136())
             End If
-            Await Me.ImportItemsAsync(Me.Library.ValidateCheckItem(e).Name)
+            Await Me.ImportItemsAsync(Me.Library.ValidateCheckItem(nodes).Name)
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
     End Function
     ''' <summary>
-    ''' The parameter roles differ from RunChecksAsync: e is the prefill and aa the prompt. A
+    ''' Unlike RunChecksAsync, this takes the prefill first and the prompt second. A
     ''' Nothing prompt is replaced by the default one, so the public overload opens the dialog
     ''' with the item's name filled in.
     ''' </summary>
-    Private Async Function ImportItemsAsync(e As String, Optional aa As String = vbNullString, Optional ab As Integer? = Nothing) As Task
-        If aa Is Nothing Then aa = TextTable.DecodeAt23662Len90()
-        Dim ac = Await DialogRequest.RequestAsync(Me.Context, aa, TextTable.DecodeAt21800Len32(), e, ab)
-        If ac.Choice <> DialogRequest.DialogChoice.Accept Then
+    Private Async Function ImportItemsAsync(prefill As String, Optional prompt As String = vbNullString, Optional errorCode As Integer? = Nothing) As Task
+        If prompt Is Nothing Then prompt = TextTable.DecodeAt23662Len90()
+        Dim reply = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt21800Len32(), prefill, errorCode)
+        If reply.Choice <> DialogRequest.DialogChoice.Accept Then
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
 
-        Dim ad As Exception = Nothing
+        Dim failure As Exception = Nothing
         Try
-            Me.Library.SplitBranch(ac.Answer)
+            Me.Library.SplitBranch(reply.Answer)
         Catch ex As Exception
-            ad = ex
+            failure = ex
         End Try
 
-        If ad Is Nothing Then
+        If failure Is Nothing Then
             Me.PostMessage(New Object() {ViewState.Saved})
             Return
         End If
 
-        Select Case ad.GetType
+        Select Case failure.GetType
             Case GetType(NotSupportedException)
-                Await Me.ImportItemsAsync(ac.Answer, ad.Message, Nothing)
+                Await Me.ImportItemsAsync(reply.Answer, failure.Message, Nothing)
             Case GetType(ErrorCodeException)
-                Await Me.ImportItemsAsync(ac.Answer, TextTable.DecodeAt25400Len28() + ad.Message + TextTable.DecodeAt16576Len24(), DirectCast(ad, ErrorCodeException).ErrorCode)
+                Await Me.ImportItemsAsync(reply.Answer, TextTable.DecodeAt25400Len28() + failure.Message + TextTable.DecodeAt16576Len24(), DirectCast(failure, ErrorCodeException).ErrorCode)
             Case GetType(InvalidRequirementException)
-                Await Me.ImportItemsAsync(ac.Answer, TextTable.DecodeAt9234Len34() + ad.Message + TextTable.DecodeAt16578Len22(), Nothing)
+                Await Me.ImportItemsAsync(reply.Answer, TextTable.DecodeAt9234Len34() + failure.Message + TextTable.DecodeAt16578Len22(), Nothing)
             Case GetType(RequirementEvaluationException)
-                Await Me.ImportItemsAsync(ac.Answer, TextTable.DecodeAt9234Len34() + ad.Message + TextTable.DecodeAt16578Len22(), Nothing)
+                Await Me.ImportItemsAsync(reply.Answer, TextTable.DecodeAt9234Len34() + failure.Message + TextTable.DecodeAt16578Len22(), Nothing)
             Case Else
-                MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + ad.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
+                MessageNotifier.Show(Me.Context, TextTable.DecodeAt35996Len22() + failure.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
                 Me.PostMessage(New Object() {ViewState.Unknown})
         End Select
     End Function
-    Public Async Function DeleteItemsAsync(e As PaletteNode()) As Task
+    Public Async Function DeleteItemsAsync(nodes As PaletteNode()) As Task
         Try
-            Await Me.DeleteItemsAsync(Me.Library.ValidateCheckItem(e))
+            Await Me.DeleteItemsAsync(Me.Library.ValidateCheckItem(nodes))
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
@@ -314,48 +314,48 @@ Public Class LibraryViewModel
     ''' A Nothing prompt, the default, means a first attempt with no dialog and an empty name.
     ''' Only a UnitException from AddNamed leads to asking the user for a name.
     ''' </summary>
-    Private Async Function DeleteItemsAsync(e As CheckItem, Optional aa As String = vbNullString, Optional ab As String = "", Optional ac As Integer? = Nothing) As Task
-        Dim ad As DialogRequest.DialogResult = Nothing
-        Dim ae As Exception = Nothing
+    Private Async Function DeleteItemsAsync(item As CheckItem, Optional prompt As String = vbNullString, Optional prefill As String = "", Optional errorCode As Integer? = Nothing) As Task
+        Dim reply As DialogRequest.DialogResult = Nothing
+        Dim failure As Exception = Nothing
         Try
-            If aa Is Nothing Then
-                Me.Library.AddNamed(e, String.Empty)
+            If prompt Is Nothing Then
+                Me.Library.AddNamed(item, String.Empty)
             Else
-                ad = Await DialogRequest.RequestAsync(Me.Context, aa, TextTable.DecodeAt20878Len54(), ab, Nothing)
-                If ad.Choice <> DialogRequest.DialogChoice.Accept Then
+                reply = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt20878Len54(), prefill, Nothing)
+                If reply.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
                 End If
-                Me.Library.AddNamed(e, ad.Answer)
+                Me.Library.AddNamed(item, reply.Answer)
             End If
         Catch ex As Exception
-            ae = ex
+            failure = ex
         End Try
 
-        If ae Is Nothing Then
+        If failure Is Nothing Then
             Me.PostMessage(New Object() {ViewState.Saved})
         Else
-            Select Case ae.GetType
+            Select Case failure.GetType
                 Case GetType(UnitException)
                     ' A UnitException retries with a fixed prompt and an empty prefill. The
                     ' prompt is not Nothing, so the next call shows the dialog.
-                    Await Me.DeleteItemsAsync(e, TextTable.DecodeAt19622Len130(), "", Nothing)
+                    Await Me.DeleteItemsAsync(item, TextTable.DecodeAt19622Len130(), "", Nothing)
                 Case GetType(InvalidRequirementException)
-                    ' ad is still Nothing after the silent first attempt, so the retry prefill
+                    ' reply is still Nothing after the silent first attempt, so the retry prefill
                     ' falls back to an empty string.
-                    Await Me.DeleteItemsAsync(e, TextTable.DecodeAt9234Len34() + ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.DeleteItemsAsync(item, TextTable.DecodeAt9234Len34() + failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(RequirementEvaluationException)
-                    Await Me.DeleteItemsAsync(e, TextTable.DecodeAt16480Len120(), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.DeleteItemsAsync(item, TextTable.DecodeAt16480Len120(), If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(ConstraintViolationException)
-                    Await Me.DeleteItemsAsync(e, ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.DeleteItemsAsync(item, failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case Else
-                    Me.ShowError(ae)
+                    Me.ShowError(failure)
             End Select
         End If
     End Function
-    Public Async Function ProcessItemsAsync(e As PaletteNode()) As Task
+    Public Async Function ProcessItemsAsync(nodes As PaletteNode()) As Task
         Try
-            Await Me.ProcessItemsAsync(Me.Library.ValidateCheckItem(e))
+            Await Me.ProcessItemsAsync(Me.Library.ValidateCheckItem(nodes))
         Catch ex As Exception
             Me.ShowError(ex)
         End Try
@@ -364,65 +364,65 @@ Public Class LibraryViewModel
     ''' This uses the same silent-first, then-prompt flow as DeleteItemsAsync, around
     ''' AddReferenced. Here the Integer? is also passed to the dialog.
     ''' </summary>
-    Private Async Function ProcessItemsAsync(e As CheckItem, Optional aa As String = vbNullString, Optional ab As String = "", Optional ac As Integer? = Nothing) As Task
-        Dim ad As DialogRequest.DialogResult = Nothing
-        Dim ae As Exception = Nothing
+    Private Async Function ProcessItemsAsync(item As CheckItem, Optional prompt As String = vbNullString, Optional prefill As String = "", Optional errorCode As Integer? = Nothing) As Task
+        Dim reply As DialogRequest.DialogResult = Nothing
+        Dim failure As Exception = Nothing
         Try
-            If aa Is Nothing Then
-                Me.Library.AddReferenced(e, String.Empty)
+            If prompt Is Nothing Then
+                Me.Library.AddReferenced(item, String.Empty)
             Else
-                ad = Await DialogRequest.RequestAsync(Me.Context, aa, TextTable.DecodeAt13756Len50(), ab, ac)
-                If ad.Choice <> DialogRequest.DialogChoice.Accept Then
+                reply = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt13756Len50(), prefill, errorCode)
+                If reply.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
                 End If
-                Me.Library.AddReferenced(e, ad.Answer)
+                Me.Library.AddReferenced(item, reply.Answer)
             End If
         Catch ex As Exception
-            ae = ex
+            failure = ex
         End Try
 
-        If ae Is Nothing Then
+        If failure Is Nothing Then
             Me.PostMessage(New Object() {ViewState.Saved})
         Else
-            Select Case ae.GetType
+            Select Case failure.GetType
                 Case GetType(UnitException)
-                    Await Me.ProcessItemsAsync(e, TextTable.DecodeAt12654Len84(), "", Nothing)
+                    Await Me.ProcessItemsAsync(item, TextTable.DecodeAt12654Len84(), "", Nothing)
                 Case GetType(ErrorCodeException)
-                    Await Me.ProcessItemsAsync(e, ae.Message + TextTable.DecodeAt16576Len24(), If(ad?.Answer, String.Empty), DirectCast(ae, ErrorCodeException).ErrorCode)
+                    Await Me.ProcessItemsAsync(item, failure.Message + TextTable.DecodeAt16576Len24(), If(reply?.Answer, String.Empty), DirectCast(failure, ErrorCodeException).ErrorCode)
                 Case GetType(InvalidRequirementException)
-                    Await Me.ProcessItemsAsync(e, TextTable.DecodeAt9234Len34() + ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.ProcessItemsAsync(item, TextTable.DecodeAt9234Len34() + failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(RequirementEvaluationException)
-                    Await Me.ProcessItemsAsync(e, TextTable.DecodeAt10272Len58() + ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.ProcessItemsAsync(item, TextTable.DecodeAt10272Len58() + failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(ConstraintViolationException)
-                    Await Me.ProcessItemsAsync(e, ae.Message + TextTable.DecodeAt16578Len22(), If(ad?.Answer, String.Empty), Nothing)
+                    Await Me.ProcessItemsAsync(item, failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case Else
-                    Me.ShowError(ae)
+                    Me.ShowError(failure)
             End Select
         End If
     End Function
-    Public Async Function ValidateItemsAsync(e As PaletteNode()) As Task
+    Public Async Function ValidateItemsAsync(nodes As PaletteNode()) As Task
         Try
             ' Accepts zero items, one check item or two check items. Any other count, or a
             ' node that isn't a check item, raises an ApplicationException that ShowError
             ' displays. Case 0 also passes Nothing as the prompt, so the first attempt runs
             ' without a dialog.
-            Select Case e.Length
+            Select Case nodes.Length
                 Case 0
                     Await Me.ValidateItemsAsync(Nothing, Nothing, Nothing)
                 Case 1
-                    If Not PaletteEditor.IsCheckItem(e(0)) Then
+                    If Not PaletteEditor.IsCheckItem(nodes(0)) Then
                         Throw New ApplicationException(Me.Library._errorNotCheckItemMessage)
                     End If
-                    Await Me.ValidateItemsAsync(CType(e(0), CheckItem), Nothing)
+                    Await Me.ValidateItemsAsync(CType(nodes(0), CheckItem), Nothing)
                 Case 2
-                    If Not PaletteEditor.IsCheckItem(e(0)) Then
+                    If Not PaletteEditor.IsCheckItem(nodes(0)) Then
                         Throw New ApplicationException(Me.Library._errorNotBothCheckItemsMessage)
                     End If
-                    If Not PaletteEditor.IsCheckItem(e(1)) Then
+                    If Not PaletteEditor.IsCheckItem(nodes(1)) Then
                         Throw New ApplicationException(Me.Library._errorNotBothCheckItemsMessage)
                     End If
-                    Await Me.ValidateItemsAsync(CType(e(0), CheckItem), CType(e(1), CheckItem))
+                    Await Me.ValidateItemsAsync(CType(nodes(0), CheckItem), CType(nodes(1), CheckItem))
                 Case Else
                     Throw New ApplicationException(Me.Library._errorMoreThanTwoItemsMessage)
             End Select
@@ -434,119 +434,119 @@ Public Class LibraryViewModel
     ''' This uses the same flow around AddBinary. Either item may be Nothing, because the public
     ''' overload passes Nothing for items that weren't given.
     ''' </summary>
-    Private Async Function ValidateItemsAsync(e As CheckItem, aa As CheckItem, Optional ab As String = vbNullString, Optional ac As String = "", Optional ad As Integer? = Nothing) As Task
-        Dim ae As DialogRequest.DialogResult = Nothing
-        Dim af As Exception = Nothing
+    Private Async Function ValidateItemsAsync(firstItem As CheckItem, secondItem As CheckItem, Optional prompt As String = vbNullString, Optional prefill As String = "", Optional errorCode As Integer? = Nothing) As Task
+        Dim reply As DialogRequest.DialogResult = Nothing
+        Dim failure As Exception = Nothing
         Try
-            If ab Is Nothing Then
-                Me.Library.AddBinary(e, aa, String.Empty)
+            If prompt Is Nothing Then
+                Me.Library.AddBinary(firstItem, secondItem, String.Empty)
             Else
-                ae = Await DialogRequest.RequestAsync(Me.Context, ab, TextTable.DecodeAt9062Len26(), ac, ad)
-                If ae.Choice <> DialogRequest.DialogChoice.Accept Then
+                reply = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt9062Len26(), prefill, errorCode)
+                If reply.Choice <> DialogRequest.DialogChoice.Accept Then
                     Me.PostMessage(New Object() {ViewState.Unknown})
                     Return
                 End If
-                Me.Library.AddBinary(e, aa, ae.Answer)
+                Me.Library.AddBinary(firstItem, secondItem, reply.Answer)
             End If
         Catch ex As Exception
-            af = ex
+            failure = ex
         End Try
 
-        If af Is Nothing Then
+        If failure Is Nothing Then
             Me.PostMessage(New Object() {ViewState.Saved})
         Else
-            Select Case af.GetType
+            Select Case failure.GetType
                 Case GetType(UnitException)
-                    Dim strA As String = String.Empty
-                    Dim strB As String = String.Empty
+                    Dim retryPrompt As String = String.Empty
+                    Dim retryPrefill As String = String.Empty
                     ' The prompt depends on which items are present. With two items, the
                     ' prefill is the other item's name when one item's main operator is '='
-                    ' after outer groups are stripped. For example, if only e's main operator
-                    ' is '=', aa.Name is offered. When both are '=', the prefill stays empty.
-                    If e Is Nothing AndAlso aa Is Nothing Then
-                        strA = TextTable.DecodeAt8392Len170()
-                    ElseIf e IsNot Nothing And aa Is Nothing Then
-                        strA = TextTable.DecodeAt5056Len150()
-                        strB = e.Name
-                    ElseIf e Is Nothing And aa IsNot Nothing Then
-                        strA = TextTable.DecodeAt5056Len150()
-                        strB = aa.Name
+                    ' after outer groups are stripped. For example, if only firstItem's main operator
+                    ' is '=', secondItem.Name is offered. When both are '=', the prefill stays empty.
+                    If firstItem Is Nothing AndAlso secondItem Is Nothing Then
+                        retryPrompt = TextTable.DecodeAt8392Len170()
+                    ElseIf firstItem IsNot Nothing And secondItem Is Nothing Then
+                        retryPrompt = TextTable.DecodeAt5056Len150()
+                        retryPrefill = firstItem.Name
+                    ElseIf firstItem Is Nothing And secondItem IsNot Nothing Then
+                        retryPrompt = TextTable.DecodeAt5056Len150()
+                        retryPrefill = secondItem.Name
                     Else
-                        strA = TextTable.DecodeAt1356Len152()
-                        If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(e.Name)) = "="c Then
-                            strB = aa.Name
+                        retryPrompt = TextTable.DecodeAt1356Len152()
+                        If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(firstItem.Name)) = "="c Then
+                            retryPrefill = secondItem.Name
                         End If
-                        If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(aa.Name)) = "="c Then
-                            strB = e.Name
+                        If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(secondItem.Name)) = "="c Then
+                            retryPrefill = firstItem.Name
                         End If
-                        If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(e.Name)) = "="c AndAlso ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(aa.Name)) = "="c Then
-                            strB = String.Empty
+                        If ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(firstItem.Name)) = "="c AndAlso ExpressionUtil.MainOperator(ExpressionUtil.StripOuterGroups(secondItem.Name)) = "="c Then
+                            retryPrefill = String.Empty
                         End If
                     End If
                     ' No error code is passed here, so the dialog receives Nothing for it.
-                    Await Me.ValidateItemsAsync(e, aa, strA, strB)
+                    Await Me.ValidateItemsAsync(firstItem, secondItem, retryPrompt, retryPrefill)
                 Case GetType(NotSupportedException)
-                    Await Me.ValidateItemsAsync(e, aa, af.Message, If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(firstItem, secondItem, failure.Message, If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(ErrorCodeException)
-                    Await Me.ValidateItemsAsync(e, aa, TextTable.DecodeAt25400Len28() + af.Message + TextTable.DecodeAt16576Len24(), If(ae?.Answer, String.Empty), DirectCast(af, ErrorCodeException).ErrorCode)
+                    Await Me.ValidateItemsAsync(firstItem, secondItem, TextTable.DecodeAt25400Len28() + failure.Message + TextTable.DecodeAt16576Len24(), If(reply?.Answer, String.Empty), DirectCast(failure, ErrorCodeException).ErrorCode)
                 Case GetType(InvalidRequirementException)
-                    Await Me.ValidateItemsAsync(e, aa, TextTable.DecodeAt9234Len34() + af.Message + TextTable.DecodeAt16578Len22(), If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(firstItem, secondItem, TextTable.DecodeAt9234Len34() + failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(RequirementEvaluationException)
-                    Await Me.ValidateItemsAsync(e, aa, TextTable.DecodeAt41310Len74() + af.Message + TextTable.DecodeAt16578Len22(), If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(firstItem, secondItem, TextTable.DecodeAt41310Len74() + failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case GetType(ConstraintViolationException)
-                    Await Me.ValidateItemsAsync(e, aa, af.Message + TextTable.DecodeAt16578Len22(), If(ae?.Answer, String.Empty), Nothing)
+                    Await Me.ValidateItemsAsync(firstItem, secondItem, failure.Message + TextTable.DecodeAt16578Len22(), If(reply?.Answer, String.Empty), Nothing)
                 Case Else
-                    Me.ShowError(af)
+                    Me.ShowError(failure)
             End Select
         End If
     End Function
-    Public Async Function OpenPageAsync(Optional e As String = Nothing) As Task
-        If e Is Nothing Then e = TextTable.DecodeAt38162Len164()
+    Public Async Function OpenPageAsync(Optional prompt As String = Nothing) As Task
+        If prompt Is Nothing Then prompt = TextTable.DecodeAt38162Len164()
 
-        Dim ad = Await DialogRequest.RequestAsync(Me.Context, e, TextTable.DecodeAt23854Len28(), "", Nothing)
+        Dim reply = Await DialogRequest.RequestAsync(Me.Context, prompt, TextTable.DecodeAt23854Len28(), "", Nothing)
         ' Cancel and success both jump to the end without posting any state.
-        If ad.Choice <> DialogRequest.DialogChoice.Accept Then
-            GoTo ohe
+        If reply.Choice <> DialogRequest.DialogChoice.Accept Then
+            GoTo Finish
         End If
 
-        Dim ag As Exception = Nothing
+        Dim failure As Exception = Nothing
         Try
             ' The answer is split on both commas and semicolons. Empty pieces are kept,
             ' because String.Split keeps them by default.
-            Dim numarry = Me.Library.FindIndices(ad.Answer.Split(","c, ";"c))
+            Dim indices = Me.Library.FindIndices(reply.Answer.Split(","c, ";"c))
             ' Found is the only state posted with a second element, the indices returned by
             ' FindIndices.
-            Me.PostMessage(New Object() {ViewState.Found, numarry})
+            Me.PostMessage(New Object() {ViewState.Found, indices})
         Catch ex As Exception
-            ag = ex
+            failure = ex
         End Try
 
-        If ag Is Nothing Then GoTo ohe
+        If failure Is Nothing Then GoTo Finish
 
         ' The prefix is added only when the prompt doesn't already contain the marker text.
         ' The retry reopens the dialog with an empty answer and without the error's message.
-        If Not e.Contains(TextTable.DecodeAt2256Len14()) Then
-            e = TextTable.DecodeAt27440Len30() + e
+        If Not prompt.Contains(TextTable.DecodeAt2256Len14()) Then
+            prompt = TextTable.DecodeAt27440Len30() + prompt
         End If
 
-        Await Me.OpenPageAsync(e)
-ohe:
+        Await Me.OpenPageAsync(prompt)
+Finish:
     End Function
     ''' <summary>
     ''' Async Sub: callers can't await it or observe its exceptions. Library errors are caught
     ''' below and shown.
     ''' </summary>
-    Public Async Sub RemoveItemsAsync(e As PaletteNode())
+    Public Async Sub RemoveItemsAsync(nodes As PaletteNode())
         ' Exactly one node is required. Otherwise an error is shown and Unknown is posted
         ' before any confirmation is asked.
-        If e.Length <> 1 Then
+        If nodes.Length <> 1 Then
             MessageNotifier.Show(Me.Context, Me.Library._errorSingleLabelMessage, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
             Me.PostMessage(New Object() {ViewState.Unknown})
             Return
         End If
 
         If (Await MessageNotifier.ShowAsync(Me.Context, TextTable.DecodeAt34776Len146(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
-            Dim item As PaletteNode = e(0)
+            Dim item As PaletteNode = nodes(0)
             Try
                 ' Only CheckItem and LabelItem nodes are removed. Any other node type changes
                 ' nothing but still posts Ready.
