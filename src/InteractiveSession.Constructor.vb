@@ -10,8 +10,8 @@ Partial Public Class InteractiveSession
     Public Sub New(ByVal context As ApplicationContext)
         MyBase.New(context)
         AddHandler WikiTranslator.BusyChanged, AddressOf Controller_BusyChanged
-        AddHandler TupleEditorViewModel.Editing, AddressOf _ReactToCatalystEditing
-        AddHandler LocalWorkspace.Editing, AddressOf _ReactToINPUTEditing
+        AddHandler TupleEditorViewModel.Editing, AddressOf _ReactToTupleEditing
+        AddHandler LocalWorkspace.Editing, AddressOf _ReactToWorldEditing
     End Sub
 
 #End Region

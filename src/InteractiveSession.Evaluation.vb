@@ -17,7 +17,7 @@ Partial Public Class InteractiveSession
     ''' Callers are not awaited and return at the first Await. All outcomes are handled by the
     ''' catch blocks below.
     ''' </summary>
-    Public Async Sub EvaluateCode(ByVal _CThree As String) 'Do not change from sub to function
+    Public Async Sub EvaluateCode(ByVal _Statement As String) 'Do not change from sub to function
 
         Dim _ReadResult As String
 
@@ -39,7 +39,7 @@ Partial Public Class InteractiveSession
         End If
 
         Try
-            _ReadResult = Await Me._translator.ConvertAsync(_CThree)
+            _ReadResult = Await Me._translator.ConvertAsync(_Statement)
             _output.ShowHtml(_ReadResult, Nothing)
 
             ' The status becomes paused before the push, so the history entry records the

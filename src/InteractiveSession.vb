@@ -85,7 +85,7 @@ Partial Public Class InteractiveSession
     ''' Returns the trimmed expression, or Nothing after showing a message; on Nothing the
     ''' caller must abort. Example: " a ;; " becomes "a ;;", then "a ", then "a".
     ''' </summary>
-    Private Function _ValidateCThree() As String
+    Private Function _ValidateStatement() As String
 
         ' This is Nothing when no MainPanel has been registered or it has no document.
         Dim _Result As String = ViewModelBase.GetInstance(Of MainPanel)()?.Document?.TextToCheck
@@ -120,9 +120,9 @@ Partial Public Class InteractiveSession
     ''' </summary>
     Public Sub RunLocal()
 
-        Dim _CThree As String = Me._ValidateCThree
+        Dim _Statement As String = Me._ValidateStatement
 
-        If _CThree IsNot Nothing Then
+        If _Statement IsNot Nothing Then
 
             ' The busy check comes after validation, so expression errors are still reported
             ' while a conversion is running.
@@ -167,7 +167,7 @@ Partial Public Class InteractiveSession
             ' The stack is cleared before evaluating, so the new run's first result becomes
             ' the bottom entry that GoBack keeps.
             Me._ClearExplanationStack()
-            Me.EvaluateCode(_CThree)
+            Me.EvaluateCode(_Statement)
 
         End If
 
@@ -177,9 +177,9 @@ Partial Public Class InteractiveSession
     ''' </summary>
     Public Sub RunRemote()
 
-        Dim _CThree As String = Me._ValidateCThree
+        Dim _Statement As String = Me._ValidateStatement
 
-        If _CThree IsNot Nothing Then
+        If _Statement IsNot Nothing Then
 
             If Me.IsBusy Then
                 MessageNotifier.Show(Me.Context, TextTable.ReadText088(), TextTable.DecodeAt35794Len24(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
@@ -220,7 +220,7 @@ Partial Public Class InteractiveSession
             Me._translator = New WikiTranslator(_CclSpecifier)
 
             Me._ClearExplanationStack()
-            Me.EvaluateCode(_CThree)
+            Me.EvaluateCode(_Statement)
 
         End If
 
@@ -256,7 +256,7 @@ Partial Public Class InteractiveSession
     ''' Only remote running or paused states react. Entering RemoteEdited cancels the run and
     ''' clears history through the Status setter.
     ''' </summary>
-    Private Sub _ReactToCatalystEditing()
+    Private Sub _ReactToTupleEditing()
         If Me.Status = SessionStatus.RemoteRunning OrElse Me.Status = SessionStatus.RemotePaused Then Me.Status = SessionStatus.RemoteEdited
     End Sub
 
@@ -267,7 +267,7 @@ Partial Public Class InteractiveSession
     ''' Local counterpart of the remote handler: only local running or paused states become
     ''' LocalEdited.
     ''' </summary>
-    Private Sub _ReactToINPUTEditing()
+    Private Sub _ReactToWorldEditing()
         If Me.Status = SessionStatus.LocalRunning OrElse Me.Status = SessionStatus.LocalPaused Then Me.Status = SessionStatus.LocalEdited
     End Sub
 
