@@ -3,8 +3,8 @@ Public Class MainPanel
 
 #Region "WINDOW MAIN"
 
-    Public Sub New(ByVal employer As ApplicationContext)
-        MyBase.New(employer)
+    Public Sub New(ByVal context As ApplicationContext)
+        MyBase.New(context)
         ' When OSVersion is Nothing, the fallback text is printed in its place.
         Console.WriteLine(TextTable.ReadText248() & If(LogicPaletStd.OSInfo.OSVersion?.ToString(), TextTable.ReadText249()))
         Console.WriteLine(TextTable.ReadText250() & LogicPaletStd.OSInfo.LinuxDistribution.ToString())
@@ -287,9 +287,9 @@ Public Class MainPanel
         ViewModelBase.RaiseShowViewRequested(Of InteractiveSession)()
     End Sub
 
-    Public Function GetReportName(ByVal auxFilelistInput As ReportKind) As String
+    Public Function GetReportName(ByVal kind As ReportKind) As String
 
-        Select Case auxFilelistInput
+        Select Case kind
             Case ReportKind.Summary
                 Return TextTable.ReadText197()
             Case ReportKind.Detailed
@@ -465,28 +465,28 @@ Public Class MainPanel
             Case Else
         End Select
 
-        Dim feedbackInco As MessageNotifier.MessageStatus = Await MessageNotifier.ShowAsync(Me.Context, messageFeedback, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.OkCancel, Document)
+        Dim answer As MessageNotifier.MessageStatus = Await MessageNotifier.ShowAsync(Me.Context, messageFeedback, TextTable.DecodeAt294Len26(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.OkCancel, Document)
 
-        Select Case feedbackInco
+        Select Case answer
 
             ' Only Ok posts the split. Cancel, or any other status, leaves everything unchanged.
             Case MessageNotifier.MessageStatus.Ok ' ok
 
-                Dim resultcom As String = Nothing
+                Dim splitText As String = Nothing
 
                 ' Both operands produce two lines and a lone right operand produces one. When only
-                ' message1 is set (after =, inequality or ChrW(0)), resultcom stays Nothing and
+                ' message1 is set (after =, inequality or ChrW(0)), splitText stays Nothing and
                 ' nothing is posted.
                 If Not message1 Is Nothing AndAlso Not message2 Is Nothing Then
-                    resultcom = message1.Trim() & TextTable.DecodeAt244Len4() & System.Environment.NewLine & message2.Trim() & TextTable.DecodeAt244Len4() & System.Environment.NewLine
+                    splitText = message1.Trim() & TextTable.DecodeAt244Len4() & System.Environment.NewLine & message2.Trim() & TextTable.DecodeAt244Len4() & System.Environment.NewLine
 
                 ElseIf Not message2 Is Nothing Then
-                    resultcom = message2.Trim() & TextTable.DecodeAt6Len2() & System.Environment.NewLine
+                    splitText = message2.Trim() & TextTable.DecodeAt6Len2() & System.Environment.NewLine
 
                 End If
 
-                If Not resultcom Is Nothing Then
-                    Me.PostMessage(MessageKind.Text, resultcom)
+                If Not splitText Is Nothing Then
+                    Me.PostMessage(MessageKind.Text, splitText)
                 End If
 
         End Select
