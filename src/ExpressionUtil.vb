@@ -141,7 +141,7 @@ Public Class ExpressionUtil
     ''' <summary> Returns the main operator or a null character if the string has no operator. Brackets are ignored. </summary>
     Public Shared Function MainOperator(ByVal text As String) As Char
 
-        Dim index As String = FindMainOperator(text)
+        Dim index As Integer = FindMainOperator(text)
 
         If (index > -1) Then Return text(index)
 
@@ -838,7 +838,7 @@ Public Class ExpressionUtil
                         rightPart = StripOuterGroups(rightPart)
                         result = MainOperator(text) & leftPart & TextTable.DecodeAt1202Len4() & NormalizeCore(rightPart, True)
                     Else
-                        Dim openBracket As Char = Chr(40)
+                        Dim openBracket As Char = LogicSymbols.OpenParen
                         ' The enclosing bracket is the strongest kind found in the body: "{" if
                         ' any, else "[" if any, else "(". Example: the body "a&[b|c]" gives "["
                         ' and "]".
@@ -846,9 +846,9 @@ Public Class ExpressionUtil
                             If (c = "["c) AndAlso (openBracket <> "{"c) Then openBracket = c
                             If (c = "{"c) Then openBracket = c
                         Next
-                        Dim closeBracket As Char = Chr(41)
-                        If (openBracket = "["c) Then closeBracket = Chr(93)
-                        If (openBracket = "{"c) Then closeBracket = Chr(125)
+                        Dim closeBracket As Char = LogicSymbols.CloseParen
+                        If (openBracket = "["c) Then closeBracket = LogicSymbols.CloseBracket
+                        If (openBracket = "{"c) Then closeBracket = LogicSymbols.CloseBrace
 
                         rightPart = StripOuterGroups(rightPart)
                         result = openBracket & MainOperator(text) & leftPart & TextTable.DecodeAt1202Len4() & NormalizeCore(rightPart, True) & closeBracket
@@ -858,13 +858,13 @@ Public Class ExpressionUtil
                     result = TextTable.ReadText077() & MainOperator(text) & leftPart & TextTable.DecodeAt648Len2() & NormalizeCore(rightPart, convertHeaders)
                 End If
 
-            Case Chr(40)
+            Case LogicSymbols.OpenParen
                 ' A group that directly holds another single group collapses to the inner one;
                 ' otherwise the same kind of bracket is written back.
                 If IsSingleGroup(rightPart) Then result = NormalizeCore(rightPart, convertHeaders) Else result = TextTable.ReadText077() & NormalizeCore(rightPart, True) & TextTable.DecodeAt648Len2()
-            Case Chr(91)
+            Case LogicSymbols.OpenBracket
                 If IsSingleGroup(rightPart) Then result = NormalizeCore(rightPart, convertHeaders) Else result = TextTable.DecodeAt58Len2() & NormalizeCore(rightPart, True) & TextTable.DecodeAt134Len2()
-            Case Chr(123)
+            Case LogicSymbols.OpenBrace
                 If IsSingleGroup(rightPart) Then result = NormalizeCore(rightPart, convertHeaders) Else result = TextTable.DecodeAt3988Len2() & NormalizeCore(rightPart, True) & TextTable.DecodeAt3992Len2()
             Case "="c
                 result = NormalizeCore(leftPart, False) & TextTable.ReadText050() & NormalizeCore(rightPart, convertHeaders)
