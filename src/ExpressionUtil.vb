@@ -815,15 +815,15 @@ Public Class ExpressionUtil
             Case LogicSymbols.Disjunction() : result = NormalizeCore(leftPart, False) & TextTable.DecodeAt6Len2() & LogicSymbols.Disjunction() & TextTable.DecodeAt6Len2() & NormalizeCore(rightPart, convertHeaders)
 
             Case LogicSymbols.Implication(), LogicSymbols.StrictImplication()
-                If UpdateSettings.AutoCheckEnabled = True Then
-                    ' AutoCheckEnabled decides which of the two implication symbols is written;
+                If UpdateSettings.DoubleArrows = True Then
+                    ' DoubleArrows decides which of the two implication symbols is written;
                     ' either input form yields the same output.
                     result = NormalizeCore(leftPart, False) & TextTable.DecodeAt6Len2() & LogicSymbols.StrictImplication() & TextTable.DecodeAt6Len2() & NormalizeCore(rightPart, convertHeaders)
                 Else
                     result = NormalizeCore(leftPart, False) & TextTable.DecodeAt6Len2() & LogicSymbols.Implication() & TextTable.DecodeAt6Len2() & NormalizeCore(rightPart, convertHeaders)
                 End If
             Case LogicSymbols.Equivalence(), LogicSymbols.StrictEquivalence()
-                If UpdateSettings.AutoCheckEnabled = True Then
+                If UpdateSettings.DoubleArrows = True Then
                     result = NormalizeCore(leftPart, False) & TextTable.DecodeAt6Len2() & LogicSymbols.StrictEquivalence() & TextTable.DecodeAt6Len2() & NormalizeCore(rightPart, convertHeaders)
                 Else
                     result = NormalizeCore(leftPart, False) & TextTable.DecodeAt6Len2() & LogicSymbols.Equivalence() & TextTable.DecodeAt6Len2() & NormalizeCore(rightPart, convertHeaders)
@@ -833,7 +833,7 @@ Public Class ExpressionUtil
                 result = LogicSymbols.Negation() & NormalizeCore(rightPart, convertHeaders)
 
             Case LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier()
-                If (UpdateSettings.NotifyOnUpdate) Then
+                If (UpdateSettings.ColonQuantifiers) Then
                     If convertHeaders Then
                         rightPart = StripOuterGroups(rightPart)
                         result = MainOperator(text) & leftPart & TextTable.DecodeAt1202Len4() & NormalizeCore(rightPart, True)
@@ -894,7 +894,7 @@ Public Class ExpressionUtil
 
         validationError = Nothing
 
-        If UpdateSettings.NotifyOnUpdate Then
+        If UpdateSettings.ColonQuantifiers Then
 
             balance = 0
             For Each c As Char In text
@@ -918,7 +918,7 @@ Public Class ExpressionUtil
 
         Else
 
-            ' Without NotifyOnUpdate any colon is an error.
+            ' Without ColonQuantifiers any colon is an error.
             Dim colonIndex As Integer = text.IndexOf(":"c)
             If (colonIndex > -1) Then
                 validationError = New ErrorCodeException(TextTable.TextAt23606Len56(), colonIndex)
@@ -928,10 +928,10 @@ Public Class ExpressionUtil
         End If
 
         index = -1
-        ' Only the implication symbol selected by AutoCheckEnabled is allowed; the check is
+        ' Only the implication symbol selected by DoubleArrows is allowed; the check is
         ' skipped when both symbols are the same character.
         If LogicSymbols.Implication() <> LogicSymbols.StrictImplication() Then
-            If Not UpdateSettings.AutoCheckEnabled Then
+            If Not UpdateSettings.DoubleArrows Then
                 index = text.IndexOf(LogicSymbols.StrictImplication())
             Else
                 index = text.IndexOf(LogicSymbols.Implication())
@@ -939,7 +939,7 @@ Public Class ExpressionUtil
             If index > -1 Then validationError = New ErrorCodeException(TextTable.TextAt36018Len56(), index)
         End If
         If LogicSymbols.Equivalence() <> LogicSymbols.StrictEquivalence() Then
-            If Not UpdateSettings.AutoCheckEnabled Then
+            If Not UpdateSettings.DoubleArrows Then
                 index = text.IndexOf(LogicSymbols.StrictEquivalence())
             Else
                 index = text.IndexOf(LogicSymbols.Equivalence())
@@ -1064,7 +1064,7 @@ Public Class ExpressionUtil
     Public Shared Function ToAsciiOperators(ByVal text As String) As String
 
         ' Plain and strict forms map to the same text, so converting back picks one form by
-        ' AutoCheckEnabled.
+        ' DoubleArrows.
         Return text.Replace(LogicSymbols.Conjunction(), "&"c).Replace(LogicSymbols.Disjunction(), "|"c).Replace(LogicSymbols.Negation(), "~"c).Replace(LogicSymbols.Implication(), TextTable.TextAt5494Len4()).Replace(LogicSymbols.Equivalence(), TextTable.TextAt32130Len6()).Replace(LogicSymbols.StrictImplication(), TextTable.TextAt5494Len4()).Replace(LogicSymbols.StrictEquivalence(), TextTable.TextAt32130Len6()).Replace(LogicSymbols.ExistentialQuantifier(), TextTable.ReadText172()).Replace(LogicSymbols.UniversalQuantifier(), TextTable.TextAt384Len2()).Replace(LogicSymbols.Inequality(), TextTable.TextAt37468Len4())
 
     End Function
@@ -1080,8 +1080,8 @@ Public Class ExpressionUtil
     Public Shared Function ToTrueLiterals(ByVal text As String) As String
 
         ' Both False forms of implication and of equivalence become the True form selected by
-        ' AutoCheckEnabled.
-        Return text.Replace(LogicSymbols.Conjunction(False), LogicSymbols.Conjunction(True)).Replace(LogicSymbols.Disjunction(False), LogicSymbols.Disjunction(True)).Replace(LogicSymbols.Negation(False), LogicSymbols.Negation(True)).Replace(LogicSymbols.Implication(False), If(UpdateSettings.AutoCheckEnabled, LogicSymbols.StrictImplication(True), LogicSymbols.Implication(True))).Replace(LogicSymbols.Equivalence(False), If(UpdateSettings.AutoCheckEnabled, LogicSymbols.StrictEquivalence(True), LogicSymbols.Equivalence(True))).Replace(LogicSymbols.StrictImplication(False), If(UpdateSettings.AutoCheckEnabled, LogicSymbols.StrictImplication(True), LogicSymbols.Implication(True))).Replace(LogicSymbols.StrictEquivalence(False), If(UpdateSettings.AutoCheckEnabled, LogicSymbols.StrictEquivalence(True), LogicSymbols.Equivalence(True))).Replace(LogicSymbols.ExistentialQuantifier(False), LogicSymbols.ExistentialQuantifier(True)).Replace(LogicSymbols.UniversalQuantifier(False), LogicSymbols.UniversalQuantifier(True)).Replace(LogicSymbols.Inequality(False), LogicSymbols.Inequality(True))
+        ' DoubleArrows.
+        Return text.Replace(LogicSymbols.Conjunction(False), LogicSymbols.Conjunction(True)).Replace(LogicSymbols.Disjunction(False), LogicSymbols.Disjunction(True)).Replace(LogicSymbols.Negation(False), LogicSymbols.Negation(True)).Replace(LogicSymbols.Implication(False), If(UpdateSettings.DoubleArrows, LogicSymbols.StrictImplication(True), LogicSymbols.Implication(True))).Replace(LogicSymbols.Equivalence(False), If(UpdateSettings.DoubleArrows, LogicSymbols.StrictEquivalence(True), LogicSymbols.Equivalence(True))).Replace(LogicSymbols.StrictImplication(False), If(UpdateSettings.DoubleArrows, LogicSymbols.StrictImplication(True), LogicSymbols.Implication(True))).Replace(LogicSymbols.StrictEquivalence(False), If(UpdateSettings.DoubleArrows, LogicSymbols.StrictEquivalence(True), LogicSymbols.Equivalence(True))).Replace(LogicSymbols.ExistentialQuantifier(False), LogicSymbols.ExistentialQuantifier(True)).Replace(LogicSymbols.UniversalQuantifier(False), LogicSymbols.UniversalQuantifier(True)).Replace(LogicSymbols.Inequality(False), LogicSymbols.Inequality(True))
 
     End Function
 
@@ -1094,8 +1094,8 @@ Public Class ExpressionUtil
         result = result.Replace(TextTable.TextAt37468Len4(), LogicSymbols.Inequality())
         result = result.Replace("~"c, LogicSymbols.Negation())
 
-        ' Same choice by AutoCheckEnabled as in ToTrueLiterals and NormalizeCore.
-        If UpdateSettings.AutoCheckEnabled Then
+        ' Same choice by DoubleArrows as in ToTrueLiterals and NormalizeCore.
+        If UpdateSettings.DoubleArrows Then
             result = result.Replace(TextTable.TextAt32130Len6(), LogicSymbols.StrictEquivalence())
             result = result.Replace(TextTable.TextAt5494Len4(), LogicSymbols.StrictImplication())
         Else

@@ -194,12 +194,12 @@ Public Class LibraryViewModel
         ' Any answer other than Yes posts Unknown.
         If Me.Library.IsInitialized OrElse (Await MessageNotifier.ShowAsync(Me.Context, TextTable.DecodeAt17208Len132(), TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Question, MessageNotifier.MessageButtons.YesNo, Nothing)) = MessageNotifier.MessageStatus.Yes Then
             Dim comentario As String = LogicSymbols.UniversalQuantifier() & TextTable.DecodeAt6928Len30() & LogicSymbols.StrictImplication() & TextTable.DecodeAt6Len2() & LogicSymbols.ExistentialQuantifier() & TextTable.DecodeAt1812Len30() & LogicSymbols.Conjunction() & TextTable.DecodeAt6Len2() & LogicSymbols.Negation() & TextTable.DecodeAt820Len106()
-            If Not UpdateSettings.NotifyOnUpdate Then
+            If Not UpdateSettings.ColonQuantifiers Then
                 comentario = String.Format(TextTable.DecodeAt3986Len208(), LogicSymbols.UniversalQuantifier(), LogicSymbols.StrictImplication(), LogicSymbols.ExistentialQuantifier(), LogicSymbols.Conjunction(), LogicSymbols.Negation())
             End If
             ' This runs after the template choice, so the strict-to-plain symbol swap applies
             ' to either version of the text.
-            If Not UpdateSettings.AutoCheckEnabled Then
+            If Not UpdateSettings.DoubleArrows Then
                 comentario = comentario.Replace(LogicSymbols.StrictImplication(), LogicSymbols.Implication()).Replace(LogicSymbols.StrictEquivalence(), LogicSymbols.Equivalence())
             End If
             Await Me.RunChecksAsync(TextTable.DecodeAt37206Len152(), comentario, Nothing)

@@ -71,42 +71,42 @@ Public Module LogicSymbols
 
     ''' <summary>
     ''' True gives the Unicode sign and False the plain one. With no argument, the Unicode sign is
-    ''' used only while UpdateSettings.AllowPrerelease is False. Every connective and quantifier
+    ''' used only while UpdateSettings.PlainSymbols is False. Every connective and quantifier
     ''' below follows the same rule.
     ''' </summary>
     Public ReadOnly Property Negation(Optional unicode As Boolean? = Nothing) As Char
         Get
-            ' The setting is read on every call, so a change to AllowPrerelease affects the next
+            ' The setting is read on every call, so a change to PlainSymbols affects the next
             ' call and no result is cached.
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "~"c, "¬"c)
         End Get
     End Property
 
     Public ReadOnly Property Conjunction(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "&"c, "∧"c)
         End Get
     End Property
 
     Public ReadOnly Property Disjunction(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "|"c, "∨"c)
         End Get
     End Property
 
     Public ReadOnly Property Implication(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, ">"c, "→"c)
         End Get
     End Property
 
     Public ReadOnly Property Equivalence(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "%"c, "↔"c)
         End Get
     End Property
@@ -117,7 +117,7 @@ Public Module LogicSymbols
     ''' </summary>
     Public ReadOnly Property StrictImplication(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, ">"c, "⇒"c)
         End Get
     End Property
@@ -127,28 +127,28 @@ Public Module LogicSymbols
     ''' </summary>
     Public ReadOnly Property StrictEquivalence(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "%"c, "⇔"c)
         End Get
     End Property
 
     Public ReadOnly Property Inequality(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "#"c, "≠"c)
         End Get
     End Property
 
     Public ReadOnly Property UniversalQuantifier(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "!"c, "∀"c)
         End Get
     End Property
 
     Public ReadOnly Property ExistentialQuantifier(Optional unicode As Boolean? = Nothing) As Char
         Get
-            If Not unicode.HasValue Then unicode = Not UpdateSettings.AllowPrerelease
+            If Not unicode.HasValue Then unicode = Not UpdateSettings.PlainSymbols
             Return If(Not unicode, "?"c, "∃"c)
         End Get
     End Property

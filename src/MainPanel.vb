@@ -118,8 +118,8 @@ Public Class MainPanel
 
     Public Shared Function GetMenuLabels() As String()
         ' Both arrays hold 14 entries in the same order. Only the entries at indexes 7 and 8
-        ' differ: the strict implication and equivalence symbols are used when auto-check is on.
-        If UpdateSettings.AutoCheckEnabled Then
+        ' differ: the strict implication and equivalence symbols are used when DoubleArrows is on.
+        If UpdateSettings.DoubleArrows Then
             Return {LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier(), TextTable.ReadText077(), TextTable.DecodeAt648Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Conjunction() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Disjunction() & TextTable.DecodeAt6Len2(), LogicSymbols.Negation(), TextTable.DecodeAt6Len2() & LogicSymbols.StrictImplication() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.StrictEquivalence() & TextTable.DecodeAt6Len2(), TextTable.ReadText050(), LogicSymbols.Inequality(), TextTable.ReadText076(), TextTable.DecodeAt58Len2(), TextTable.DecodeAt134Len2()}
         Else
             Return {LogicSymbols.UniversalQuantifier(), LogicSymbols.ExistentialQuantifier(), TextTable.ReadText077(), TextTable.DecodeAt648Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Conjunction() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Disjunction() & TextTable.DecodeAt6Len2(), LogicSymbols.Negation(), TextTable.DecodeAt6Len2() & LogicSymbols.Implication() & TextTable.DecodeAt6Len2(), TextTable.DecodeAt6Len2() & LogicSymbols.Equivalence() & TextTable.DecodeAt6Len2(), TextTable.ReadText050(), LogicSymbols.Inequality(), TextTable.ReadText076(), TextTable.DecodeAt58Len2(), TextTable.DecodeAt134Len2()}

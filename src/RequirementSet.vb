@@ -400,7 +400,7 @@ Public Class RequirementSet
         For Each name As String In ParseRequirements(expression)
 
             ' The setting only picks which fixed text joins the quantifier to the formula.
-            If (UpdateSettings.NotifyOnUpdate) Then
+            If (UpdateSettings.ColonQuantifiers) Then
                 expression = LogicSymbols.UniversalQuantifier() & name & TextTable.DecodeAt1202Len4() & expression
             Else
                 expression = TextTable.ReadText077() & LogicSymbols.UniversalQuantifier() & name & TextTable.DecodeAt648Len2() & expression

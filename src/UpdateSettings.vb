@@ -29,7 +29,7 @@ Public Module UpdateSettings
     End Property
 
     ''' <summary>Plain ASCII connectives instead of Unicode signs.</summary>
-    Public Property AllowPrerelease As Boolean
+    Public Property PlainSymbols As Boolean
         Get
             Return CBool(_options("AllowPrerelease"))
         End Get
@@ -39,7 +39,7 @@ Public Module UpdateSettings
     End Property
 
     ''' <summary>Quantifiers written "∀x: φ" rather than "(∀x)φ".</summary>
-    Public Property NotifyOnUpdate As Boolean
+    Public Property ColonQuantifiers As Boolean
         Get
             Return CBool(_options("NotifyOnUpdate"))
         End Get
@@ -49,7 +49,7 @@ Public Module UpdateSettings
     End Property
 
     ''' <summary>The double arrows instead of the single ones.</summary>
-    Public Property AutoCheckEnabled As Boolean
+    Public Property DoubleArrows As Boolean
         Get
             Return CBool(_options("AutoCheckEnabled"))
         End Get

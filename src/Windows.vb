@@ -41,9 +41,9 @@ Public Class MainWindow
         AddCommand("Homework", AddressOf ViewModelBase.RaiseShowViewRequested(Of ProblemBrowser))
         AddCommand("Activation", AddressOf ActivateAsync)
         AddOption("Statistics", Function() UpdateSettings.TrackStatistics, Sub(v) UpdateSettings.TrackStatistics = v)
-        AddOption("ASCII", Function() UpdateSettings.AllowPrerelease, Sub(v) UpdateSettings.AllowPrerelease = v)
-        AddOption("∀x: φ", Function() UpdateSettings.NotifyOnUpdate, Sub(v) UpdateSettings.NotifyOnUpdate = v)
-        AddOption("⇒ ⇔", Function() UpdateSettings.AutoCheckEnabled, Sub(v) UpdateSettings.AutoCheckEnabled = v)
+        AddOption("ASCII", Function() UpdateSettings.PlainSymbols, Sub(v) UpdateSettings.PlainSymbols = v)
+        AddOption("∀x: φ", Function() UpdateSettings.ColonQuantifiers, Sub(v) UpdateSettings.ColonQuantifiers = v)
+        AddOption("⇒ ⇔", Function() UpdateSettings.DoubleArrows, Sub(v) UpdateSettings.DoubleArrows = v)
     End Sub
 
     Private Function AddBox(ByVal table As TableLayoutPanel, ByVal caption As String, ByVal column As Integer, ByVal row As Integer, ByVal span As Integer) As ContentModel

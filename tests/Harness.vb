@@ -23,9 +23,9 @@ Public Class Harness
         Page = Controller.GetWindow(Controller.Session).Controls.OfType(Of DocumentSource).Single()
         StartStubServer()
         UpdateSettings.TrackStatistics = False
-        UpdateSettings.AllowPrerelease = False
-        UpdateSettings.NotifyOnUpdate = False
-        UpdateSettings.AutoCheckEnabled = False
+        UpdateSettings.PlainSymbols = False
+        UpdateSettings.ColonQuantifiers = False
+        UpdateSettings.DoubleArrows = False
         AddHandler MessageNotifier.MessageDisplayRequested, Sub(sender, notifier)
                                                                 SyncLock Messages
                                                                     Messages.Add(notifier)

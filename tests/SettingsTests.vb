@@ -28,30 +28,30 @@ Public Class SettingsTests
     Public Sub OptionsChangeTheNotation()
         Try
             Dim panel As MainPanel = Harness.Workbench("")
-            UpdateSettings.NotifyOnUpdate = True
+            UpdateSettings.ColonQuantifiers = True
             panel.HandleKeyInput("∀")
             panel.HandleKeyInput("x")
             Assert.Equal("∀x: ", panel.BaseDocument.Text)
-            UpdateSettings.NotifyOnUpdate = False
+            UpdateSettings.ColonQuantifiers = False
             panel = Harness.Workbench("")
             For Each key As String In {"(", "∀", "x", "P(*)", "x"}
                 panel.HandleKeyInput(key)
             Next
             Assert.Equal("(∀x)P(x)", panel.BaseDocument.Text)
             Assert.Equal("(∀x)(P(x) → Q(x))", ExpressionUtil.Normalize("(∀x) (P(x)→Q(x))"))
-            UpdateSettings.AutoCheckEnabled = True
+            UpdateSettings.DoubleArrows = True
             Assert.Equal({"⇒", "⇔"}, MainPanel.GetMenuLabels().Skip(7).Take(2).Select(Function(label) label.Trim()))
             Assert.Equal("P ⇒ Q", ExpressionUtil.ToTrueLiterals("P > Q"))
-            UpdateSettings.AutoCheckEnabled = False
-            UpdateSettings.AllowPrerelease = True
+            UpdateSettings.DoubleArrows = False
+            UpdateSettings.PlainSymbols = True
             Assert.Equal("~", MainPanel.GetMenuLabels()(6))
-            UpdateSettings.AllowPrerelease = False
+            UpdateSettings.PlainSymbols = False
             UpdateSettings.TrackStatistics = True
             Assert.Contains(TextTable.ReadText071(), New LabelItem("") With {.IsEnabled = True}.GetLabel())
         Finally
-            UpdateSettings.NotifyOnUpdate = False
-            UpdateSettings.AutoCheckEnabled = False
-            UpdateSettings.AllowPrerelease = False
+            UpdateSettings.ColonQuantifiers = False
+            UpdateSettings.DoubleArrows = False
+            UpdateSettings.PlainSymbols = False
             UpdateSettings.TrackStatistics = False
         End Try
     End Sub

@@ -69,7 +69,7 @@ Public Class SmartWriter
 
             If preceedingText.Trim(" "c).EndsWith(LogicSymbols.UniversalQuantifier()) Or preceedingText.Trim(" "c).EndsWith(LogicSymbols.ExistentialQuantifier()) Then
 
-                If UpdateSettings.NotifyOnUpdate Then
+                If UpdateSettings.ColonQuantifiers Then
 
                     Insert(TextTable.DecodeAt1202Len4())
 
