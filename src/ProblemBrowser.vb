@@ -295,10 +295,9 @@ Public Class ProblemBrowser
             End If
 
             ' The state comes from the fields of the loaded document, not from the list selection.
-            Dim ma As String = Document2.GetFieldValue(TextTable.ReadText120())
-            Dim ls As String = Document2.GetFieldValue(TextTable.ReadText121())
-            Dim t As ItemRules.ItemState = Me.GetItemState(ma, ls)
-            Select Case t
+            Dim homework As String = Document2.GetFieldValue(TextTable.ReadText120())
+            Dim exam As String = Document2.GetFieldValue(TextTable.ReadText121())
+            Select Case Me.GetItemState(homework, exam)
                 Case ItemRules.ItemState.Unknown
                     Me.StatusText = TextTable.ReadText117()
                     Me.StatusSeverity = Status.DisplayMode.Normal
@@ -407,76 +406,76 @@ Public Class ProblemBrowser
     End Sub
 
     ''' <summary>Valide le catalogue XML et remplit la liste des devoirs.</summary>
-    ''' <param name="e">Le document XML à charger.</param>
-    Private Sub LoadCatalog(ByVal e As XmlDocument)
+    ''' <param name="catalog">Le document XML à charger.</param>
+    Private Sub LoadCatalog(ByVal catalog As XmlDocument)
         ' The whole catalog is validated before anything is assigned. Any error leaves the
         ' previous lists and catalog in place. A missing attribute makes Value throw a
         ' NullReferenceException, which LoadDocumentAsync reports.
-        Dim ss As New List(Of ListItem)
-        If e Is Nothing = False Then
-            Dim u As String = TextTable.ReadText141()
-            If e.DocumentElement.Name <> TextTable.ReadText145() Then Throw New Exception(u)
+        Dim items As New List(Of ListItem)
+        If catalog Is Nothing = False Then
+            Dim errorText As String = TextTable.ReadText141()
+            If catalog.DocumentElement.Name <> TextTable.ReadText145() Then Throw New Exception(errorText)
 
-            Dim xk = String.Empty
-            Dim xl = String.Empty
-            For Each axm As XmlNode In e.DocumentElement
+            Dim homeworkId = String.Empty
+            Dim examId = String.Empty
+            For Each homeworkNode As XmlNode In catalog.DocumentElement
                 ' Every child node is name-checked, including comments, so any other node type
                 ' rejects the whole catalog.
-                If axm.Name <> TextTable.DecodeAt1610Len16() Then Throw New Exception(u)
-                xk = axm.Attributes.GetNamedItem(TextTable.ReadText144()).Value
+                If homeworkNode.Name <> TextTable.DecodeAt1610Len16() Then Throw New Exception(errorText)
+                homeworkId = homeworkNode.Attributes.GetNamedItem(TextTable.ReadText144()).Value
                 ' Only ids that pass this check are put into the lists. The selection texts later
                 ' placed into XPath queries and URLs come from these lists.
-                If ExpressionUtil.IsValidIdentifier(TextTable.ReadText022() & xk.Replace(TextTable.ReadText146(), TextTable.ReadText022())) = False Then Throw New Exception(u)
+                If ExpressionUtil.IsValidIdentifier(TextTable.ReadText022() & homeworkId.Replace(TextTable.ReadText146(), TextTable.ReadText022())) = False Then Throw New Exception(errorText)
 
-                For Each axn As XmlNode In axm
-                    If axn.Name <> TextTable.ReadText143() Then Throw New Exception(u)
-                    xl = axn.Attributes.GetNamedItem(TextTable.ReadText144()).Value
-                    If ExpressionUtil.IsValidIdentifier(TextTable.ReadText022() & xl.Replace(TextTable.ReadText146(), TextTable.ReadText022())) = False Then Throw New Exception(u)
+                For Each examNode As XmlNode In homeworkNode
+                    If examNode.Name <> TextTable.ReadText143() Then Throw New Exception(errorText)
+                    examId = examNode.Attributes.GetNamedItem(TextTable.ReadText144()).Value
+                    If ExpressionUtil.IsValidIdentifier(TextTable.ReadText022() & examId.Replace(TextTable.ReadText146(), TextTable.ReadText022())) = False Then Throw New Exception(errorText)
                 Next
                 ' Exams are validated here but listed only when their homework is selected, in
                 ' LoadExams.
-                ss.Add(New ListItem(xk))
+                items.Add(New ListItem(homeworkId))
             Next
 
             ' HomeworkItems is set before _catalog. Its selection reset calls LoadExams with
             ' Nothing, which returns before reading the catalog.
-            Me.HomeworkItems = ss
-            Me._catalog = e
+            Me.HomeworkItems = items
+            Me._catalog = catalog
             Me.ExamItems = New List(Of ListItem)
         End If
     End Sub
 
     ''' <summary>Remplit la liste des examens du devoir donné.</summary>
-    ''' <param name="e">Le devoir dont il faut chercher les examens.</param>
-    Private Sub LoadExams(ByVal e As String)
+    ''' <param name="homework">Le devoir dont il faut chercher les examens.</param>
+    Private Sub LoadExams(ByVal homework As String)
         ' Nothing clears the exam list without reporting an error.
-        If e Is Nothing Then
+        If homework Is Nothing Then
             Me.ExamItems = New List(Of ListItem)
             Return
         End If
 
-        Dim ss As New List(Of ListItem)
-        Dim u As String = TextTable.ReadText141()
+        Dim items As New List(Of ListItem)
+        Dim errorText As String = TextTable.ReadText141()
         Try
-            If Me._catalog Is Nothing Then Throw New Exception(u)
-            Dim xk = Me._catalog.SelectSingleNode(TextTable.ReadText132() & e & TextTable.ReadText133())
-            If xk Is Nothing Then Throw New Exception(TextTable.ReadText142())
+            If Me._catalog Is Nothing Then Throw New Exception(errorText)
+            Dim homeworkNode = Me._catalog.SelectSingleNode(TextTable.ReadText132() & homework & TextTable.ReadText133())
+            If homeworkNode Is Nothing Then Throw New Exception(TextTable.ReadText142())
 
-            Dim xl As String = String.Empty
-            For Each axm As XmlNode In xk
-                If axm.Name <> TextTable.ReadText143() Then Throw New Exception(u)
-                xl = axm.Attributes.GetNamedItem(TextTable.ReadText144()).Value
-                ss.Add(New ListItem(xl))
+            Dim examId As String = String.Empty
+            For Each examNode As XmlNode In homeworkNode
+                If examNode.Name <> TextTable.ReadText143() Then Throw New Exception(errorText)
+                examId = examNode.Attributes.GetNamedItem(TextTable.ReadText144()).Value
+                items.Add(New ListItem(examId))
             Next
 
         Catch ex As Exception
             ' Any error leaves an empty exam list and shows the message; the selection is then
             ' cleared by the ExamItems setter.
-            ss = New List(Of ListItem)
+            items = New List(Of ListItem)
             MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt1598Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
         End Try
 
-        Me.ExamItems = ss
+        Me.ExamItems = items
     End Sub
 
     ''' <summary>Affiche le document du devoir et de l'examen donnés.</summary>
@@ -635,16 +634,16 @@ Public Class ProblemBrowser
         ' Nothing means no identification. Callers show their own message for that case.
         If Me.IsAuthenticated = False Then Return Nothing
 
-        Dim t1 = Me.Document2.GetFieldValue(TextTable.ReadText120()).Trim
-        Dim t2 = Me.Document2.GetFieldValue(TextTable.ReadText121()).Trim
-        Dim t3 = Me.Document2.GetFieldValue(TextTable.ReadText122()).Trim
-        Dim t4 = Me.Document2.GetFieldValue(TextTable.ReadText123()).Trim
-        Dim t5 = Me.Document2.GetFieldValue(TextTable.ReadText124()).Trim
-        Dim t6 = Me.Document2.GetFieldValue(TextTable.ReadText125()).Trim
+        Dim homework = Me.Document2.GetFieldValue(TextTable.ReadText120()).Trim
+        Dim exam = Me.Document2.GetFieldValue(TextTable.ReadText121()).Trim
+        Dim kind = Me.Document2.GetFieldValue(TextTable.ReadText122()).Trim
+        Dim title = Me.Document2.GetFieldValue(TextTable.ReadText123()).Trim
+        Dim content = Me.Document2.GetFieldValue(TextTable.ReadText124()).Trim
+        Dim solution = Me.Document2.GetFieldValue(TextTable.ReadText125()).Trim
         ' All six fields are trimmed, and each must be non-empty after trimming.
-        If t1 = String.Empty OrElse t2 = String.Empty OrElse t3 = String.Empty OrElse t4 = String.Empty OrElse t5 = String.Empty OrElse t6 = String.Empty Then Throw New SyntaxException(TextTable.ReadText126())
+        If homework = String.Empty OrElse exam = String.Empty OrElse kind = String.Empty OrElse title = String.Empty OrElse content = String.Empty OrElse solution = String.Empty Then Throw New SyntaxException(TextTable.ReadText126())
 
-        Return HomeworkRequest.Create(t1, t2, t3, t4, New System.Text.StringBuilder(t5), t6)
+        Return HomeworkRequest.Create(homework, exam, kind, title, New System.Text.StringBuilder(content), solution)
     End Function
 
 
@@ -681,16 +680,16 @@ Public Class ProblemBrowser
 
     ''' <summary>Synchronise la sélection avec le document chargé.</summary>
     Private Sub SyncSelection()
-        Dim ma = Document2.GetFieldValue(TextTable.ReadText120())
-        Dim ls = Document2.GetFieldValue(TextTable.ReadText121())
-        If ma = String.Empty OrElse ls = String.Empty Then
+        Dim homework = Document2.GetFieldValue(TextTable.ReadText120())
+        Dim exam = Document2.GetFieldValue(TextTable.ReadText121())
+        If homework = String.Empty OrElse exam = String.Empty Then
             Me.SelectedHomework = Nothing
         Else
             ' The homework must be set first: its setter reloads ExamItems, and the exam is then
             ' looked up in that new list. A homework not found in the list becomes Nothing, which
             ' leaves the exam list empty.
-            Me.SelectedHomework = Me.HomeworkItems.Find(Function(obj As ListItem) obj.Text = ma)
-            Me.SelectedExam = Me.ExamItems.Find(Function(obj As ListItem) obj.Text = ls)
+            Me.SelectedHomework = Me.HomeworkItems.Find(Function(obj As ListItem) obj.Text = homework)
+            Me.SelectedExam = Me.ExamItems.Find(Function(obj As ListItem) obj.Text = exam)
         End If
 
         Me.UpdateStatus()
