@@ -12,7 +12,7 @@ Public Class ValueResolver
         End Get
     End Property
 
-    Public Overrides Function Translate(aantalTeGenereren As String, ParamArray parameters() As String) As List(Of String)
+    Public Overrides Function Translate(term As String, ParamArray parameters() As String) As List(Of String)
 
         Dim invoer1 As String = parameters(0)
         Dim invoer2 As String = parameters(1)
@@ -139,11 +139,11 @@ Public Class ValueResolver
 
         End Select
 
-        Dim DubbelzijdigeCorrecties As New List(Of String)
+        Dim result As New List(Of String)
 
-        If juisteAntwoord IsNot Nothing Then DubbelzijdigeCorrecties.Add(juisteAntwoord)
+        If juisteAntwoord IsNot Nothing Then result.Add(juisteAntwoord)
 
-        Return DubbelzijdigeCorrecties
+        Return result
 
     End Function
 
