@@ -41,14 +41,14 @@ Public Class ApplicationContext
 
     ''' <summary>Commands that view models hand to the controller.</summary>
     Public Function ExecuteCommand(ByVal command As [Enum], ByVal parameters As Object()) As Object
-        Dim table As TupleEditorWindow = Nothing
-        If _windows.ContainsKey(TupleEditor) Then table = DirectCast(_windows(TupleEditor), TupleEditorWindow)
+        Dim tupleWindow As TupleEditorWindow = Nothing
+        If _windows.ContainsKey(TupleEditor) Then tupleWindow = DirectCast(_windows(TupleEditor), TupleEditorWindow)
         If command.Equals(MainPanel.SlotKind.Unset) Then
             Return New LocalWorkspace(Me)
         ElseIf command.Equals(TupleEditorViewModel.Slot.First) Then
-            Return table IsNot Nothing AndAlso table.HasPendingEdit
+            Return tupleWindow IsNot Nothing AndAlso tupleWindow.HasPendingEdit
         ElseIf command.Equals(TupleEditorViewModel.Slot.Second) Then
-            Return table IsNot Nothing AndAlso table.IsCommitting
+            Return tupleWindow IsNot Nothing AndAlso tupleWindow.IsCommitting
         End If
         Return Nothing
     End Function

@@ -39,8 +39,8 @@ Public Class SessionTests
         Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim inLink = Function(x As Integer, y As Integer) GetType(LinkLabel).GetMethod("PointInLink", flags).Invoke(view, {x, y}) Is view.Links(index)
         Dim spot As Drawing.Point = (From y In Enumerable.Range(0, view.Height) From x In Enumerable.Range(0, view.Width) Where inLink(x, y) Select New Drawing.Point(x, y)).First()
-        For Each button As Integer In {&H201, &H202}
-            GetType(Control).GetMethod("WndProc", flags).Invoke(view, {Message.Create(handle, button, New IntPtr(1), New IntPtr(spot.Y << 16 Or spot.X))})
+        For Each mouseMessage As Integer In {&H201, &H202}
+            GetType(Control).GetMethod("WndProc", flags).Invoke(view, {Message.Create(handle, mouseMessage, New IntPtr(1), New IntPtr(spot.Y << 16 Or spot.X))})
         Next
     End Sub
 
