@@ -61,15 +61,15 @@ Public Class CheckItem
 
 #Region "Constructors"
 
-    Public Sub New(ByVal clabel As String, ByVal vr As Dialect, ByVal ParamArray loc As IPaletteItem())
+    Public Sub New(ByVal name As String, ByVal dialect As Dialect, ByVal ParamArray operands As IPaletteItem())
 
-        Me.Name = clabel
-        Me.[Operator] = vr
-        Me.Operands = loc
+        Me.Name = name
+        Me.[Operator] = dialect
+        Me.Operands = operands
         Me._markedChecked = False
         ' For the Lisp dialect the given label is discarded in favour of a fixed TextTable
         ' text.
-        If TypeOf vr Is LispDialect Then
+        If TypeOf dialect Is LispDialect Then
             Me.Name = TextTable.ReadText005()
         End If
 

@@ -42,13 +42,13 @@ Public Class LabelItem
             Rebuild()
         End Set
     End Property
-    Public Sub New(ByVal clabel As String)
+    Public Sub New(ByVal text As String)
         ' Throws unless only whitespace remains after removing the two TextTable fragments. A
-        ' Nothing clabel throws NullReferenceException here.
-        If clabel.Replace(TextTable.ReadText022(), "").Replace(TextTable.ReadText023(), "").Trim() <> String.Empty Then
+        ' Nothing text throws NullReferenceException here.
+        If text.Replace(TextTable.ReadText022(), "").Replace(TextTable.ReadText023(), "").Trim() <> String.Empty Then
             Throw New ApplicationException(TextTable.ReadText073())
         End If
-        Me.Text = clabel
+        Me.Text = text
         Me._isActive = False
         Me._isEnabled = False
         Me._isExtended = False

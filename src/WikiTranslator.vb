@@ -95,8 +95,8 @@ Public Class WikiTranslator
     ''' <summary>
     ''' Characters not listed append nothing.
     ''' </summary>
-    Private Sub AppendLog(l As Char)
-        Select Case l
+    Private Sub AppendLog(operatorChar As Char)
+        Select Case operatorChar
             Case LogicSymbols.Conjunction()
                 Me.Append(TextTable.DecodeAt4608Len58() & LogicSymbols.Conjunction() & TextTable.DecodeAt3018Len42())
                 Return
@@ -128,10 +128,10 @@ Public Class WikiTranslator
     End Sub
 
     ''' <summary>
-    ''' isE is the existence result of the whole statement and picks the quantifier wording.
+    ''' holds is the result for the whole statement and picks the quantifier wording.
     ''' Negation and unlisted operators append nothing.
     ''' </summary>
-    Private Sub AssertOp(op As Char, isE As Boolean)
+    Private Sub AssertOp(op As Char, holds As Boolean)
         Select Case op
             Case LogicSymbols.Conjunction() : Me.Append(TextTable.DecodeAt30624Len142())
             Case LogicSymbols.Disjunction() : Me.Append(TextTable.DecodeAt27142Len154())
@@ -142,7 +142,7 @@ Public Class WikiTranslator
                 Me.Append(TextTable.DecodeAt15530Len106())
                 Me.AppendLine()
 
-                If isE Then
+                If holds Then
                     Me.Append(TextTable.DecodeAt39606Len202())
                 Else
                     Me.Append(TextTable.DecodeAt7716Len220())
@@ -151,7 +151,7 @@ Public Class WikiTranslator
                 Me.Append(TextTable.DecodeAt15530Len106())
                 Me.AppendLine()
 
-                If isE Then
+                If holds Then
                     Me.Append(TextTable.DecodeAt3586Len222())
                 Else
                     Me.Append(TextTable.DecodeAt41942Len208())
@@ -176,9 +176,9 @@ Public Class WikiTranslator
     ''' </summary>
     '''
     ''' <returns>Converted output</returns>
-    Public Async Function ConvertAsync(x As String) As Task(Of String)
+    Public Async Function ConvertAsync(statement As String) As Task(Of String)
         ' If Process throws, the exception propagates and the buffer is not returned.
-        Await Me.Process(x)
+        Await Me.Process(statement)
         Return Me.result
     End Function
 
