@@ -10,15 +10,13 @@ Public Class LinkParser
 
     Public Overrides ReadOnly Property Keyword As String
         Get
-            Dim value As String = TextTable.DecodeAt34560Len26()
-            Return value
+            Return TextTable.DecodeAt34560Len26()
         End Get
     End Property
 
     Public Overrides ReadOnly Property [Alias] As String
         Get
-            Dim value As String = TextTable.DecodeAt28422Len16()
-            Return value
+            Return TextTable.DecodeAt28422Len16()
         End Get
     End Property
 

@@ -59,7 +59,6 @@ Public Class SpassSolver
 
         conjecture = TextTable.DecodeAt16464Len16() & ExpressionUtil.ToCanonical(formula) & TextTable.DecodeAt15872Len8()
 
-        input = String.Empty
         input = My.Resources.SpassInputTemplate
         input = input.Replace(TextTable.DecodeAt15790Len28(), summary)
         input = input.Replace(TextTable.DecodeAt42750Len16(), premiseList)
