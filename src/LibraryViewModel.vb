@@ -550,8 +550,7 @@ Finish:
             Try
                 ' Only CheckItem and LabelItem nodes are removed. Any other node type changes
                 ' nothing but still posts Ready.
-                If TypeOf item Is CheckItem Then Me.Library.RemoveItem(item)
-                If TypeOf item Is LabelItem Then Me.Library.RemoveItem(item)
+                If TypeOf item Is CheckItem OrElse TypeOf item Is LabelItem Then Me.Library.RemoveItem(item)
                 Me.PostMessage(New Object() {ViewState.Ready})
             Catch ex As Exception
                 MessageNotifier.Show(Me.Context, ex.Message, TextTable.DecodeAt23854Len28(), MessageNotifier.MessageSeverity.Info, MessageNotifier.MessageButtons.Ok, Nothing)
